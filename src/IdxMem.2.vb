@@ -104,6 +104,24 @@ Public Class IdxMem
         FieldIsNotDefined = -1
         None = 0
     End Enum
+
+    ''' <summary>
+    ''' How a_idxMemSort builds the key of a sort field: as text, as a fixed two-decimal number, as
+    ''' zero-padded integers of 20, 10 or 6 digits, or as a date.
+    ''' </summary>
+    Public Enum SortKeyKind
+        Text
+        Floating
+        Numeric
+        SmallInt
+        Tiny
+        DateTime
+    End Enum
+
+    ''' <summary>
+    ''' What ListViewItemComparer compares in place of a blank number.
+    ''' </summary>
+    Friend Const msgDATA_NULL As String = "0"
     ''' <summary>
     ''' Setup and Engine are built first, ahead of the helpers that are handed Me. A failure here is
     ''' only logged, so members created after the failing one stay Nothing.
@@ -136,6 +154,17 @@ Public Class IdxMem
     ''' </summary>
     Public Shared encryptkey As String = DataFileHandler.DecodeKey("ENCRYPTION_KEY_PLACEHOLDER")
 
+
+    ''' <summary>
+    ''' Releases the engine's streams, command and connection.
+    ''' </summary>
+    Public Sub Dispose()
+        Try
+            Engine.Dispose()
+        Catch ex As Exception
+            Utilities.LogException(ex, String.Empty)
+        End Try
+    End Sub
 
     Public ReadOnly Property Count As Integer
         Get
@@ -207,9 +236,9 @@ Public Class IdxMem
                     End If
 
                     ' With 5 fields, numbers 0 to 4 pass and 5 is rejected.
-                    If FieldEnum > Setup.CurrentTable.Fields.Count - 1 Then
+                    If FieldEnum > Setup.CurrentTable._primarySet.Count - 1 Then
                         DoThrow = True
-                        Throw New InvalidOperationException("Field number " & FieldEnum.ToString & " is invalid, must be between 0 and " & CStr(Setup.CurrentTable.Fields.Count))
+                        Throw New InvalidOperationException("Field number " & FieldEnum.ToString & " is invalid, must be between 0 and " & CStr(Setup.CurrentTable._primarySet.Count))
                     End If
 
                     Dim value As String
@@ -243,9 +272,9 @@ Public Class IdxMem
                         Throw New InvalidOperationException("Field is not defined")
                     End If
 
-                    If FieldEnum > Setup.CurrentTable.Fields.Count - 1 Then
+                    If FieldEnum > Setup.CurrentTable._primarySet.Count - 1 Then
                         pbThrow = True
-                        Throw New InvalidOperationException("Field number " & FieldEnum.ToString & " is invalid, must be between 0 and " & CStr(Setup.CurrentTable.Fields.Count))
+                        Throw New InvalidOperationException("Field number " & FieldEnum.ToString & " is invalid, must be between 0 and " & CStr(Setup.CurrentTable._primarySet.Count))
                     End If
 
                     If CurrentIndex < 0 Then
@@ -289,9 +318,9 @@ Public Class IdxMem
                         Throw New InvalidOperationException("Field is not defined")
                     End If
 
-                    If FieldEnum > Setup.CurrentTable.Fields.Count - 1 Then
+                    If FieldEnum > Setup.CurrentTable._primarySet.Count - 1 Then
                         DoThrow = True
-                        Throw New InvalidOperationException("Field number " & FieldEnum.ToString & " is invalid, must be between 0 and " & CStr(Setup.CurrentTable.Fields.Count))
+                        Throw New InvalidOperationException("Field number " & FieldEnum.ToString & " is invalid, must be between 0 and " & CStr(Setup.CurrentTable._primarySet.Count))
                     End If
 
                     Return CStr(AsyncRecord(FieldEnum))
@@ -315,9 +344,9 @@ Public Class IdxMem
                         Throw New InvalidOperationException("Field is not defined")
                     End If
 
-                    If FieldEnum > Setup.CurrentTable.Fields.Count - 1 Then
+                    If FieldEnum > Setup.CurrentTable._primarySet.Count - 1 Then
                         pbThrow = True
-                        Throw New InvalidOperationException("Field number " & FieldEnum.ToString & " is invalid, must be between 0 and " & CStr(Setup.CurrentTable.Fields.Count))
+                        Throw New InvalidOperationException("Field number " & FieldEnum.ToString & " is invalid, must be between 0 and " & CStr(Setup.CurrentTable._primarySet.Count))
                     End If
 
                     If CurrentAsyncIndex < 0 Then
@@ -447,10 +476,10 @@ Public Class IdxMem
             Select Case DB.DBFormat
                 Case IdxMem.dbFormat.CSV, IdxMem.dbFormat.Dbf, IdxMem.dbFormat.TAB, IdxMem.dbFormat.TEXT, IdxMem.dbFormat.Xls
                     Try
-                        If MyServices2.GetComputer().FileSystem.FileExists(DB.PathName & "\" & DB.FileName) Then
+                        If MyServices2.GetComputer().FileSystem.FileExists(System.IO.Path.Combine(DB.PathName, DB.FileName)) Then
                             ' The reader is closed at once. Opening it is the test, and nothing is
                             ' read.
-                            Dim myFile As New System.IO.StreamReader(DB.PathName & "\" & DB.FileName)
+                            Dim myFile As New System.IO.StreamReader(System.IO.Path.Combine(DB.PathName, DB.FileName))
                             myFile.Close()
                         End If
                     Catch

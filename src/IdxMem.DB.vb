@@ -128,7 +128,7 @@ Public Class a_idxMem_DB
         Get
             Dim RetVal As OleDbConnection = Nothing
             Try
-                RetVal = Me.IM.Engine.Connection
+                RetVal = Me.IM.Engine._connection
             Catch ex As Exception
                 Utilities.LogException(ex, String.Empty)
             End Try
@@ -340,7 +340,7 @@ Public Class a_idxMem_DB
         Dim schemaTable As DataTable
         Dim rowIndex As Integer
         Try
-            If Not Me.IM.Setup.Init(StringLookup.GetString(-101230521), False) Then
+            If Not Me.IM.Setup.ValidateAccess(StringLookup.GetString(-101230521), False) Then
                 Return False
             End If
             tablePath = Me.a_PathName & StringLookup.GetString(-101230494) & Me.a_FileName
@@ -353,11 +353,11 @@ Public Class a_idxMem_DB
             If Me.IM.DB.a_DbFormat = IdxMem.dbFormat.Mdb Or Me.IM.DB.a_DbFormat = IdxMem.dbFormat.Jet Then
                 ' A new connection object is created and opened for each call. It is closed at the
                 ' end of the schema scan only when no exception occurs first.
-                Me.IM.Setup.OledbConnection.Engine.CreateConnectionObject(False)
-                Dim connection As OleDbConnection = Me.IM.Setup.OledbConnection.Engine.Connection
+                Me.IM.Setup.Parent.Engine.CreateConnectionObject(False)
+                Dim connection As OleDbConnection = Me.IM.Setup.Parent.Engine._connection
                 connection.Open()
                 If Me.IM.Engine.a_UseConnectionString Then
-                    Dim connectionString As String = Me.IM.Engine.Connection.ConnectionString
+                    Dim connectionString As String = Me.IM.Engine._connection.ConnectionString
                     Dim schemaName As String = String.Empty
                     Dim tableStart As Integer = connectionString.ToUpper.IndexOf(StringLookup.GetString(-101230566))
                     ' A match at index 0 is treated the same as no match, so the marker must not
@@ -396,7 +396,7 @@ Public Class a_idxMem_DB
         Catch tableException As Exception
             ' In non-silent mode only the message is rethrown and the original stack trace is
             ' lost. In silent mode the error is logged and False is returned.
-            If Not Me.IM.Debug.useSilentExceptionManagement Then
+            If Not Me.IM.Debug._debugEnabled Then
                 Throw New InvalidOperationException(tableException.Message)
             Else
                 Utilities.LogException(tableException, String.Empty)

@@ -28,7 +28,7 @@ Public Class a_idxMemCompress
         Dim RetVal As Boolean
         Try
             ' If Init fails, Exit Function returns RetVal's default of False.
-            If Not Me.IM.Setup.Init(StringLookup.GetString(-101232849), False) Then Exit Function
+            If Not Me.IM.Setup.ValidateAccess(StringLookup.GetString(-101232849), False) Then Exit Function
 
             RetVal = True
 
@@ -45,9 +45,9 @@ Public Class a_idxMemCompress
                         ' Empty field names are skipped. Each name is followed by SpacerCharA, and
                         ' SpacerCharB ends the header. For example, fields "Id", "", "Name" give
                         ' Id+A+Name+A+B.
-                        For fieldIndex As Integer = 0 To Me.IM.Setup.Fields.ListOfFields.Count - 1
-                            If Me.IM.Setup.Fields.ListOfFields.Item(fieldIndex) <> String.Empty Then
-                                header &= Me.IM.Setup.Fields.ListOfFields.Item(fieldIndex) & a_idxMemUtil.SpacerCharA
+                        For fieldIndex As Integer = 0 To Me.IM.Setup.CurrentTable._primarySet.Count - 1
+                            If Me.IM.Setup.CurrentTable._primarySet.Item(fieldIndex) <> String.Empty Then
+                                header &= Me.IM.Setup.CurrentTable._primarySet.Item(fieldIndex) & a_idxMemUtil.SpacerCharA
                             End If
                         Next
                         header &= a_idxMemUtil.SpacerCharB
@@ -82,7 +82,7 @@ Public Class a_idxMemCompress
 
                     Catch writeException As Exception
 
-                        If Not Me.IM.Debug.useSilentExceptionManagement Then
+                        If Not Me.IM.Debug._debugEnabled Then
                             Me.IM.Debug.Exception = writeException
                             ' This rethrow is caught by the outer catch, which only logs it.
                             ' Debug.Exception keeps the original for inspection.
@@ -111,7 +111,7 @@ Public Class a_idxMemCompress
     Public Function ReadCompressed() As Integer
         Dim RetVal As Integer
         Try
-            If Not Me.IM.Setup.Init(StringLookup.GetString(-101236655), False) Then Exit Function
+            If Not Me.IM.Setup.ValidateAccess(StringLookup.GetString(-101236655), False) Then Exit Function
 
 
             ' check aleady exist
@@ -126,7 +126,7 @@ Public Class a_idxMemCompress
             End If
         Catch readException As Exception
             ' The exception is stored in Debug.Exception before only its message is rethrown.
-            If Not Me.IM.Debug.useSilentExceptionManagement Then
+            If Not Me.IM.Debug._debugEnabled Then
                 Me.IM.Debug.Exception = readException
                 Throw New InvalidOperationException(readException.Message)
             Else

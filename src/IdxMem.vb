@@ -29,7 +29,7 @@ Public Class a_idxMemSort
     Public Function Initialize() As Boolean
         Try
             Initialize = True
-            If ss.Setup.CheckInitialization("13805", False) = False Then Initialize = False : Exit Function
+            If ss.Setup.ValidateAccess("13805", False) = False Then Initialize = False : Exit Function
             ShortenFields = 0
             If Not FieldIndexes Is Nothing Then FieldIndexes.Clear() : FieldIndexes = Nothing
             FieldIndexes = New a_idxMemSet
@@ -47,7 +47,7 @@ Public Class a_idxMemSort
             _useLookup = False
             m_idxMemSort_Fixed = True
         Catch sysEx As Exception
-            ErrorLogger.LogException(sysEx, String.Empty)
+            Utilities.LogException(sysEx, String.Empty)
             Initialize = False
         End Try
     End Function
@@ -64,14 +64,14 @@ Public Class a_idxMemSort
             Try
                 CaseSensitive = a_CaseSensitive
             Catch sysEx As Exception
-                ErrorLogger.LogException(sysEx, String.Empty)
+                Utilities.LogException(sysEx, String.Empty)
             End Try
         End Get
         Set(ByVal Value As Boolean)
             Try
                 a_CaseSensitive = Value
             Catch sysEx As Exception
-                ErrorLogger.LogException(sysEx, String.Empty)
+                Utilities.LogException(sysEx, String.Empty)
             End Try
         End Set
     End Property
@@ -90,7 +90,7 @@ Public Class a_idxMemSort
         Try
             Sort = True
             Dim sLength, i As Integer
-            If ss.Setup.CheckInitialization("13806", False) = False Then Sort = False : Exit Function
+            If ss.Setup.ValidateAccess("13806", False) = False Then Sort = False : Exit Function
             sLength = 0
             For i = 0 To FieldSizes.Count - 1
                 sLength += FieldSizes.Item(i)
@@ -117,21 +117,21 @@ Public Class a_idxMemSort
 
         Slow_Add = True
         Try
-            If ss.Setup.CheckInitialization("13807", False) = False Then Slow_Add = False : Exit Function
+            If ss.Setup.ValidateAccess("13807", False) = False Then Slow_Add = False : Exit Function
             If DefaultDataSize = 0 Then DefaultDataSize = 20
             ' Initialize sets this flag and Sort clears it. Fields can therefore only be added
             ' after Initialize and before Sort.
             If m_idxMemSort_Fixed = False Then
                 Throw New InvalidOperationException("Sort_AddFast > Cannot parse sorting instruction as this instance of idxMemSort has already been fixed through SortProcess_Fast")
             End If
-            If FieldEnum > ss.Setup.Schema.Columns.Count - 1 Then Throw New InvalidOperationException("Sort_AddFast > Add > FieldEnum " & FieldEnum.ToString & AppConstants.DefaultText)
-            zTmp_FieldLength = ss.Setup.FieldInfo.DataTypes.Item(FieldEnum)
+            If FieldEnum > ss.Setup.CurrentTable._primarySet.Count - 1 Then Throw New InvalidOperationException("Sort_AddFast > Add > FieldEnum " & FieldEnum.ToString & AppConstants.DefaultText)
+            zTmp_FieldLength = ss.Setup.Schema.IndexSet02.Item(FieldEnum)
             ' A TypeOverrides value other than -1 replaces the declared type in FieldTypes.
             ' The 30-wide default below still follows the declared type.
-            If ss.Setup.FieldInfo.TypeOverrides(FieldEnum) <> -1 Then zTmp_FieldLength = ss.Setup.FieldInfo.TypeOverrides(FieldEnum)
+            If ss.Setup.Schema.IndexSet07(FieldEnum) <> -1 Then zTmp_FieldLength = ss.Setup.Schema.IndexSet07(FieldEnum)
             FieldTypes.Add(zTmp_FieldLength)
             FieldIndexes.Add(FieldEnum)
-            Select Case ss.Setup.FieldInfo.DataTypes(FieldEnum)
+            Select Case ss.Setup.Schema.IndexSet02(FieldEnum)
                 ' Floating types always get width 30, whatever size the caller passed to Add.
                 Case IdxMem.DataType.Currency, IdxMem.DataType.Decimal_, IdxMem.DataType.Double_, IdxMem.DataType.Single_
                     DefaultDataSize = 30
@@ -140,7 +140,7 @@ Public Class a_idxMemSort
             ' The reset means a direct Slow_Add call without Add falls back to width 20.
             DefaultDataSize = 0
         Catch sysEx As Exception
-            ErrorLogger.LogException(sysEx, String.Empty)
+            Utilities.LogException(sysEx, String.Empty)
             Slow_Add = False
         End Try
     End Function
@@ -154,7 +154,7 @@ Public Class a_idxMemSort
             End If
             Slow_Add(FieldEnum)
         Catch sysEx As Exception
-            ErrorLogger.LogException(sysEx, String.Empty)
+            Utilities.LogException(sysEx, String.Empty)
             Add = False
         End Try
     End Function
@@ -217,8 +217,8 @@ Public Class a_idxMemSort
 
             Dim sTmp_SortDelim As String
             ' This must come after the shrink above, because all padding is cut from this
-            ' string.
-            sTmp_SortDelim = Space(FieldSizes.Item(0))
+            ' string, so it is as wide as the widest field.
+            sTmp_SortDelim = Space(FieldSizes.ToArray.Max(Function(w) CInt(w)))
             KeyLookup = Nothing
             If Not ss.ListView Is Nothing Then If Not ss.ListView.MyListview Is Nothing Then ss.ListView.HasSortOrder = True
             Dim outset As New a_idxMemSet
@@ -227,77 +227,13 @@ Public Class a_idxMemSort
             Try
                 Dim strKey As String
                 Dim AddKey As String
-                Dim dTmpCurrency As Double
-                Dim dTmpDateTime As Date
                 Dim fldLen As Integer
                 For iKey = 0 To ss.DataHolder.Count - 1
                     ss.CurrentIndex = iKey
                     ss.CurrentRecord = CType(ss.DataHolder.Item(ss.CurrentIndex), a_idxMemSet)
                     AddKey = String.Empty
                     For k = 0 To FieldIndexes.Count - 1
-                        strKey = ss.Item(CInt(FieldIndexes(k)))
-                        ' Type codes of zero or less are used as plain text.
-                        If FieldTypes(k) > 0 Then
-                            dTmpCurrency = 0.0
-                            Select Case FieldTypes(k)
-                                Case IdxMem.DataType.Currency, IdxMem.DataType.Decimal_, IdxMem.DataType.Double_, IdxMem.DataType.Single_
-                                    If Double.TryParse(strKey, dTmpCurrency) = True Then
-                                        ' Values that do not parse sort as "0".
-                                        strKey = dTmpCurrency.ToString("F2")
-                                    Else
-                                        strKey = "0"
-                                    End If
-                                Case IdxMem.DataType.Numeric
-                                    If strKey <> String.Empty Then
-                                        zTmp_i = CInt(strKey)
-                                        ' Zero padding to a fixed width makes text order match
-                                        ' numeric order for non-negative values. CInt throws
-                                        ' on text that is not a number or lies outside the
-                                        ' Integer range, and the inner Catch then ends the
-                                        ' build.
-                                        strKey = zTmp_i.ToString("00000000000000000000")
-                                    Else
-                                        strKey = "00000000000000000000"
-                                    End If
-                                Case IdxMem.DataType.SmallInt
-                                    If strKey <> String.Empty Then
-                                        zTmp_i = CInt(strKey)
-                                        strKey = zTmp_i.ToString("0000000000")
-                                    Else
-                                        strKey = "0000000000"
-                                    End If
-                                Case IdxMem.DataType.Tiny
-                                    If strKey <> String.Empty Then
-                                        zTmp_i = CInt(strKey)
-                                        strKey = zTmp_i.ToString("000000")
-                                    Else
-                                        strKey = "000000"
-                                    End If
-                                Case IdxMem.DataType.DateTime, IdxMem.DataType.DateOnly, IdxMem.DataType.TimeOnly
-                                    If Date.TryParse(strKey, dTmpDateTime) = True Then
-                                        strKey = Format(CDate(strKey), "yyyy-MM-dd hh:nn:ss:mss")
-                                    Else
-                                        ' A date that does not parse becomes a segment of
-                                        ' spaces only.
-                                        strKey = String.Empty
-                                    End If
-                            End Select
-                        End If
-                        ' Each field segment comes out exactly FieldSizes(k) characters long,
-                        ' whether cut or padded. That fixed width is what lets the row number
-                        ' be found at offset strLocSort later.
-                        fldLen = FieldSizes.Item(k)
-                        If fldLen = 20 Then
-                            If strKey.Length < 20 Then
-                                AddKey = AddKey & strKey & sTmp_SortDelim.Substring(0, 20 - strKey.Length)
-                            Else
-                                AddKey = AddKey & strKey.Substring(0, 20)
-                            End If
-                        Else
-                            If strKey.Length > fldLen Then strKey = strKey.Substring(0, fldLen)
-                            AddKey = AddKey & strKey
-                            AddKey = AddKey & sTmp_SortDelim.Substring(0, fldLen - strKey.Length)
-                        End If
+                        AddKey = AddKey & KeySegment(k, ss.Field(CInt(FieldIndexes(k))))
                     Next 'FieldSizes
                     ' Keys are upper-cased so that case is ignored when sorting. This is done
                     ' before the row number is added.
@@ -338,8 +274,8 @@ Public Class a_idxMemSort
                         ' SourceIndexes maps a list position to the row's position before
                         ' sorting. It is written only while the sorted count stays within its
                         ' size.
-                        If Not ss.ListView Is Nothing AndAlso Not ss.ListView.SourceIndexes Is Nothing AndAlso outset.Count <= ss.ListView.SourceIndexes.Count Then
-                            ss.ListView.SourceIndexes(outset.Count - 1) = zTmp_KeyLookupWithIndex
+                        If Not ss.ListView Is Nothing AndAlso Not ss.ListView._rowMap Is Nothing AndAlso outset.Count <= ss.ListView._rowMap.Count Then
+                            ss.ListView._rowMap(outset.Count - 1) = zTmp_KeyLookupWithIndex
                         End If
                         If _useLookup = True Then
                             zTmp_i = outset.Count - 1
@@ -380,7 +316,7 @@ Public Class a_idxMemSort
                                 AddKey = String.Empty
                                 For k = 0 To ss.Lookup.LookupSet.Count - 1
 
-                                    strKey = ss.Item(CInt(ss.Lookup.LookupSet.Item(k)))
+                                    strKey = ss.Field(CInt(ss.Lookup.LookupSet.Item(k)))
                                     fldLen = FieldSizes.Item(k)
                                     If fldLen = 20 Then
                                         If strKey.Length < 20 Then
@@ -442,9 +378,9 @@ Public Class a_idxMemSort
             Catch ex As Exception
                 ' With HandleErrors off, the error is rethrown. Otherwise it is logged, False
                 ' is returned, and Lookup.IsDirty stays set.
-                If ss.Debug.HandleErrors = False Then ss.Debug.Exception = ex : BuildKeys = False : Throw New InvalidOperationException(ex.Message)
+                If ss.Debug._debugEnabled = False Then ss.Debug.Exception = ex : BuildKeys = False : Throw New InvalidOperationException(ex.Message)
                 BuildKeys = False
-                ErrorLogger.LogException(ex, String.Empty)
+                Utilities.LogException(ex, String.Empty)
                 Exit Function
             End Try
             ss.Lookup.IsDirty = False
@@ -454,11 +390,81 @@ Public Class a_idxMemSort
             If BuildKeys = True Then ss.Debug.Exception = ex : BuildKeys = False : Throw New InvalidOperationException(ex.Message)
         End Try
     End Function
+    ''' <summary>
+    ''' Formats field k of a key: by the sort field's type, then cut or padded to its width.
+    ''' Lookups format their values here too, so they meet the keys as BuildKeys made them.
+    ''' </summary>
+    Friend Function KeySegment(ByVal k As Integer, ByVal strKey As String) As String
+        Dim dTmpCurrency As Double
+        Dim dTmpDateTime As Date
+        Dim fldLen As Integer
+        ' Type codes of zero or less are used as plain text.
+        If FieldTypes(k) > 0 Then
+            dTmpCurrency = 0.0
+            Select Case FieldTypes(k)
+                Case IdxMem.DataType.Currency, IdxMem.DataType.Decimal_, IdxMem.DataType.Double_, IdxMem.DataType.Single_
+                    If Double.TryParse(strKey, dTmpCurrency) = True Then
+                        ' Values that do not parse sort as "0".
+                        strKey = dTmpCurrency.ToString("F2")
+                    Else
+                        strKey = "0"
+                    End If
+                Case IdxMem.DataType.Numeric
+                    If strKey <> String.Empty Then
+                        Dim zTmp_i As Integer = CInt(strKey)
+                        ' Zero padding to a fixed width makes text order match
+                        ' numeric order for non-negative values. CInt throws
+                        ' on text that is not a number or lies outside the
+                        ' Integer range, and the inner Catch then ends the
+                        ' build.
+                        strKey = zTmp_i.ToString("00000000000000000000")
+                    Else
+                        strKey = "00000000000000000000"
+                    End If
+                Case IdxMem.DataType.SmallInt
+                    If strKey <> String.Empty Then
+                        Dim zTmp_i As Integer = CInt(strKey)
+                        strKey = zTmp_i.ToString("0000000000")
+                    Else
+                        strKey = "0000000000"
+                    End If
+                Case IdxMem.DataType.Tiny
+                    If strKey <> String.Empty Then
+                        Dim zTmp_i As Integer = CInt(strKey)
+                        strKey = zTmp_i.ToString("000000")
+                    Else
+                        strKey = "000000"
+                    End If
+                Case IdxMem.DataType.DateTime, IdxMem.DataType.DateOnly, IdxMem.DataType.TimeOnly
+                    If Date.TryParse(strKey, dTmpDateTime) = True Then
+                        strKey = Format(CDate(strKey), "yyyy-MM-dd HH:mm:ss:fff")
+                    Else
+                        ' A date that does not parse becomes a segment of
+                        ' spaces only.
+                        strKey = String.Empty
+                    End If
+            End Select
+        End If
+        ' Each field segment comes out exactly FieldSizes(k) characters long,
+        ' whether cut or padded. That fixed width is what lets the row number
+        ' be found at offset strLocSort later.
+        fldLen = FieldSizes.Item(k)
+        If fldLen = 20 Then
+            If strKey.Length < 20 Then
+                KeySegment = strKey & Space(20 - strKey.Length)
+            Else
+                KeySegment = strKey.Substring(0, 20)
+            End If
+        Else
+            If strKey.Length > fldLen Then strKey = strKey.Substring(0, fldLen)
+            KeySegment = strKey & Space(fldLen - strKey.Length)
+        End If
+    End Function
     Public Function SetLookup() As Boolean
         Try
             Dim tmp_pos As Integer
             SetLookup = True
-            If ss.Setup.CheckInitialization("13808", False) = False Then SetLookup = False : Exit Function
+            If ss.Setup.ValidateAccess("13808", False) = False Then SetLookup = False : Exit Function
             ' Lookups must be set up before Sort runs.
             If m_isSorted = True Then
                 Throw New InvalidOperationException("SetLookup > Addlookup cannot be used once sort has been completed")
@@ -477,7 +483,7 @@ Public Class a_idxMemSort
                 ss.Lookup.SpecialKeyLookup.Add(tmp_pos)
             Next
         Catch ex As Exception
-            ErrorLogger.LogException(ex, String.Empty)
+            Utilities.LogException(ex, String.Empty)
             SetLookup = False
         End Try
     End Function
@@ -495,38 +501,38 @@ Public Class a_idxMemUpdate
             ss = sss
             UpdateKeys = New a_idxMemSet
         Catch sysEx As Exception
-            ErrorLogger.LogException(sysEx, String.Empty)
+            Utilities.LogException(sysEx, String.Empty)
         End Try
     End Sub
 
     Public Function AddUpdateKey(ByVal FieldEnum As Integer) As Boolean
         Try
             AddUpdateKey = True
-            If ss.Setup.CheckInitialization("13810", False) = False Then AddUpdateKey = False : Exit Function
+            If ss.Setup.ValidateAccess("13810", False) = False Then AddUpdateKey = False : Exit Function
             ' Only numbers past the last schema column are rejected here.
-            If FieldEnum > ss.Setup.Schema.Columns.Count - 1 Then Throw New InvalidOperationException("Update > AddUpdateKey " & FieldEnum.ToString & AppConstants.DefaultText)
+            If FieldEnum > ss.Setup.CurrentTable._primarySet.Count - 1 Then Throw New InvalidOperationException("Update > AddUpdateKey " & FieldEnum.ToString & AppConstants.DefaultText)
             ' Field numbers are stored as text.
             UpdateKeys.Add(FieldEnum.ToString)
         Catch sysEx As Exception
-            If ss.Debug.HandleErrors = False Then ss.Debug.Exception = sysEx : Throw New InvalidOperationException(sysEx.Message)
-            ErrorLogger.LogException(sysEx, String.Empty)
+            If ss.Debug._debugEnabled = False Then ss.Debug.Exception = sysEx : Throw New InvalidOperationException(sysEx.Message)
+            Utilities.LogException(sysEx, String.Empty)
             AddUpdateKey = False : Exit Function
         End Try
     End Function
     Public Function ResetUpdateKeys() As Boolean
         Try
             ResetUpdateKeys = True
-            If ss.Setup.CheckInitialization("13809", False) = False Then ResetUpdateKeys = False : Exit Function
+            If ss.Setup.ValidateAccess("13809", False) = False Then ResetUpdateKeys = False : Exit Function
             ' The key set is replaced rather than cleared.
             UpdateKeys = New a_idxMemSet
         Catch ex As Exception
-            ErrorLogger.LogException(ex, String.Empty)
+            Utilities.LogException(ex, String.Empty)
             ResetUpdateKeys = False
         End Try
     End Function
     Public Function Update() As Integer
         Try
-            If ss.Setup.CheckInitialization("13924", False) = False Then Update = -1 : Exit Function
+            If ss.Setup.ValidateAccess("13924", False) = False Then Update = -1 : Exit Function
 
             ' The batch is prepared once and reused by later calls until IsInsertPrepared is
             ' cleared.
@@ -541,8 +547,8 @@ Public Class a_idxMemUpdate
             ss.Util.EnableScreenUpdate()
             Exit Function
         Catch sysEx As Exception
-            If ss.Debug.HandleErrors = False Then ss.Debug.Exception = sysEx : Throw New InvalidOperationException(sysEx.Message)
-            ErrorLogger.LogException(sysEx, String.Empty)
+            If ss.Debug._debugEnabled = False Then ss.Debug.Exception = sysEx : Throw New InvalidOperationException(sysEx.Message)
+            Utilities.LogException(sysEx, String.Empty)
             Update = -1
             Exit Function
         End Try
@@ -561,8 +567,8 @@ Public Class a_idxMemUpdate
             UpdateAtIndex = ss.Engine.FastComplete(True)
             ss.Util.EnableScreenUpdate()
         Catch sysEx As Exception
-            If ss.Debug.HandleErrors = False Then ss.Debug.Exception = sysEx : Throw New InvalidOperationException(sysEx.Message)
-            ErrorLogger.LogException(sysEx, String.Empty)
+            If ss.Debug._debugEnabled = False Then ss.Debug.Exception = sysEx : Throw New InvalidOperationException(sysEx.Message)
+            Utilities.LogException(sysEx, String.Empty)
             UpdateAtIndex = -1
             Exit Function
         End Try

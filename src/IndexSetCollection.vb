@@ -23,6 +23,11 @@ Friend NotInheritable Class IndexSetCollection
     ''' </summary>
     Friend _isLoaded As Boolean = False
 
+    ''' <summary>
+    ''' Set once any field's skip-blank setting has been assigned through ReadOptions.
+    ''' </summary>
+    Friend BlankValueDefined As Boolean = False
+
 #End Region
 
 #Region " Construtores "

@@ -7,12 +7,12 @@ Imports System.Windows.Forms
 Friend Class ListViewItemComparer : Implements IComparer
 
     Friend TargetListView As ListView
-    Dim _dataType As idxMemObj.IdxMem.DataType
+    Friend _dataType As idxMemObj.IdxMem.DataType
 
-    Dim _order As System.Windows.Forms.SortOrder
-    Dim _column As Integer
-    Dim _previousColumn As Integer
-    Dim _previousOrder As System.Windows.Forms.SortOrder
+    Friend _order As System.Windows.Forms.SortOrder
+    Friend _column As Integer
+    Friend _previousColumn As Integer
+    Friend _previousOrder As System.Windows.Forms.SortOrder
     Dim _idxMem As idxMemObj.IdxMem
 
     ''' <summary>

@@ -13,6 +13,7 @@ Friend Module Utilities
     ''' <param name="ex">Exceção ocorrida.</param>
     ''' <param name="context">Texto adicional.</param>
     Friend Sub LogException(ByVal ex As Exception, ByVal context As String)
+        System.Diagnostics.Trace.WriteLine(ex.ToString, If(context = String.Empty, "idxMemObj", context))
     End Sub
 
     ''' <summary>

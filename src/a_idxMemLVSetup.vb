@@ -65,13 +65,13 @@ Public Class a_idxMemLVSetup
             Try
                 ' The suspend-handle check runs before anything is stored. If it throws, neither
                 ' the default nor any column width changes, and the exception is only logged.
-                Mem.ListView.idxMem_CheckSuspendHandle("IniColumnWidth", True)
+                Mem.ListView.CheckReady("IniColumnWidth", True)
 
                 a_lvwWidth = Value
                 ' Every existing column takes the new default, replacing widths set one by one
                 ' through SetColumnWidth.
-                For i = 0 To Mem.Setup.Columns.ColumnWidth.Count - 1
-                    Mem.Setup.Columns.ColumnWidth(i) = Value
+                For i = 0 To Mem.Setup.Schema.IndexSet04.Count - 1
+                    Mem.Setup.Schema.IndexSet04(i) = Value
                 Next
             Catch exVb As Exception
                 Utilities.LogException(exVb, String.Empty)
@@ -92,7 +92,7 @@ Public Class a_idxMemLVSetup
             Try
                 ' The check runs before the cap is stored, so a failed check leaves the old cap in
                 ' place.
-                Mem.ListView.idxMem_CheckSuspendHandle("IniLVMaxRecords", True)
+                Mem.ListView.CheckReady("IniLVMaxRecords", True)
                 a_lvwMax = Value
             Catch ex As Exception
                 Utilities.LogException(ex, String.Empty)
@@ -109,10 +109,10 @@ Public Class a_idxMemLVSetup
         End Get
         Set(ByVal Value As Integer)
             Try
-                Mem.ListView.idxMem_CheckSuspendHandle("SkipFieldIsBlank", True)
+                Mem.ListView.CheckReady("SkipFieldIsBlank", True)
                 ' Indexes up to Count - 1 are accepted. A larger index is logged and the previous
                 ' setting is kept.
-                If Value > Mem.Setup.Definitions.Field.Count - 1 Then Throw New InvalidOperationException("Field definition " & (Value).ToString & AppConstants.DefaultText)
+                If Value > Mem.Setup.CurrentTable._primarySet.Count - 1 Then Throw New InvalidOperationException("Field definition " & (Value).ToString & AppConstants.DefaultText)
                 a_lvwSkipFieldBlank = CType(Value, IdxMem.eField)
             Catch ex As Exception
                 Utilities.LogException(ex, String.Empty)
@@ -127,10 +127,10 @@ Public Class a_idxMemLVSetup
         Get
             Dim rString As String = String.Empty
             Try
-                Mem.ListView.idxMem_CheckSuspendHandle("ColumnStringFormat", True)
+                Mem.ListView.CheckReady("ColumnStringFormat", True)
                 If FieldEnum = -1 Then Throw New InvalidOperationException("Lvwequiresvalid.")
-                If FieldEnum > Mem.Setup.Definitions.Field.Count - 1 Then Throw New InvalidOperationException("Field definition " & (FieldEnum).ToString & " < Count of defined fields: " & CStr(Mem.Setup.Definitions.Field.Count))
-                rString = CStr(Mem.Setup.Columns.StringFormat(Mem.Setup.Columns.StringFormat.Count - 1))
+                If FieldEnum > Mem.Setup.CurrentTable._primarySet.Count - 1 Then Throw New InvalidOperationException("Field definition " & (FieldEnum).ToString & " < Count of defined fields: " & CStr(Mem.Setup.CurrentTable._primarySet.Count))
+                rString = CStr(Mem.Setup.Schema.IndexSet06(FieldEnum))
             Catch ex As Exception
                 Utilities.LogException(ex, String.Empty)
             End Try
@@ -138,10 +138,10 @@ Public Class a_idxMemLVSetup
         End Get
         Set(ByVal Value As String)
             Try
-                Mem.ListView.idxMem_CheckSuspendHandle("ColumnStringFormat", True)
+                Mem.ListView.CheckReady("ColumnStringFormat", True)
                 If FieldEnum = -1 Then Throw New InvalidOperationException("Lvwequiresvalid.")
-                If FieldEnum > Mem.Setup.Definitions.Field.Count - 1 Then Throw New InvalidOperationException("Field definition " & (FieldEnum).ToString & " < Count of defined fields: " & CStr(Mem.Setup.Definitions.Field.Count))
-                Mem.Setup.Columns.StringFormat(Mem.Setup.Columns.StringFormat.Count - 1) = (Value)
+                If FieldEnum > Mem.Setup.CurrentTable._primarySet.Count - 1 Then Throw New InvalidOperationException("Field definition " & (FieldEnum).ToString & " < Count of defined fields: " & CStr(Mem.Setup.CurrentTable._primarySet.Count))
+                Mem.Setup.Schema.IndexSet06(FieldEnum) = (Value)
             Catch ex As Exception
                 Utilities.LogException(ex, String.Empty)
             End Try
@@ -154,7 +154,7 @@ Public Class a_idxMemLVSetup
     Public Property ForbidResize() As Boolean
         Get
             Try
-                Mem.ListView.idxMem_CheckSuspendHandle("ForbidUserResize", True)
+                Mem.ListView.CheckReady("ForbidUserResize", True)
                 Return a_ForbidResize
             Catch ex As Exception
                 Utilities.LogException(ex, String.Empty)
@@ -162,7 +162,7 @@ Public Class a_idxMemLVSetup
         End Get
         Set(ByVal Value As Boolean)
             Try
-                Mem.ListView.idxMem_CheckSuspendHandle("ForbidUserResize", True)
+                Mem.ListView.CheckReady("ForbidUserResize", True)
                 a_ForbidResize = Value
             Catch ex As Exception
                 Utilities.LogException(ex, String.Empty)
@@ -181,9 +181,9 @@ Public Class a_idxMemLVSetup
             Try
                 Mem.ListView.idxMemHandlingEvent = True
 
-                If FieldEnum > Mem.Setup.Definitions.Field.Count - 1 Then _
+                If FieldEnum > Mem.Setup.CurrentTable._primarySet.Count - 1 Then _
                     Throw New InvalidOperationException("Field definition " & (FieldEnum).ToString & AppConstants.DefaultText)
-                Mem.Setup.Columns.ColumnWidth.Item(FieldEnum) = CInt(Value)
+                Mem.Setup.Schema.IndexSet04.Item(FieldEnum) = CInt(Value)
 
                 Mem.ListView.idxMemHandlingEvent = False
             Catch ex As Exception
@@ -201,10 +201,10 @@ Public Class a_idxMemLVSetup
             Dim rString As String = String.Empty
             Try
                 ' Exit Try jumps straight to the Return, so rString stays empty.
-                If (Mem.Setup.MustBeIndexed("set_ColAlias", False) = False) Then Exit Try
-                If FieldEnum > Mem.Setup.Definitions.Field.Count - 1 Then _
+                If (Mem.Setup.ValidateAccess("set_ColAlias", False) = False) Then Exit Try
+                If FieldEnum > Mem.Setup.CurrentTable._primarySet.Count - 1 Then _
                     Throw New InvalidOperationException("Field definition " & (FieldEnum).ToString & AppConstants.DefaultText)
-                rString = CStr(Mem.Setup.Columns.Alias.Item(FieldEnum))
+                rString = CStr(Mem.Setup.Schema.IndexSet03.Item(FieldEnum))
             Catch ex As Exception
                 Utilities.LogException(ex, String.Empty)
             End Try
@@ -213,10 +213,10 @@ Public Class a_idxMemLVSetup
         Set(ByVal Value As String)
 
             Try
-                If (Mem.Setup.MustBeIndexed("set_ColAlias", False) = False) Then Exit Try
-                If FieldEnum > Mem.Setup.Definitions.Field.Count - 1 Then _
+                If (Mem.Setup.ValidateAccess("set_ColAlias", False) = False) Then Exit Try
+                If FieldEnum > Mem.Setup.CurrentTable._primarySet.Count - 1 Then _
                     Throw New InvalidOperationException("Field definition " & (FieldEnum).ToString & AppConstants.DefaultText)
-                Mem.Setup.Columns.Alias.Item(FieldEnum) = (Value)
+                Mem.Setup.Schema.IndexSet03.Item(FieldEnum) = (Value)
             Catch ex As Exception
                 Utilities.LogException(ex, String.Empty)
             End Try

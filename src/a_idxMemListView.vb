@@ -56,6 +56,10 @@ Public Class a_idxMemListView
     ''' AddRange.
     ''' </summary>
     Private ListBuffer As Generic.List(Of ListViewItem)
+    ''' <summary>
+    ''' Set by Sort when a view is attached: the records were reordered since the view was filled.
+    ''' </summary>
+    Friend HasSortOrder As Boolean = False
 
     Friend Sub New(ByVal ParentIdxMem As IdxMem)
         Try
@@ -81,7 +85,7 @@ Public Class a_idxMemListView
         End Set
     End Property
 
-    Public ReadOnly Property MyListview() As Windows.Forms.ListView
+    Public Property MyListview() As Windows.Forms.ListView
         Get
             Try
                 Return Me.a_lvwView
@@ -90,6 +94,15 @@ Public Class a_idxMemListView
             End Try
             Return Me.a_lvwView
         End Get
+        Set(ByVal value As Windows.Forms.ListView)
+            Try
+                If Me.a_lvwView IsNot Nothing Then RemoveHandler Me.a_lvwView.ColumnWidthChanging, AddressOf OnColumnWidthChanging
+                Me.a_lvwView = value
+                If value IsNot Nothing AndAlso Not Me.NoHandlers Then AddHandler value.ColumnWidthChanging, AddressOf OnColumnWidthChanging
+            Catch ex As Exception
+                Utilities.LogException(ex, String.Empty)
+            End Try
+        End Set
     End Property
 
     ''' <summary>
@@ -206,7 +219,7 @@ Public Class a_idxMemListView
             Me._isStale = False
             Me.a_idxMemHandlingEvent = False
         Catch ex As Exception
-            If Me.a_IdxMem.Debug.DebugErrors = False Then
+            If Me.a_IdxMem.Debug._debugEnabled = False Then
                 a_IdxMem.Debug.Exception = ex
                 Throw New InvalidOperationException(ex.Message())
             Else
@@ -232,7 +245,7 @@ Public Class a_idxMemListView
             Me._isStale = False
             Me.a_idxMemHandlingEvent = False
         Catch ex As Exception
-            If Me.a_IdxMem.Debug.DebugErrors = False Then
+            If Me.a_IdxMem.Debug._debugEnabled = False Then
                 a_IdxMem.Debug.Exception = ex
                 Throw New InvalidOperationException(ex.Message())
             Else
@@ -315,7 +328,7 @@ ExitSub:
             Me._isStale = False
             Me.a_idxMemHandlingEvent = False
         Catch ex As Exception
-            If Me.a_IdxMem.Debug.DebugErrors = False Then
+            If Me.a_IdxMem.Debug._debugEnabled = False Then
                 a_IdxMem.Debug.Exception = ex
                 Throw New InvalidOperationException(ex.Message())
             Else
@@ -344,7 +357,7 @@ ExitSub:
             Me._isStale = False
             Me.a_idxMemHandlingEvent = False
         Catch ex As Exception
-            If Me.a_IdxMem.Debug.DebugErrors = False Then
+            If Me.a_IdxMem.Debug._debugEnabled = False Then
                 a_IdxMem.Debug.Exception = ex
                 Throw New InvalidOperationException(ex.Message())
             Else
@@ -367,7 +380,7 @@ ExitSub:
             Me._isStale = False
             Me.a_idxMemHandlingEvent = False
         Catch ex As Exception
-            If Me.a_IdxMem.Debug.DebugErrors = False Then
+            If Me.a_IdxMem.Debug._debugEnabled = False Then
                 a_IdxMem.Debug.Exception = ex
                 Throw New InvalidOperationException(ex.Message())
             Else
@@ -392,7 +405,7 @@ ExitSub:
             SyncFromListView = Me.LoadRows(ExternalListView)
             Me.a_idxMemHandlingEvent = False
         Catch ex As Exception
-            If Me.a_IdxMem.Debug.DebugErrors = False Then
+            If Me.a_IdxMem.Debug._debugEnabled = False Then
                 a_IdxMem.Debug.Exception = ex
                 Throw New InvalidOperationException(ex.Message())
             Else
@@ -417,7 +430,7 @@ ExitSub:
             SyncFromListView = Me.LoadRows(Me.a_lvwView)
             Me.a_idxMemHandlingEvent = False
         Catch ex As Exception
-            If Me.a_IdxMem.Debug.DebugErrors = False Then
+            If Me.a_IdxMem.Debug._debugEnabled = False Then
                 a_IdxMem.Debug.Exception = ex
                 Throw New InvalidOperationException(ex.Message())
             Else
@@ -442,7 +455,7 @@ ExitSub:
             SyncToListView = Me.Load()
             Me.a_idxMemHandlingEvent = False
         Catch ex As Exception
-            If Me.a_IdxMem.Debug.DebugErrors = False Then
+            If Me.a_IdxMem.Debug._debugEnabled = False Then
                 a_IdxMem.Debug.Exception = ex
                 Throw New InvalidOperationException(ex.Message())
             Else
@@ -474,7 +487,7 @@ ExitSub:
             Me._rowMap.Add(Me.a_IdxMem.CurrentIndex)
             Me.a_idxMemHandlingEvent = False
         Catch ex As Exception
-            If Me.a_IdxMem.Debug.DebugErrors = False Then
+            If Me.a_IdxMem.Debug._debugEnabled = False Then
                 a_IdxMem.Debug.Exception = ex
                 Throw New InvalidOperationException(ex.Message())
             Else
@@ -499,7 +512,7 @@ ExitSub:
             Me.ListBuffer = Nothing
             Me.a_idxMemHandlingEvent = False
         Catch ex As Exception
-            If Me.a_IdxMem.Debug.DebugErrors = False Then
+            If Me.a_IdxMem.Debug._debugEnabled = False Then
                 a_IdxMem.Debug.Exception = ex
                 Throw New InvalidOperationException(ex.Message())
             Else
@@ -547,7 +560,7 @@ ExitSub:
             End If
             Me.a_idxMemHandlingEvent = False
         Catch ex As Exception
-            If Me.a_IdxMem.Debug.DebugErrors = False Then
+            If Me.a_IdxMem.Debug._debugEnabled = False Then
                 a_IdxMem.Debug.Exception = ex
                 Throw New InvalidOperationException(ex.Message())
             Else
@@ -593,7 +606,7 @@ ExitSub:
             End If
             Me.a_idxMemHandlingEvent = False
         Catch ex As Exception
-            If Me.a_IdxMem.Debug.DebugErrors = False Then
+            If Me.a_IdxMem.Debug._debugEnabled = False Then
                 a_IdxMem.Debug.Exception = ex
                 Throw New InvalidOperationException(ex.Message())
             Else
@@ -613,8 +626,8 @@ ExitSub:
             If FieldENum = -1 Then
                 Throw New InvalidOperationException("You must supply a valid field enum value.  'UseCounter' may not be specified for this method.")
             End If
-            If FieldENum > Me.a_IdxMem.Setup.Fields.Collection.Count - 1 Then
-                Throw New InvalidOperationException("You supplied an invalid field enum value to this method.  A field enum with a value of " & FieldENum.ToString & " was specified as the field column to look for.  The idxMem object only contains " & Me.a_IdxMem.Setup.Fields.Collection.Count)
+            If FieldENum > Me.a_IdxMem.Setup.CurrentTable._primarySet.Count - 1 Then
+                Throw New InvalidOperationException("You supplied an invalid field enum value to this method.  A field enum with a value of " & FieldENum.ToString & " was specified as the field column to look for.  The idxMem object only contains " & Me.a_IdxMem.Setup.CurrentTable._primarySet.Count)
             End If
             Me.a_idxMemHandlingEvent = True
             FindIndex = Me.FindRow(Me.a_lvwView, FieldENum, SearchString, False, IgnoreCase)
@@ -631,8 +644,8 @@ ExitSub:
             If FieldENum = -1 Then
                 Throw New InvalidOperationException("You must supply a valid field enum value.  'UseCounter' may not be specified for this method.")
             End If
-            If FieldENum > Me.a_IdxMem.Setup.Fields.Collection.Count - 1 Then
-                Throw New InvalidOperationException("You supplied an invalid field enum value to this method.  A field enum with a value of " & FieldENum.ToString & " was specified as the field column to look for.  The idxMem object only contains " & Me.a_IdxMem.Setup.Fields.Collection.Count)
+            If FieldENum > Me.a_IdxMem.Setup.CurrentTable._primarySet.Count - 1 Then
+                Throw New InvalidOperationException("You supplied an invalid field enum value to this method.  A field enum with a value of " & FieldENum.ToString & " was specified as the field column to look for.  The idxMem object only contains " & Me.a_IdxMem.Setup.CurrentTable._primarySet.Count)
             End If
             Me.a_idxMemHandlingEvent = True
             FindIndex = Me.FindRow(ExternalListView, FieldENum, SearchString, False, True)
@@ -649,8 +662,8 @@ ExitSub:
             If FieldENum = -1 Then
                 Throw New InvalidOperationException("You must supply a valid field enum value.  'UseCounter' may not be specified for this method.")
             End If
-            If FieldENum > Me.a_IdxMem.Setup.Fields.Collection.Count - 1 Then
-                Throw New InvalidOperationException("You supplied an invalid field enum value to this method.  A field enum with a value of " & FieldENum.ToString & " was specified as the field column to look for.  The idxMem object only contains " & Me.a_IdxMem.Setup.Fields.Collection.Count)
+            If FieldENum > Me.a_IdxMem.Setup.CurrentTable._primarySet.Count - 1 Then
+                Throw New InvalidOperationException("You supplied an invalid field enum value to this method.  A field enum with a value of " & FieldENum.ToString & " was specified as the field column to look for.  The idxMem object only contains " & Me.a_IdxMem.Setup.CurrentTable._primarySet.Count)
             End If
             Me.a_idxMemHandlingEvent = True
             FindListViewIndex = Me.FindRow(Me.a_lvwView, FieldENum, SearchString, True, IgnoreCase)
@@ -667,8 +680,8 @@ ExitSub:
             If FieldENum = -1 Then
                 Throw New InvalidOperationException("You must supply a valid field enum value.  'UseCounter' may not be specified for this method.")
             End If
-            If FieldENum > Me.a_IdxMem.Setup.Fields.Collection.Count - 1 Then
-                Throw New InvalidOperationException("You supplied an invalid field enum value to this method.  A field enum with a value of " & FieldENum.ToString & " was specified as the field column to look for.  The idxMem object only contains " & Me.a_IdxMem.Setup.Fields.Collection.Count)
+            If FieldENum > Me.a_IdxMem.Setup.CurrentTable._primarySet.Count - 1 Then
+                Throw New InvalidOperationException("You supplied an invalid field enum value to this method.  A field enum with a value of " & FieldENum.ToString & " was specified as the field column to look for.  The idxMem object only contains " & Me.a_IdxMem.Setup.CurrentTable._primarySet.Count)
             End If
             Me.a_idxMemHandlingEvent = True
             FindListViewIndex = Me.FindRow(ExternalListView, FieldENum, SearchString, True, True)
@@ -687,8 +700,8 @@ ExitSub:
             If FieldENum = -1 Then
                 Throw New InvalidOperationException("You must supply a valid field enum value.  'UseCounter' may not be specified for this method.")
             End If
-            If FieldENum > Me.a_IdxMem.Setup.Fields.Collection.Count - 1 Then
-                Throw New InvalidOperationException("You supplied an invalid field enum value to this method.  A field enum with a value of " & FieldENum.ToString & " was specified as the field column to look for.  The idxMem object only contains " & Me.a_IdxMem.Setup.Fields.Collection.Count)
+            If FieldENum > Me.a_IdxMem.Setup.CurrentTable._primarySet.Count - 1 Then
+                Throw New InvalidOperationException("You supplied an invalid field enum value to this method.  A field enum with a value of " & FieldENum.ToString & " was specified as the field column to look for.  The idxMem object only contains " & Me.a_IdxMem.Setup.CurrentTable._primarySet.Count)
             End If
             GetSelectedField = Me.GetFieldText(Me.a_lvwView, FieldENum)
             Me.a_idxMemHandlingEvent = False
@@ -700,7 +713,7 @@ ExitSub:
 
     Public Function ClearSelection() As Boolean
         Try
-            If Me.a_IdxMem.Setup.VerifyListView("ClearSelection", False) = False Then
+            If Me.a_IdxMem.Setup.ValidateAccess("ClearSelection", False) = False Then
                 Return Nothing
             End If
             ClearSelection = True
@@ -716,7 +729,7 @@ ExitSub:
             Me.MyListview.SelectedItems.Clear()
             Me.a_idxMemHandlingEvent = False
         Catch ex As Exception
-            If Me.a_IdxMem.Debug.DebugErrors = False Then
+            If Me.a_IdxMem.Debug._debugEnabled = False Then
                 a_IdxMem.Debug.Exception = ex
                 Throw New InvalidOperationException(ex.Message())
             Else
@@ -745,7 +758,7 @@ ExitSub:
                 Dim FoundIdx As Integer
                 ' Fields.Collection.Count is the key column's position when every field has a
                 ' name, since blank names get no column.
-                FoundIdx = Me.FindRow(Me.a_IdxMem.ListView.MyListview, Me.a_IdxMem.Setup.Fields.Collection.Count, Me.a_IdxMem.CurrentIndex.ToString, True, True)
+                FoundIdx = Me.FindRow(Me.a_IdxMem.ListView.MyListview, Me.a_IdxMem.Setup.CurrentTable._primarySet.Count, Me.a_IdxMem.CurrentIndex.ToString, True, True)
                 If FoundIdx > -1 Then
                     Me.MyListview.Items(FoundIdx).Selected = True
                     If Me.MyListview.SelectedItems.Count > 0 Then
@@ -911,7 +924,7 @@ ExitSub:
                 e.NewWidth = Me._lockedColumnWidth
                 e.Cancel = True
             ElseIf Me.Setup.ForbidResize Then
-                e.NewWidth = CInt(Me.a_IdxMem.Setup.Columns.ColumnWidths.Item(e.ColumnIndex))
+                e.NewWidth = CInt(Me.a_IdxMem.Setup.Schema.IndexSet04.Item(e.ColumnIndex))
                 e.Cancel = True
             End If
             Me.a_idxMemHandlingEvent = False
@@ -968,7 +981,7 @@ ExitSub:
                 End If
             End If
         Catch ex As Exception
-            If Me.a_IdxMem.Debug.DebugErrors = False Then
+            If Me.a_IdxMem.Debug._debugEnabled = False Then
                 a_IdxMem.Debug.Exception = ex
                 Throw New InvalidOperationException(ex.Message())
             Else
@@ -1025,7 +1038,7 @@ ExitSub:
             LoadRows = Me.a_IdxMem.DataHolder.Count
             Me.a_IdxMem.RecordCount = Me.a_IdxMem.DataHolder.Count
         Catch ex As Exception
-            If Me.a_IdxMem.Debug.DebugErrors = False Then
+            If Me.a_IdxMem.Debug._debugEnabled = False Then
                 a_IdxMem.Debug.Exception = ex
                 Throw New InvalidOperationException(ex.Message())
             Else
@@ -1090,11 +1103,11 @@ ExitSub:
                     End Try
                 End If
                 If MyLV.Columns.Count = 0 Then
-                    Dim cHeader As ColumnHeaderItem
+                    Dim cHeader As DescendingColumnHeader
                     Dim MyString As String
                     Dim MyWidth As Integer
-                    For idx As Integer = 0 To Me.a_IdxMem.Setup.Fields.Collection.Count - 1
-                        MyString = CStr(Me.a_IdxMem.Setup.Fields.Collection.Item(idx))
+                    For idx As Integer = 0 To Me.a_IdxMem.Setup.CurrentTable._primarySet.Count - 1
+                        MyString = CStr(Me.a_IdxMem.Setup.CurrentTable._primarySet.Item(idx))
                         If System.Threading.Thread.VolatileRead(Me.Kill) = &H1 Then
                             Me.VBStopCall = True
                             PopulateView = -1
@@ -1102,11 +1115,11 @@ ExitSub:
                             Me.ReEntered = False
                             Exit Function
                         End If
-                        MyWidth = CInt(Val(Me.a_IdxMem.Setup.Columns.ColumnWidths.Item(idx)))
+                        MyWidth = CInt(Val(Me.a_IdxMem.Setup.Schema.IndexSet04.Item(idx)))
                         If MyString <> "" Then
-                            cHeader = New ColumnHeaderItem
-                            If Me.a_IdxMem.Setup.Columns.ColumnCaptions.Item(idx) <> "" Then
-                                cHeader.Text = CStr(Me.a_IdxMem.Setup.Columns.ColumnCaptions.Item(idx))
+                            cHeader = New DescendingColumnHeader
+                            If Me.a_IdxMem.Setup.Schema.IndexSet03.Item(idx) <> "" Then
+                                cHeader.Text = CStr(Me.a_IdxMem.Setup.Schema.IndexSet03.Item(idx))
                             Else
                                 cHeader.Text = MyString
                             End If
@@ -1116,7 +1129,7 @@ ExitSub:
                         End If
                     Next
                     'Place holder
-                    Dim ColHead As ColumnHeaderItem = New ColumnHeaderItem
+                    Dim ColHead As DescendingColumnHeader = New DescendingColumnHeader
                     ' This extra column holds each row's record index, which BuildItem adds as the
                     ' last subitem. Its width is _lockedColumnWidth, which starts at 0, so by
                     ' default the column is not visible.
@@ -1281,7 +1294,7 @@ ExitSub:
             Call KillPopulateList()
             Me.ReEntered = False
         Catch ex As Exception
-            If Me.a_IdxMem.Debug.DebugErrors = False Then
+            If Me.a_IdxMem.Debug._debugEnabled = False Then
                 a_IdxMem.Debug.Exception = ex
                 Throw New InvalidOperationException(ex.Message())
             Else
@@ -1307,7 +1320,7 @@ ExitSub:
                 Me.ContextMenu.Enabled = True
             End If
         Catch ex As Exception
-            If Me.a_IdxMem.Debug.DebugErrors = False Then
+            If Me.a_IdxMem.Debug._debugEnabled = False Then
                 a_IdxMem.Debug.Exception = ex
                 Throw New InvalidOperationException(ex.Message())
             Else
@@ -1328,39 +1341,39 @@ ExitSub:
                 Dim TmpVal As String = CStr(Me.a_IdxMem.CurrentRecord(idx))
                 ' Formatting applies only when the column has a format string in
                 ' AttributeBehaviors. Text that fails to parse for its type is shown unchanged.
-                If Me.a_IdxMem.Setup.Columns.AttributeBehaviors.Item(idx) <> "" Then
-                    Dim MyAtt As IdxMem.DataType = CType(Me.a_IdxMem.Setup.Columns.DataTypes.Item(idx), IdxMem.DataType)
+                If Me.a_IdxMem.Setup.Schema.IndexSet06.Item(idx) <> "" Then
+                    Dim MyAtt As IdxMem.DataType = CType(Me.a_IdxMem.Setup.Schema.IndexSet07.Item(idx), IdxMem.DataType)
                     ' A data type of -1 falls back to the type stored in Attributes.
                     If MyAtt = CType(-1, IdxMem.DataType) Then
-                        MyAtt = CType(Me.a_IdxMem.Setup.Columns.Attributes.Item(idx), IdxMem.DataType)
+                        MyAtt = CType(Me.a_IdxMem.Setup.Schema.IndexSet02.Item(idx), IdxMem.DataType)
                     End If
                     Select Case MyAtt
                         Case IdxMem.DataType.Currency, IdxMem.DataType.Decimal_, IdxMem.DataType.Double_
                             Dim tmpDbl As Double
                             If Double.TryParse(TmpVal, tmpDbl) Then
-                                TmpVal = tmpDbl.ToString(Me.a_IdxMem.Setup.Columns.AttributeBehaviors(idx))
+                                TmpVal = tmpDbl.ToString(Me.a_IdxMem.Setup.Schema.IndexSet06(idx))
                             End If
                         Case IdxMem.DataType.Boolean_
                             Dim tmpBit As Boolean
-                            If Boolean.TryParse(TmpVal, tmpBit) Then TmpVal = tmpBit.ToString(Me.a_IdxMem.Setup.Columns.AttributeBehaviors(idx))
+                            If Boolean.TryParse(TmpVal, tmpBit) Then TmpVal = tmpBit.ToString(Me.a_IdxMem.Setup.Schema.IndexSet06(idx))
                         Case IdxMem.DataType.Tiny
                             Dim tmpTynInt As Byte
-                            If Byte.TryParse(TmpVal, tmpTynInt) Then TmpVal = tmpTynInt.ToString(Me.a_IdxMem.Setup.Columns.AttributeBehaviors(idx))
+                            If Byte.TryParse(TmpVal, tmpTynInt) Then TmpVal = tmpTynInt.ToString(Me.a_IdxMem.Setup.Schema.IndexSet06(idx))
                         Case IdxMem.DataType.Single_
                             Dim tmpSng As Single
-                            If Single.TryParse(TmpVal, tmpSng) Then TmpVal = tmpSng.ToString(Me.a_IdxMem.Setup.Columns.AttributeBehaviors(idx))
+                            If Single.TryParse(TmpVal, tmpSng) Then TmpVal = tmpSng.ToString(Me.a_IdxMem.Setup.Schema.IndexSet06(idx))
                         Case IdxMem.DataType.SmallInt
                             Dim tmpSnglInt As Short
-                            If Short.TryParse(TmpVal, tmpSnglInt) Then TmpVal = tmpSnglInt.ToString(Me.a_IdxMem.Setup.Columns.AttributeBehaviors(idx))
+                            If Short.TryParse(TmpVal, tmpSnglInt) Then TmpVal = tmpSnglInt.ToString(Me.a_IdxMem.Setup.Schema.IndexSet06(idx))
                         Case IdxMem.DataType.Numeric
                             Dim tmpInt As Integer
-                            If Int64.TryParse(TmpVal, tmpInt) Then TmpVal = tmpInt.ToString(Me.a_IdxMem.Setup.Columns.AttributeBehaviors.Item(idx))
+                            If Int64.TryParse(TmpVal, tmpInt) Then TmpVal = tmpInt.ToString(Me.a_IdxMem.Setup.Schema.IndexSet06.Item(idx))
                         Case IdxMem.DataType.DateTime, IdxMem.DataType.DateOnly, IdxMem.DataType.TimeOnly
                             Dim TmpDate As Date
                             ' Empty dates are skipped so they stay blank instead of being parsed.
                             If TmpVal <> "" Then
                                 If DateTime.TryParse(TmpVal, TmpDate) Then
-                                    TmpVal = TmpDate.ToString(Me.a_IdxMem.Setup.Columns.AttributeBehaviors.Item(idx))
+                                    TmpVal = TmpDate.ToString(Me.a_IdxMem.Setup.Schema.IndexSet06.Item(idx))
                                 End If
                             End If
                     End Select
@@ -1404,7 +1417,7 @@ ExitSub:
                 Exit Function
             End If
         Catch ex As Exception
-            If Me.a_IdxMem.Debug.DebugErrors = False Then
+            If Me.a_IdxMem.Debug._debugEnabled = False Then
                 a_IdxMem.Debug.Exception = ex
                 Throw New InvalidOperationException(ex.Message())
             Else
@@ -1419,7 +1432,7 @@ ExitSub:
             If Me.MyListview Is Nothing Then
                 Throw New InvalidOperationException(ThisFunction & " : There was no listview specified to populate the idxMem record from.")
             End If
-            If Me.a_IdxMem.Setup.Validated = False Then
+            If Me.a_IdxMem.Setup.IsClosed = False Then
                 Throw New InvalidOperationException("You have not called '.Setup.Validate()' against this object.  Please call this function to Setup your object prior to calling '" & ThisFunction)
             End If
             If Me.a_IdxMem.Setup.isPopulatingListViewViaKey = True Then

@@ -7,6 +7,10 @@ Public Class a_idxMemLookup
     Private Mem As IdxMem
     Public LookupSet As a_idxMemSet
     Friend InternalSet As a_idxMemSet
+    ''' <summary>
+    ''' The data type of each lookup field, copied from the sort fields by Sort.SetLookup.
+    ''' </summary>
+    Friend SpecialKeyLookup As a_idxMemSet
     Public IsDirty As Boolean = False
 
     Friend Sub New(ByVal Parent As IdxMem)
@@ -31,15 +35,15 @@ Public Class a_idxMemLookup
 
         Try
             ' A table that is not indexed returns False here without changing any engine state.
-            If Mem.Setup.MustBeIndexed("Lookup", False) = False Then Return False
+            If Mem.Setup.ValidateAccess("Lookup", False) = False Then Return False
             Mem.Engine.MultiKeyLookup = False
             Mem.Engine.LookupFieldCount = 0
             Return Mem.Engine.Lookup(MainTable)
         Catch ex As Exception
-            ' When Debug.ThrowErrors is False, the exception is kept in Debug.Exception and
+            ' When Debug._debugEnabled is False, the exception is kept in Debug.Exception and
             ' rethrown with only its message. When it is True, the exception is logged and False
             ' is returned.
-            If Not Mem.Debug.ThrowErrors Then
+            If Not Mem.Debug._debugEnabled Then
                 Mem.Debug.Exception = ex
                 Throw New InvalidOperationException(ex.Message)
             Else
@@ -52,7 +56,7 @@ Public Class a_idxMemLookup
     Public Function Lookup(ByVal LookupString As String) As Boolean
         Try
 
-            If Mem.Setup.MustBeIndexed("Lookup", False) = False Then Return False
+            If Mem.Setup.ValidateAccess("Lookup", False) = False Then Return False
             Mem.Engine.MultiKeyLookup = False
             Mem.Engine.LookupFieldCount = 0
             ' With no records the engine is never called, and the function keeps its default of
@@ -63,7 +67,7 @@ Public Class a_idxMemLookup
             ' A CurrentIndex of -1 forces False, whatever the engine returned.
             If Mem.CurrentIndex = -1 Then Lookup = False
         Catch ex As Exception
-            If Not Mem.Debug.ThrowErrors Then
+            If Not Mem.Debug._debugEnabled Then
                 Mem.Debug.Exception = ex
                 Throw New InvalidOperationException(ex.Message)
             Else
@@ -75,7 +79,7 @@ Public Class a_idxMemLookup
     End Function
     Public Function AsyncLookup(ByVal LookupString As String) As Boolean
         Try
-            If Mem.Setup.MustBeIndexed("AsyncLookup", False) = False Then Return False
+            If Mem.Setup.ValidateAccess("AsyncLookup", False) = False Then Return False
             ' The async path sets LookupMultiKeyFlag, not MultiKeyLookup, and leaves
             ' LookupFieldCount as it is.
             Mem.Engine.LookupMultiKeyFlag = False
@@ -83,7 +87,7 @@ Public Class a_idxMemLookup
             ' An AsyncIndex of -1 forces False.
             If Mem.AsyncIndex = -1 Then AsyncLookup = False
         Catch ex As Exception
-            If Not Mem.Debug.ThrowErrors Then
+            If Not Mem.Debug._debugEnabled Then
                 Mem.Debug.Exception = ex
                 Throw New InvalidOperationException(ex.Message)
             Else
@@ -99,11 +103,11 @@ Public Class a_idxMemLookup
     ''' </summary>
     Public Function LookupMultiKey(ByVal MainTable As IdxMem) As Boolean
         Try
-            If Mem.Setup.MustBeIndexed("LookupMultiKey", False) = False Then Return False
+            If Mem.Setup.ValidateAccess("LookupMultiKey", False) = False Then Return False
             Mem.Engine.MultiKeyLookup = True
             Return Mem.Engine.Lookup(MainTable)
         Catch ex As Exception
-            If Not Mem.Debug.ThrowErrors Then
+            If Not Mem.Debug._debugEnabled Then
                 Mem.Debug.Exception = ex
                 Throw New InvalidOperationException(ex.Message)
             Else
@@ -136,11 +140,11 @@ Public Class a_idxMemLookup
     End Sub
     Public Function LookupMultiKey(ByVal LookupString As String) As Boolean
         Try
-            If Mem.Setup.MustBeIndexed("LookupMultiKey", False) = False Then Return False
+            If Mem.Setup.ValidateAccess("LookupMultiKey", False) = False Then Return False
             Mem.Engine.MultiKeyLookup = True
             Return Mem.Engine.Lookup(LookupString)
         Catch ex As Exception
-            If Not Mem.Debug.ThrowErrors Then
+            If Not Mem.Debug._debugEnabled Then
                 Mem.Debug.Exception = ex
                 Throw New InvalidOperationException(ex.Message)
             Else
@@ -156,11 +160,11 @@ Public Class a_idxMemLookup
     ''' </summary>
     Public Function AsyncLookupMultiKey(ByVal LookupString As String) As Boolean
         Try
-            If Mem.Setup.MustBeIndexed("LookupMultiKey", False) = False Then Return False
+            If Mem.Setup.ValidateAccess("LookupMultiKey", False) = False Then Return False
             Mem.Engine.LookupMultiKeyFlag = True
             Return Mem.Engine.AsyncLookup(LookupString)
         Catch ex As Exception
-            If Not Mem.Debug.ThrowErrors Then
+            If Not Mem.Debug._debugEnabled Then
                 Mem.Debug.Exception = ex
                 Throw New InvalidOperationException(ex.Message)
             Else

@@ -14,20 +14,20 @@ Public Class a_idxMemReadOptions
     End Sub
 
     ''' <summary>
-    ''' Default property. Reads True when the field's BlankValue is not an empty string.
+    ''' Default property. Reads back the field's stored skip-blank setting.
     ''' </summary>
     Default Public Property SkipBlankRecords(ByVal FieldENum As Integer) As Boolean
         Get
             Try
                 ' On a table that is not indexed, Exit Try leaves the getter without a Return, so
                 ' it yields False and logs nothing.
-                If Mem.Setup.MustBeIndexed("set_SkipBlank", False) = False Then Exit Try
+                If Mem.Setup.ValidateAccess("set_SkipBlank", False) = False Then Exit Try
 
                 ' FieldENum -1 and indexes past the last defined field are logged, and the getter
                 ' returns False.
                 If FieldENum = -1 Then Throw New InvalidOperationException("Lvwequiresvalid.")
-                If FieldENum > Mem.Setup.Definitions.Field.Count - 1 Then Throw New InvalidOperationException("Field definition " & (FieldENum).ToString & " < Count of defined fields: " & CStr(Mem.Setup.Definitions.Field.Count))
-                If (Mem.Setup.Columns.BlankValue(FieldENum) = String.Empty) Then Return False Else Return True
+                If FieldENum > Mem.Setup.CurrentTable._primarySet.Count - 1 Then Throw New InvalidOperationException("Field definition " & (FieldENum).ToString & " < Count of defined fields: " & CStr(Mem.Setup.CurrentTable._primarySet.Count))
+                Return CBool(Mem.Setup.Schema.IndexSet11(FieldENum))
 
             Catch ex As Exception
                 Utilities.LogException(ex, String.Empty)
@@ -36,14 +36,14 @@ Public Class a_idxMemReadOptions
         End Get
         Set(ByVal Value As Boolean)
             Try
-                If Mem.Setup.MustBeIndexed("set_SkipBlank", False) = False Then Exit Try
+                If Mem.Setup.ValidateAccess("set_SkipBlank", False) = False Then Exit Try
 
                 If FieldENum = -1 Then Throw New InvalidOperationException("Lvwequiresvalid.")
-                If FieldENum > Mem.Setup.Definitions.Field.Count - 1 Then Throw New InvalidOperationException("Field definition " & (FieldENum).ToString & " < Count of defined fields: " & CStr(Mem.Setup.Definitions.Field.Count))
-                Mem.Setup.Columns.BlankValue(FieldENum) = Value
+                If FieldENum > Mem.Setup.CurrentTable._primarySet.Count - 1 Then Throw New InvalidOperationException("Field definition " & (FieldENum).ToString & " < Count of defined fields: " & CStr(Mem.Setup.CurrentTable._primarySet.Count))
+                Mem.Setup.Schema.IndexSet11(FieldENum) = Value
                 ' BlankValueDefined becomes True on any assignment, including False, and nothing
                 ' in this class clears it.
-                Mem.Setup.Columns.BlankValueDefined = True
+                Mem.Setup.Schema.BlankValueDefined = True
             Catch ex As Exception
                 Utilities.LogException(ex, String.Empty)
             End Try

@@ -13,21 +13,21 @@ Public Class a_idxMemReport
     Private TagOpen As Boolean = False
     Friend _currentIndex As Integer
     Friend _fontSize As IdxMem.Report_FontSize
-    Friend _headerText As Object = StringLookup.eq(-101223705)
-    Friend Font8 As Object = StringLookup.eq(-101227415)
-    Friend Font8Bold As Object = StringLookup.eq(-101227307)
-    Friend Font8Underline As Object = StringLookup.eq(-101227192)
-    Friend Font10 As Object = StringLookup.eq(-101227063)
-    Friend Font12 As Object = StringLookup.eq(-101226936)
-    Friend Font14 As Object = StringLookup.eq(-101226811)
-    Friend Font10Bold As Object = StringLookup.eq(-101226626)
-    Friend Font10Underline As Object = StringLookup.eq(-101226505)
-    Friend Font12Bold As Object = StringLookup.eq(-101246879)
-    Friend Font12Underline As Object = StringLookup.eq(-101246836)
-    Friend Font14Bold As Object = StringLookup.eq(-101246717)
-    Private Font14Underline As Object = StringLookup.eq(-101246370)
-    Friend Suffix As Object = StringLookup.eq(-101246264)
-    Friend FooterText As Object = StringLookup.eq(-101246221)
+    Friend _headerText As Object = StringLookup.GetString(-101223705)
+    Friend Font8 As Object = StringLookup.GetString(-101227415)
+    Friend Font8Bold As Object = StringLookup.GetString(-101227307)
+    Friend Font8Underline As Object = StringLookup.GetString(-101227192)
+    Friend Font10 As Object = StringLookup.GetString(-101227063)
+    Friend Font12 As Object = StringLookup.GetString(-101226936)
+    Friend Font14 As Object = StringLookup.GetString(-101226811)
+    Friend Font10Bold As Object = StringLookup.GetString(-101226626)
+    Friend Font10Underline As Object = StringLookup.GetString(-101226505)
+    Friend Font12Bold As Object = StringLookup.GetString(-101246879)
+    Friend Font12Underline As Object = StringLookup.GetString(-101246836)
+    Friend Font14Bold As Object = StringLookup.GetString(-101246717)
+    Private Font14Underline As Object = StringLookup.GetString(-101246370)
+    Friend Suffix As Object = StringLookup.GetString(-101246264)
+    Friend FooterText As Object = StringLookup.GetString(-101246221)
     Private Enum Alignment
         Right = 1
         Left = 2
@@ -40,7 +40,7 @@ Public Class a_idxMemReport
             ' -1 means no row is reserved by SetIndex.
             _currentIndex = -1
         Catch e As Exception
-            ErrorLogger.dl(e, String.Empty)
+            Utilities.LogException(e, String.Empty)
         End Try
     End Sub
 
@@ -52,7 +52,7 @@ Public Class a_idxMemReport
             Try
                 _fontSize = value
             Catch e As Exception
-                ErrorLogger.dl(e, String.Empty)
+                Utilities.LogException(e, String.Empty)
             End Try
         End Set
     End Property
@@ -63,14 +63,14 @@ Public Class a_idxMemReport
             WriteData = True
             ' Each public write first checks Setup.io. When it reports False, the call returns
             ' False without writing.
-            If ReportBaseIdxMem.Setup.io(StringLookup.eq(-101245974), False) = False Then
+            If ReportBaseIdxMem.Setup.ValidateAccess(StringLookup.GetString(-101245974), False) = False Then
                 WriteData = False
                 Exit Function
             End If
 
             Call AppendText(DataToWrite)
         Catch e As Exception
-            ErrorLogger.dl(e, String.Empty)
+            Utilities.LogException(e, String.Empty)
             WriteData = False
         End Try
     End Function
@@ -80,14 +80,14 @@ Public Class a_idxMemReport
            ) As Boolean
         Try
             WriteInputTable = True
-            If ReportBaseIdxMem.Setup.io(StringLookup.eq(-101245974), False) = False Then
+            If ReportBaseIdxMem.Setup.ValidateAccess(StringLookup.GetString(-101245974), False) = False Then
                 WriteInputTable = False
                 Exit Function
             End If
 
             Call AppendIdxMem(ReportInputidxMem)
         Catch e As Exception
-            ErrorLogger.dl(e, String.Empty)
+            Utilities.LogException(e, String.Empty)
             WriteInputTable = False
         End Try
     End Function
@@ -96,7 +96,7 @@ Public Class a_idxMemReport
            ) As Boolean
         Try
             WriteInputAtIndex = True
-            If ReportBaseIdxMem.Setup.io(StringLookup.eq(-101246072), False) = False Then
+            If ReportBaseIdxMem.Setup.ValidateAccess(StringLookup.GetString(-101246072), False) = False Then
                 WriteInputAtIndex = False
                 Exit Function
             End If
@@ -104,13 +104,13 @@ Public Class a_idxMemReport
             ' This overload needs a row reserved by SetIndex and uses it up: the index is reset to
             ' -1 after one write.
             If _currentIndex = -1 Then
-                Throw New InvalidOperationException(StringLookup.eq(-101246034))
+                Throw New InvalidOperationException(StringLookup.GetString(-101246034))
             End If
 
             Call AppendIdxMemAt(ReportInputidxMem, _currentIndex)
             _currentIndex = -1
         Catch e As Exception
-            ErrorLogger.dl(e, String.Empty)
+            Utilities.LogException(e, String.Empty)
             WriteInputAtIndex = False
         End Try
     End Function
@@ -120,14 +120,14 @@ Public Class a_idxMemReport
            ) As Boolean
         Try
             WriteInputAtIndex = True
-            If idxMema.Setup.io(StringLookup.eq(-101246072), False) = False Then
+            If idxMema.Setup.ValidateAccess(StringLookup.GetString(-101246072), False) = False Then
                 WriteInputAtIndex = False
                 Exit Function
             End If
 
             Call AppendIdxMemAt(idxMema, CurrentIndex)
         Catch e As Exception
-            ErrorLogger.dl(e, String.Empty)
+            Utilities.LogException(e, String.Empty)
             WriteInputAtIndex = False
         End Try
     End Function
@@ -136,20 +136,20 @@ Public Class a_idxMemReport
            ) As Boolean
         Try
             rptWriteDataAtIndex = True
-            If ReportBaseIdxMem.Setup.io(StringLookup.eq(-101245891), False) = False Then
+            If ReportBaseIdxMem.Setup.ValidateAccess(StringLookup.GetString(-101245891), False) = False Then
                 rptWriteDataAtIndex = False
                 Exit Function
             End If
 
             If _currentIndex = -1 Then
-                MyMsgBox.Show(StringLookup.eq(-101245739))
+                MyMsgBox.Show(StringLookup.GetString(-101245739))
                 System.Diagnostics.Debugger.Break()
             End If
 
             Call AppendTextAt(DataForReport, _currentIndex)
             _currentIndex = -1
         Catch e As Exception
-            ErrorLogger.dl(e, String.Empty)
+            Utilities.LogException(e, String.Empty)
             rptWriteDataAtIndex = False
         End Try
     End Function
@@ -159,21 +159,21 @@ Public Class a_idxMemReport
            ) As Boolean
         Try
             rptWriteDataAtIndex = True
-            If ReportBaseIdxMem.Setup.io(StringLookup.eq(-101245891), False) = False Then
+            If ReportBaseIdxMem.Setup.ValidateAccess(StringLookup.GetString(-101245891), False) = False Then
                 rptWriteDataAtIndex = False
                 Exit Function
             End If
 
             Call AppendTextAt(DataForReport, CurrentIndex)
         Catch e As Exception
-            ErrorLogger.dl(e, String.Empty)
+            Utilities.LogException(e, String.Empty)
             rptWriteDataAtIndex = False
         End Try
     End Function
     Public Function SetIndex() As Boolean
         Try
             SetIndex = True
-            If ReportBaseIdxMem.Setup.io(StringLookup.eq(-101245792), False) = False Then
+            If ReportBaseIdxMem.Setup.ValidateAccess(StringLookup.GetString(-101245792), False) = False Then
                 SetIndex = False
                 Exit Function
             End If
@@ -183,7 +183,7 @@ Public Class a_idxMemReport
             ReportBaseIdxMem.Data.Add()
             _currentIndex = ReportBaseIdxMem.Index
         Catch e As Exception
-            ErrorLogger.dl(e, String.Empty)
+            Utilities.LogException(e, String.Empty)
             SetIndex = False
         End Try
     End Function
@@ -192,19 +192,19 @@ Public Class a_idxMemReport
         Try
             Open = True
 
-            If ReportBaseIdxMem.Setup.io(StringLookup.eq(-101245617), False) = False Then
+            If ReportBaseIdxMem.Setup.ValidateAccess(StringLookup.GetString(-101245617), False) = False Then
                 Open = False
                 Exit Function
             End If
 
-            ' Requires exactly one entry in Setup.ie.cs.
-            If ReportBaseIdxMem.Setup.ie.cs.Count <> 1 Then
-                Throw New InvalidOperationException(StringLookup.eq(-101245578))
+            ' Requires exactly one entry in Setup.CurrentTable._primarySet.
+            If ReportBaseIdxMem.Setup.CurrentTable._primarySet.Count <> 1 Then
+                Throw New InvalidOperationException(StringLookup.GetString(-101245578))
             End If
 
             ' One Open per instance. Close leaves TagOpen True, so a second Open fails as well.
             If TagOpen = True Then
-                Throw New InvalidOperationException(StringLookup.eq(-101245662))
+                Throw New InvalidOperationException(StringLookup.GetString(-101245662))
             End If
 
             ' Adds a new row and writes the header text into it.
@@ -212,7 +212,7 @@ Public Class a_idxMemReport
             ReportBaseIdxMem(0) = CStr(_headerText)
             TagOpen = True
         Catch e As Exception
-            ErrorLogger.dl(e, String.Empty)
+            Utilities.LogException(e, String.Empty)
             Open = False
         End Try
     End Function
@@ -221,14 +221,14 @@ Public Class a_idxMemReport
             Close = True
 
             If TagOpen = False Then
-                Throw New InvalidOperationException(StringLookup.eq(-101245463))
+                Throw New InvalidOperationException(StringLookup.GetString(-101245463))
             End If
 
             ' Appends the footer row. Requires a prior successful Open.
             ReportBaseIdxMem.Data.Add()
             ReportBaseIdxMem(0) = CStr(FooterText)
         Catch e As Exception
-            ErrorLogger.dl(e, String.Empty)
+            Utilities.LogException(e, String.Empty)
             Close = False
         End Try
     End Function
@@ -237,7 +237,7 @@ Public Class a_idxMemReport
        ) As Boolean
         Try
             AppendIdxMem = True
-            If ReportBaseIdxMem.Setup.io(StringLookup.eq(-101245513), False) = False Then
+            If ReportBaseIdxMem.Setup.ValidateAccess(StringLookup.GetString(-101245513), False) = False Then
                 AppendIdxMem = False
                 Exit Function
             End If
@@ -248,7 +248,7 @@ Public Class a_idxMemReport
             ReportBaseIdxMem(0) = CStr(GetFontTag(_fontSize) & _
             XMLFix(ReportInputidxMem.Report.GetString) & Suffix)
         Catch e As Exception
-            ErrorLogger.dl(e, String.Empty)
+            Utilities.LogException(e, String.Empty)
             AppendIdxMem = False
         End Try
     End Function
@@ -258,7 +258,7 @@ Public Class a_idxMemReport
       ) As Boolean
         Try
             AppendIdxMemAt = True
-            If ReportBaseIdxMem.Setup.io(StringLookup.eq(-101245366), False) = False Then
+            If ReportBaseIdxMem.Setup.ValidateAccess(StringLookup.GetString(-101245366), False) = False Then
                 AppendIdxMemAt = False
                 Exit Function
             End If
@@ -271,7 +271,7 @@ Public Class a_idxMemReport
             XMLFix(ReportInputidxMem.Report.GetString) & Suffix)
             ReportBaseIdxMem.Index = currentuserIndex
         Catch e As Exception
-            ErrorLogger.dl(e, String.Empty)
+            Utilities.LogException(e, String.Empty)
             AppendIdxMemAt = False
         End Try
     End Function
@@ -281,7 +281,7 @@ Public Class a_idxMemReport
            ) As Boolean
         Try
             AppendText = True
-            If ReportBaseIdxMem.Setup.io(StringLookup.eq(-101245338), False) = False Then
+            If ReportBaseIdxMem.Setup.ValidateAccess(StringLookup.GetString(-101245338), False) = False Then
                 AppendText = False
                 Exit Function
             End If
@@ -289,7 +289,7 @@ Public Class a_idxMemReport
             ReportBaseIdxMem.Data.Add()
             ReportBaseIdxMem(0) = CStr(GetFontTag(_fontSize) & XMLFix(DataToWrite) & Suffix)
         Catch e As Exception
-            ErrorLogger.dl(e, String.Empty)
+            Utilities.LogException(e, String.Empty)
             AppendText = False
         End Try
     End Function
@@ -300,7 +300,7 @@ Public Class a_idxMemReport
          ) As Boolean
         Try
             AppendTextAt = True
-            If ReportBaseIdxMem.Setup.io(StringLookup.eq(-101245383), False) = False Then
+            If ReportBaseIdxMem.Setup.ValidateAccess(StringLookup.GetString(-101245383), False) = False Then
                 AppendTextAt = False
                 Exit Function
             End If
@@ -311,7 +311,7 @@ Public Class a_idxMemReport
             ReportBaseIdxMem(0) = CStr(GetFontTag(_fontSize) & XMLFix(DataToWrite) & Suffix)
             ReportBaseIdxMem.Index = currentuserIndex
         Catch e As Exception
-            ErrorLogger.dl(e, String.Empty)
+            Utilities.LogException(e, String.Empty)
             AppendTextAt = False
         End Try
     End Function
@@ -346,10 +346,10 @@ Public Class a_idxMemReport
                 ' Unknown sizes are logged and give an empty tag, so the calling append still
                 ' writes the line, only without a tag.
                 Case Else
-                    Throw New InvalidOperationException(StringLookup.eq(-101245231))
+                    Throw New InvalidOperationException(StringLookup.GetString(-101245231))
             End Select
         Catch exp As Exception
-            ErrorLogger.dl(exp, String.Empty)
+            Utilities.LogException(exp, String.Empty)
             GetFontTag = String.Empty
         End Try
     End Function
@@ -362,18 +362,18 @@ Public Class a_idxMemReport
         Dim CountOfFirstFields As Integer
         Dim i As Integer
         Try
-            If ReportBaseIdxMem.Setup.io(StringLookup.eq(-101245211), False) = False Then
+            If ReportBaseIdxMem.Setup.ValidateAccess(StringLookup.GetString(-101245211), False) = False Then
                 Exit Function
             End If
 
             ' Templates can be set up only before Open. Close does not clear TagOpen, so this
             ' keeps failing after the first Open.
             If TagOpen = True Then
-                Throw New InvalidOperationException(StringLookup.eq(-101245308))
+                Throw New InvalidOperationException(StringLookup.GetString(-101245308))
             End If
 
             If rptTemplate.Length = 0 Then
-                Throw New InvalidOperationException(StringLookup.eq(-101245149))
+                Throw New InvalidOperationException(StringLookup.GetString(-101245149))
             End If
 
             ' Measured on the raw template, markers included. GetString cuts every line to this
@@ -395,22 +395,22 @@ Public Class a_idxMemReport
             ' Every other character advances CountOfValidFieldsInString, so that count is the
             ' position the next character will have once the markers are stripped at the end.
             For TemplateStringIndex As Integer = 0 To rptTemplate.Length - 1
-                If rptTemplate.Substring(TemplateStringIndex, 1) = StringLookup.eq(-101245014) _
-                Or rptTemplate.Substring(TemplateStringIndex, 1) = StringLookup.eq(-101245022) _
-                Or rptTemplate.Substring(TemplateStringIndex, 1) = StringLookup.eq(-101248934) Then
+                If rptTemplate.Substring(TemplateStringIndex, 1) = StringLookup.GetString(-101245014) _
+                Or rptTemplate.Substring(TemplateStringIndex, 1) = StringLookup.GetString(-101245022) _
+                Or rptTemplate.Substring(TemplateStringIndex, 1) = StringLookup.GetString(-101248934) Then
                     CloseTagLiteralCount += 1
                 End If
                 ' The first marker opens a left-aligned field. It is rejected while a
                 ' right-aligned field begun by the third marker is still pending.
-                If rptTemplate.Substring(TemplateStringIndex, 1) = StringLookup.eq(-101245014) Then
+                If rptTemplate.Substring(TemplateStringIndex, 1) = StringLookup.GetString(-101245014) Then
                     FirstOpenTagLiteralIndexString = CountOfValidFieldsInString
                     FirstOpenTagLiteralIndex = TemplateStringIndex
                     If FirstCloseTagLiteralIndexString >= 0 Then
                         Throw New InvalidOperationException( _
-                           StringLookup.eq(-101248942) & (TemplateStringIndex + 1).ToString)
+                           StringLookup.GetString(-101248942) & (TemplateStringIndex + 1).ToString)
                     End If
 
-                ElseIf rptTemplate.Substring(TemplateStringIndex, 1) = StringLookup.eq(-101248934) Then
+                ElseIf rptTemplate.Substring(TemplateStringIndex, 1) = StringLookup.GetString(-101248934) Then
                     ' The third marker closes a pending left-aligned field. With none pending, it
                     ' begins a right-aligned field that the second marker must end.
                     If FirstOpenTagLiteralIndexString >= 0 Then
@@ -429,7 +429,7 @@ Public Class a_idxMemReport
                         If CloseTagLiteralIndexStart >= 0 _
                         Or FirstCloseTagLiteralIndexString >= 0 Then
                             Throw New InvalidOperationException( _
-                              StringLookup.eq(-101248978) & rptTemplate)
+                              StringLookup.GetString(-101248978) & rptTemplate)
                         End If
                     Else
                         FirstCloseTagLiteralIndexString = CountOfValidFieldsInString
@@ -437,16 +437,16 @@ Public Class a_idxMemReport
 
                     End If
 
-                ElseIf rptTemplate.Substring(TemplateStringIndex, 1) = StringLookup.eq(-101245022) Then
+                ElseIf rptTemplate.Substring(TemplateStringIndex, 1) = StringLookup.GetString(-101245022) Then
                     ' The second marker ends a right-aligned field. It fails if a left-aligned
                     ' field is still open or no third marker came before it.
                     If FirstOpenTagLiteralIndexString >= 0 Then
                         Throw New InvalidOperationException( _
-                        StringLookup.eq(-101248883))
+                        StringLookup.GetString(-101248883))
                     End If
                     If FirstCloseTagLiteralIndexString < 0 Then
                         Throw New InvalidOperationException( _
-                        StringLookup.eq(-101248697))
+                        StringLookup.GetString(-101248697))
                     End If
                     _alignments.Add(Alignment.Right)
                     ' Third marker at 5 and second at 10 give 10 - 6 - 1 = 3. GetString then emits
@@ -476,7 +476,7 @@ Public Class a_idxMemReport
             ' (3, 2). An empty rptFields gives no names.
             For i = 0 To rptFields.Length - 1
                 If i = rptFields.Length - 1 _
-                Or rptFields.Substring(i, 1) = StringLookup.eq(-101229066) Then
+                Or rptFields.Substring(i, 1) = StringLookup.GetString(-101229066) Then
                     If i = rptFields.Length - 1 Then
                         i = i + 1
                     End If
@@ -489,32 +489,32 @@ Public Class a_idxMemReport
             If _fieldNames.Count _
             <> _startPositions.Count Then
                 Throw New InvalidOperationException( _
-                StringLookup.eq(-101248705) _
+                StringLookup.GetString(-101248705) _
                 & _startPositions.Count.ToString _
-                & StringLookup.eq(-101248537) _
-                & _fieldNames.Count.ToString & StringLookup.eq(-101229082))
+                & StringLookup.GetString(-101248537) _
+                & _fieldNames.Count.ToString & StringLookup.GetString(-101229082))
             End If
             Dim IIndex As Integer
             Dim SrcKeyName As String
             For IIndex = 0 To _fieldNames.Count - 1
                 SrcKeyName = CType(_fieldNames(IIndex), String)
-                ' Every name must exist in Setup.ie.ct, looked up by its upper-cased form padded
+                ' Every name must exist in Setup.CurrentTable._secondarySet, looked up by its upper-cased form padded
                 ' to 20 characters. A negative result means not found.
-                Dim FormatIndex As Integer = ReportBaseIdxMem.Setup.ie.ct.BinarySearch(a_idxMemUtil.PadString(SrcKeyName.ToUpper, 20))
+                Dim FormatIndex As Integer = ReportBaseIdxMem.Setup.CurrentTable._secondarySet.BinarySearch(a_idxMemUtil.PadString(SrcKeyName.ToUpper, 20))
                 If FormatIndex < 0 Then
                     Throw New InvalidOperationException( _
-                       StringLookup.eq(-101248593) & SrcKeyName & StringLookup.eq(-101248398))
+                       StringLookup.GetString(-101248593) & SrcKeyName & StringLookup.GetString(-101248398))
                 End If
             Next IIndex
             ' The returned layout is the template with all three markers removed. Any failure
             ' above leaves the result empty.
             InitTemplate = rptTemplate
-            InitTemplate = InitTemplate.Replace(StringLookup.eq(-101245014), String.Empty)
-            InitTemplate = InitTemplate.Replace(StringLookup.eq(-101245022), String.Empty)
-            InitTemplate = InitTemplate.Replace(StringLookup.eq(-101248934), String.Empty)
+            InitTemplate = InitTemplate.Replace(StringLookup.GetString(-101245014), String.Empty)
+            InitTemplate = InitTemplate.Replace(StringLookup.GetString(-101245022), String.Empty)
+            InitTemplate = InitTemplate.Replace(StringLookup.GetString(-101248934), String.Empty)
 
         Catch e As Exception
-            ErrorLogger.dl(e, String.Empty)
+            Utilities.LogException(e, String.Empty)
         End Try
 
     End Function
@@ -522,7 +522,7 @@ Public Class a_idxMemReport
     Public Function GetString() As String
 
         GetString = String.Empty
-        If ReportBaseIdxMem.Setup.io(StringLookup.eq(-101245211), False) = False Then
+        If ReportBaseIdxMem.Setup.ValidateAccess(StringLookup.GetString(-101245211), False) = False Then
             Exit Function
         End If
 
@@ -530,7 +530,7 @@ Public Class a_idxMemReport
             ' InitTemplate must have succeeded first. The constructor leaves _fieldNames empty.
             If _fieldNames.Count = 0 Then
                 Throw New InvalidOperationException _
-                   (StringLookup.eq(-101248452))
+                   (StringLookup.GetString(-101248452))
             End If
 
             GetString = String.Empty
@@ -546,13 +546,13 @@ Public Class a_idxMemReport
                     ' Pads the line until its length is start + 1. The value is then cut or padded
                     ' to width - 1 characters.
                     For X As Integer = GetString.Length To FieldLen
-                        GetString = GetString & StringLookup.eq(-101229154)
+                        GetString = GetString & StringLookup.GetString(-101229154)
                     Next
                     If fieldString.Length > startIndex - 1 Then
                         fieldString = fieldString.Substring(0, startIndex - 1)
                     End If
                     For var As Integer = fieldString.Length To startIndex - 2
-                        fieldString = fieldString & StringLookup.eq(-101229154)
+                        fieldString = fieldString & StringLookup.GetString(-101229154)
                     Next
 
                     GetString = GetString & fieldString
@@ -562,7 +562,7 @@ Public Class a_idxMemReport
                     Dim FieldLen As Integer = CType(_fieldWidths(i), Integer)
                     ' Pads the line until its length equals the start position.
                     For X As Integer = GetString.Length To startIndex - 1
-                        GetString = GetString & StringLookup.eq(-101229154)
+                        GetString = GetString & StringLookup.GetString(-101229154)
                     Next
 
                     ' Overlong values keep their rightmost FieldLen characters.
@@ -573,7 +573,7 @@ Public Class a_idxMemReport
                     ' the field always spans FieldLen + 1 characters. The string must be at least
                     ' that long, otherwise Substring throws, the exception is logged and the
                     ' partly built line is returned.
-                    Dim justifyStr As String = StringLookup.eq(-101248357)
+                    Dim justifyStr As String = StringLookup.GetString(-101248357)
                     Dim JustIndex As Integer = FieldLen - fieldString.Length
                     JustIndex += 1
                     If JustIndex > 0 Then
@@ -593,7 +593,7 @@ Public Class a_idxMemReport
             End If
 
         Catch e As Exception
-            ErrorLogger.dl(e, String.Empty)
+            Utilities.LogException(e, String.Empty)
         End Try
     End Function
     Public Function XMLFix(ByRef InputString As String) As String
@@ -604,23 +604,23 @@ Public Class a_idxMemReport
             ' contains another's input. For Nothing input the exception is logged and Nothing is
             ' returned.
             XMLFix = InputString
-            If InputString.Contains(StringLookup.eq(-101248338)) Then
-                XMLFix = XMLFix.Replace(StringLookup.eq(-101248338), StringLookup.eq(-101248346))
+            If InputString.Contains(StringLookup.GetString(-101248338)) Then
+                XMLFix = XMLFix.Replace(StringLookup.GetString(-101248338), StringLookup.GetString(-101248346))
             End If
-            If InputString.Contains(StringLookup.eq(-101248174)) Then
-                XMLFix = XMLFix.Replace(StringLookup.eq(-101248174), StringLookup.eq(-101248182))
+            If InputString.Contains(StringLookup.GetString(-101248174)) Then
+                XMLFix = XMLFix.Replace(StringLookup.GetString(-101248174), StringLookup.GetString(-101248182))
             End If
-            If InputString.Contains(StringLookup.eq(-101248185)) Then
-                XMLFix = XMLFix.Replace(StringLookup.eq(-101248185), StringLookup.eq(-101248129))
+            If InputString.Contains(StringLookup.GetString(-101248185)) Then
+                XMLFix = XMLFix.Replace(StringLookup.GetString(-101248185), StringLookup.GetString(-101248129))
             End If
-            If InputString.Contains(StringLookup.eq(-101231409)) Then
-                XMLFix = XMLFix.Replace(StringLookup.eq(-101232533), StringLookup.eq(-101248152))
+            If InputString.Contains(StringLookup.GetString(-101231409)) Then
+                XMLFix = XMLFix.Replace(StringLookup.GetString(-101232533), StringLookup.GetString(-101248152))
             End If
-            If InputString.Contains(StringLookup.eq(-101248153)) Then
-                XMLFix = XMLFix.Replace(StringLookup.eq(-101248153), StringLookup.eq(-101248225))
+            If InputString.Contains(StringLookup.GetString(-101248153)) Then
+                XMLFix = XMLFix.Replace(StringLookup.GetString(-101248153), StringLookup.GetString(-101248225))
             End If
         Catch e As Exception
-            ErrorLogger.dl(e, String.Empty)
+            Utilities.LogException(e, String.Empty)
         End Try
     End Function
 End Class

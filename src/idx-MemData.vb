@@ -16,7 +16,7 @@ Public Class a_idxMemData
     Public Function Add() As Boolean
         Try
             Add = True
-            If _IdxMem.Setup.Validate(StringLookup.GetString(-101236704), False) = False Then
+            If _IdxMem.Setup.ValidateAccess(StringLookup.GetString(-101236704), False) = False Then
                 Add = False
                 Exit Function
             End If
@@ -25,9 +25,9 @@ Public Class a_idxMemData
             ' itself.
             _IdxMem.ResultSet = New a_idxMemSet
             Dim xx As Integer
-            For xx = 0 To _IdxMem.Setup.IdxFieldNameEnumerator.FieldNames.Count - 1
-                If _IdxMem.Setup.FieldDataEnumerator.DataSet(xx).ToString <> String.Empty Then
-                    _IdxMem.ResultSet.Add(_IdxMem.Setup.FieldDataEnumerator.DataSet(xx))
+            For xx = 0 To _IdxMem.Setup.CurrentTable._primarySet.Count - 1
+                If _IdxMem.Setup.Schema.IndexSet05(xx).ToString <> String.Empty Then
+                    _IdxMem.ResultSet.Add(_IdxMem.Setup.Schema.IndexSet05(xx))
                 Else
                     _IdxMem.ResultSet.Add(String.Empty)
                 End If
@@ -52,7 +52,7 @@ Public Class a_idxMemData
                 Add = False
                 Exit Try
             Else
-                ErrorLogger.LogException(ex, String.Empty)
+                Utilities.LogException(ex, String.Empty)
                 Add = False
             End If
         End Try
@@ -64,15 +64,15 @@ Public Class a_idxMemData
     Public Function AsyncAdd() As Boolean
         Try
             AsyncAdd = True
-            If _IdxMem.Setup.Validate(StringLookup.GetString(-101236704), False) = False Then
+            If _IdxMem.Setup.ValidateAccess(StringLookup.GetString(-101236704), False) = False Then
                 AsyncAdd = False
                 Exit Function
             End If
             _IdxMem.ResultSet = New a_idxMemSet
             Dim xx As Integer
-            For xx = 0 To _IdxMem.Setup.IdxFieldNameEnumerator.FieldNames.Count - 1
-                If _IdxMem.Setup.FieldDataEnumerator.DataSet(xx).ToString <> String.Empty Then
-                    _IdxMem.ResultSet.Add(_IdxMem.Setup.FieldDataEnumerator.DataSet(xx))
+            For xx = 0 To _IdxMem.Setup.CurrentTable._primarySet.Count - 1
+                If _IdxMem.Setup.Schema.IndexSet05(xx).ToString <> String.Empty Then
+                    _IdxMem.ResultSet.Add(_IdxMem.Setup.Schema.IndexSet05(xx))
                 Else
                     _IdxMem.ResultSet.Add(String.Empty)
                 End If
@@ -89,7 +89,7 @@ Public Class a_idxMemData
                 AsyncAdd = False
                 Exit Try
             Else
-                ErrorLogger.LogException(ex, String.Empty)
+                Utilities.LogException(ex, String.Empty)
                 AsyncAdd = False
             End If
         End Try
@@ -98,7 +98,7 @@ Public Class a_idxMemData
     Public Function DeleteAtIndex() As Boolean
         Try
             DeleteAtIndex = True
-            If _IdxMem.Setup.Validate(StringLookup.GetString(-101236522), True) = False Then
+            If _IdxMem.Setup.ValidateAccess(StringLookup.GetString(-101236522), True) = False Then
                 DeleteAtIndex = False
                 Exit Function
             End If
@@ -119,7 +119,7 @@ Public Class a_idxMemData
                 DeleteAtIndex = False
                 Exit Try
             Else
-                ErrorLogger.LogException(ex, String.Empty)
+                Utilities.LogException(ex, String.Empty)
                 DeleteAtIndex = False
             End If
         End Try
@@ -128,7 +128,7 @@ Public Class a_idxMemData
     Public Function InsertBeforeIndex(ByVal CopyIndexedData As Boolean) As Boolean
         Try
             InsertBeforeIndex = True
-            If _IdxMem.Setup.Validate(StringLookup.GetString(-101236490), True) = False Then
+            If _IdxMem.Setup.ValidateAccess(StringLookup.GetString(-101236490), True) = False Then
                 InsertBeforeIndex = False
                 Exit Function
             End If
@@ -140,14 +140,14 @@ Public Class a_idxMemData
             If (_IdxMem.CurrentIndex < 0) Or (_IdxMem.CurrentIndex > _IdxMem.Count) Then Throw New InvalidOperationException(StringLookup.GetString(-101236372))
             Dim myData As New a_idxMemSet
             Dim xx As Integer
-            For xx = 0 To _IdxMem.Setup.IdxFieldNameEnumerator.FieldNames.Count - 1
+            For xx = 0 To _IdxMem.Setup.CurrentTable._primarySet.Count - 1
                 If CopyIndexedData = True Then
                     ' The values are read before the insert, so with CopyIndexedData the new
                     ' record duplicates the one currently at CurrentIndex.
                     myData.Add(_IdxMem.CurrentRecord(xx))
                 Else
-                    If _IdxMem.Setup.FieldDataEnumerator.DataSet(xx).ToString <> String.Empty Then
-                        myData.Add(_IdxMem.Setup.FieldDataEnumerator.DataSet(xx))
+                    If _IdxMem.Setup.Schema.IndexSet05(xx).ToString <> String.Empty Then
+                        myData.Add(_IdxMem.Setup.Schema.IndexSet05(xx))
                     Else
                         myData.Add(String.Empty)
                     End If
@@ -174,7 +174,7 @@ Public Class a_idxMemData
                 InsertBeforeIndex = False
                 Exit Try
             Else
-                ErrorLogger.LogException(ex, String.Empty)
+                Utilities.LogException(ex, String.Empty)
                 InsertBeforeIndex = False
             End If
         End Try
@@ -183,7 +183,7 @@ Public Class a_idxMemData
     Public Function DeleteLastEntry() As Boolean
         Try
             DeleteLastEntry = True
-            If _IdxMem.Setup.Validate(StringLookup.GetString(-101236271), False) = False Then
+            If _IdxMem.Setup.ValidateAccess(StringLookup.GetString(-101236271), False) = False Then
                 DeleteLastEntry = False
                 Exit Function
             End If
@@ -201,7 +201,7 @@ Public Class a_idxMemData
                 DeleteLastEntry = False
                 Exit Try
             Else
-                ErrorLogger.LogException(ex, String.Empty)
+                Utilities.LogException(ex, String.Empty)
                 DeleteLastEntry = False
             End If
         End Try
@@ -214,7 +214,7 @@ Public Class a_idxMemData
             ' cleared.
             _IdxMem.Setup.IsDeleting = False
             _IdxMem.Setup.IsDirty = False
-            If _IdxMem.Setup.Validate(StringLookup.GetString(-101236237), False) = False Then
+            If _IdxMem.Setup.ValidateAccess(StringLookup.GetString(-101236237), False) = False Then
                 ReIndex = False
                 Exit Function
             End If
@@ -239,7 +239,7 @@ Public Class a_idxMemData
                 ReIndex = False
                 Exit Try
             Else
-                ErrorLogger.LogException(ex, String.Empty)
+                Utilities.LogException(ex, String.Empty)
                 ReIndex = False
             End If
         End Try
@@ -248,7 +248,7 @@ Public Class a_idxMemData
     Public Function SaveIndexedData() As Boolean
         Try
             SaveIndexedData = True
-            If _IdxMem.Setup.Validate(StringLookup.GetString(-101236323), False) = False Then
+            If _IdxMem.Setup.ValidateAccess(StringLookup.GetString(-101236323), False) = False Then
                 SaveIndexedData = False
                 Exit Function
             End If
@@ -257,7 +257,7 @@ Public Class a_idxMemData
             _savedIndex = _IdxMem.Index
             _savedIndexData = New a_idxMemSet
             Dim xx As Integer
-            For xx = 0 To _IdxMem.Setup.IdxFieldNameEnumerator.FieldNames.Count - 1
+            For xx = 0 To _IdxMem.Setup.CurrentTable._primarySet.Count - 1
                 _savedIndexData.Add(_IdxMem.CurrentRecord(xx))
             Next xx
         Catch ex As Exception
@@ -266,7 +266,7 @@ Public Class a_idxMemData
                 SaveIndexedData = False
                 Exit Try
             Else
-                ErrorLogger.LogException(ex, String.Empty)
+                Utilities.LogException(ex, String.Empty)
                 SaveIndexedData = False
             End If
         End Try
@@ -275,7 +275,7 @@ Public Class a_idxMemData
     Public Function RestoreIndexedData() As Boolean
         Try
             RestoreIndexedData = True
-            If _IdxMem.Setup.Validate(StringLookup.GetString(-101236289), False) = False Then
+            If _IdxMem.Setup.ValidateAccess(StringLookup.GetString(-101236289), False) = False Then
                 RestoreIndexedData = False
                 Exit Function
             End If
@@ -287,7 +287,7 @@ Public Class a_idxMemData
             Dim SaveTempIndex As Integer = _IdxMem.CurrentIndex
             _IdxMem.Index = _savedIndex
             Dim xx As Integer
-            For xx = 0 To _IdxMem.Setup.IdxFieldNameEnumerator.FieldNames.Count - 1
+            For xx = 0 To _IdxMem.Setup.CurrentTable._primarySet.Count - 1
                 _IdxMem.CurrentRecord(xx) = _savedIndexData(xx)
             Next xx
             _savedIndexData = Nothing
@@ -298,7 +298,7 @@ Public Class a_idxMemData
                 RestoreIndexedData = False
                 Exit Try
             Else
-                ErrorLogger.LogException(ex, String.Empty)
+                Utilities.LogException(ex, String.Empty)
                 RestoreIndexedData = False
             End If
         End Try
@@ -308,7 +308,7 @@ Public Class a_idxMemData
         Try
 
             CopyAndAdd = True
-            If _IdxMem.Setup.Validate(StringLookup.GetString(-101236218), False) = False Then
+            If _IdxMem.Setup.ValidateAccess(StringLookup.GetString(-101236218), False) = False Then
                 CopyAndAdd = False
                 Exit Function
             End If
@@ -317,7 +317,7 @@ Public Class a_idxMemData
             If _IdxMem.CurrentIndex = -1 Then Throw New InvalidOperationException(StringLookup.GetString(-101236187))
             _IdxMem.ResultSet = New a_idxMemSet
             Dim xx As Integer
-            For xx = 0 To _IdxMem.Setup.IdxFieldNameEnumerator.FieldNames.Count - 1
+            For xx = 0 To _IdxMem.Setup.CurrentTable._primarySet.Count - 1
                 _IdxMem.ResultSet.Add(_IdxMem.CurrentRecord(xx))
             Next xx
             _IdxMem.DataHolder.Add(_IdxMem.ResultSet)
@@ -336,7 +336,7 @@ Public Class a_idxMemData
                 CopyAndAdd = False
                 Exit Try
             Else
-                ErrorLogger.LogException(ex, String.Empty)
+                Utilities.LogException(ex, String.Empty)
                 CopyAndAdd = False
             End If
 
@@ -358,10 +358,10 @@ Public Class a_idxMemData
             ' Fields are matched by name, ignoring case through ToUpper. Target fields with no
             ' match are left untouched. When several source names match, the last one wins because
             ' the inner loop does not stop.
-            For xx = 0 To _IdxMem.Setup.IdxFieldNameEnumerator.FieldNames.Count - 1
-                cy = CType(_IdxMem.Setup.IdxFieldNameEnumerator.FieldNames(xx), String)
-                For i = 0 To FromTable.Setup.IdxFieldNameEnumerator.FieldNames.Count - 1
-                    If (cy.ToUpper = FromTable.Setup.IdxFieldNameEnumerator.FieldNames(i).ToString.ToUpper) Then _IdxMem(xx) = FromTable(i)
+            For xx = 0 To _IdxMem.Setup.CurrentTable._primarySet.Count - 1
+                cy = CType(_IdxMem.Setup.CurrentTable._primarySet(xx), String)
+                For i = 0 To FromTable.Setup.CurrentTable._primarySet.Count - 1
+                    If (cy.ToUpper = FromTable.Setup.CurrentTable._primarySet(i).ToString.ToUpper) Then _IdxMem(xx) = FromTable(i)
                 Next i
             Next xx
 
@@ -371,7 +371,7 @@ Public Class a_idxMemData
                 CopyFieldsSameName = False
                 Exit Try
             Else
-                ErrorLogger.LogException(ex, String.Empty)
+                Utilities.LogException(ex, String.Empty)
                 CopyFieldsSameName = False
             End If
 
@@ -394,10 +394,10 @@ Public Class a_idxMemData
             Dim cy As String
             Dim xx As Integer
             Dim i As Integer
-            For xx = 0 To _IdxMem.Setup.IdxFieldNameEnumerator.FieldNames.Count - 1
-                cy = CType(_IdxMem.Setup.IdxFieldNameEnumerator.FieldNames(xx), String)
-                For i = 0 To FromTable.Setup.IdxFieldNameEnumerator.FieldNames.Count - 1
-                    If (cy.ToUpper = FromTable.Setup.IdxFieldNameEnumerator.FieldNames(i).ToString.ToUpper) Then _IdxMem.AsyncField(xx) = FromTable.AsyncField(i)
+            For xx = 0 To _IdxMem.Setup.CurrentTable._primarySet.Count - 1
+                cy = CType(_IdxMem.Setup.CurrentTable._primarySet(xx), String)
+                For i = 0 To FromTable.Setup.CurrentTable._primarySet.Count - 1
+                    If (cy.ToUpper = FromTable.Setup.CurrentTable._primarySet(i).ToString.ToUpper) Then _IdxMem.AsyncField(xx) = FromTable.AsyncField(i)
                 Next i
             Next xx
 
@@ -407,7 +407,7 @@ Public Class a_idxMemData
                 AsyncCopyFieldsSameName = False
                 Exit Try
             Else
-                ErrorLogger.LogException(ex, String.Empty)
+                Utilities.LogException(ex, String.Empty)
                 AsyncCopyFieldsSameName = False
             End If
 
@@ -426,7 +426,7 @@ Public Class a_idxMemData
                 _IdxMem.Debug.Exception = ex
                 Exit Sub
             Else
-                ErrorLogger.LogException(ex, String.Empty)
+                Utilities.LogException(ex, String.Empty)
             End If
         End Try
     End Sub
@@ -443,7 +443,7 @@ Public Class a_idxMemData
                 _IdxMem.Debug.Exception = ex
                 Exit Sub
             Else
-                ErrorLogger.LogException(ex, String.Empty)
+                Utilities.LogException(ex, String.Empty)
             End If
         End Try
     End Sub
@@ -469,14 +469,14 @@ Public Class a_idxMemDebug
             Try
                 DebugMode = Me._debugEnabled
             Catch ex As Exception
-                ErrorLogger.LogException(ex, String.Empty)
+                Utilities.LogException(ex, String.Empty)
             End Try
         End Get
         Set(ByVal Value As Boolean)
             Try
                 Me._debugEnabled = Value
             Catch ex As Exception
-                ErrorLogger.LogException(ex, String.Empty)
+                Utilities.LogException(ex, String.Empty)
             End Try
 
         End Set
@@ -494,7 +494,7 @@ Public Class a_idxMemDebug
             Try
                 Exception = Me.a_Exception
             Catch ex As Exception
-                ErrorLogger.LogException(ex, String.Empty)
+                Utilities.LogException(ex, String.Empty)
             End Try
 
         End Get
@@ -502,7 +502,7 @@ Public Class a_idxMemDebug
             Try
                 Me.a_Exception = Value
             Catch ex As Exception
-                ErrorLogger.LogException(ex, String.Empty)
+                Utilities.LogException(ex, String.Empty)
             End Try
 
         End Set

@@ -34,7 +34,7 @@ Public Class a_idxMemUtil
       VUseThisInstead = VThisIsASuperFastStringBuilder.ToString
       IStr = Nothing
     Catch ex As Exception
-      ErrorLogger.LogException(ex, String.Empty)
+      Utilities.LogException(ex, String.Empty)
     End Try
 
     Return VUseThisInstead
@@ -70,7 +70,7 @@ Public Class a_idxMemUtil
       End If
       vStr = "'" & pStr & "'"
     Catch ex As Exception
-      ErrorLogger.LogException(ex, String.Empty)
+      Utilities.LogException(ex, String.Empty)
     End Try
     Return vStr
   End Function
@@ -90,7 +90,7 @@ Public Class a_idxMemUtil
       End If
       VRet = StringToModify
     Catch ex As Exception
-      ErrorLogger.LogException(ex, String.Empty)
+      Utilities.LogException(ex, String.Empty)
     End Try
     Return VRet
   End Function
@@ -110,7 +110,7 @@ Public Class a_idxMemUtil
         End If
       End If
     Catch ex As Exception
-      ErrorLogger.LogException(ex, String.Empty)
+      Utilities.LogException(ex, String.Empty)
     End Try
   End Function
   ''' <summary>
@@ -135,11 +135,11 @@ Public Class a_idxMemUtil
             ' With PutInDebugInfoNoExceptions off, the exception is stored on _IM.Debug instead
             ' of being logged. Both paths return False and leave DataRecord with the pairs
             ' removed so far.
-            If Not _IM.Debug.PutInDebugInfoNoExceptions Then
+            If Not _IM.Debug._debugEnabled Then
               _IM.Debug.Exception = exi
               Return False
             Else
-              ErrorLogger.LogException(exi, String.Empty)
+              Utilities.LogException(exi, String.Empty)
               Return False
             End If
           End Try
@@ -147,7 +147,7 @@ Public Class a_idxMemUtil
       End If
       Return True
     Catch ex As Exception
-      ErrorLogger.LogException(ex, String.Empty)
+      Utilities.LogException(ex, String.Empty)
       Return False
     End Try
   End Function
@@ -177,7 +177,7 @@ Public Class a_idxMemUtil
         vInString = vInString
       End If
     Catch ex As Exception
-      ErrorLogger.LogException(ex, String.Empty)
+      Utilities.LogException(ex, String.Empty)
       vInString = False
     End Try
 
@@ -205,6 +205,17 @@ Public Class a_idxMemUtil
     Return VRTn
   End Function
 
+  ''' <summary>
+  ''' Stops the attached ListView, if any, from redrawing until EnableScreenUpdate.
+  ''' </summary>
+  Friend Sub DisableScreenUpdate()
+    If _IM.ListView.MyListview IsNot Nothing Then _IM.ListView.MyListview.BeginUpdate()
+  End Sub
+
+  Friend Sub EnableScreenUpdate()
+    If _IM.ListView.MyListview IsNot Nothing Then _IM.ListView.MyListview.EndUpdate()
+  End Sub
+
   'internal only SHOULD NOT BE CALLED EXTERNALLY
   ''<summary>Loads a collection of field names not their idxMem translated names</summary>
   ''<remarks>This is an internal function and should never be called externally</remarks>
@@ -214,11 +225,11 @@ Public Class a_idxMemUtil
       ' SaveValueSet relies on.
       _FldNames = New a_idxMemSet
       Dim vFieldSeq As Integer
-      For vFieldSeq = 0 To _IM.Setup.DataDictionary.Fields.Count - 1
-        _FldNames.Add(_IM.Setup.DataDictionary.Fields(vFieldSeq).ToString)
+      For vFieldSeq = 0 To _IM.Setup.CurrentTable._primarySet.Count - 1
+        _FldNames.Add(_IM.Setup.CurrentTable._primarySet(vFieldSeq).ToString)
       Next
     Catch ex As Exception
-      ErrorLogger.LogException(ex, String.Empty)
+      Utilities.LogException(ex, String.Empty)
     End Try
   End Sub
   ''<summary>Writes the collection of field names back</summary>
@@ -228,11 +239,11 @@ Public Class a_idxMemUtil
       Dim vFieldSeq As Integer
       ' Needs LoadValueSet to have run with the same field count. Otherwise the failing index is
       ' logged, and the fields before it are already overwritten.
-      For vFieldSeq = 0 To _IM.Setup.DataDictionary.Fields.Count - 1
-        _IM.Setup.DataDictionary.Fields(vFieldSeq) = _FldNames(vFieldSeq).ToString
+      For vFieldSeq = 0 To _IM.Setup.CurrentTable._primarySet.Count - 1
+        _IM.Setup.CurrentTable._primarySet(vFieldSeq) = _FldNames(vFieldSeq).ToString
       Next
     Catch ex As Exception
-      ErrorLogger.LogException(ex, String.Empty)
+      Utilities.LogException(ex, String.Empty)
     End Try
   End Sub
 
@@ -260,7 +271,7 @@ Public Class a_idxMemWriteOptions
       Try
         vRtn = a_MaxRecords
       Catch ex As Exception
-        ErrorLogger.LogException(ex, String.Empty)
+        Utilities.LogException(ex, String.Empty)
       End Try
       Return vRtn
     End Get
@@ -268,7 +279,7 @@ Public Class a_idxMemWriteOptions
       Try
         a_MaxRecords = Value
       Catch ex As Exception
-        ErrorLogger.LogException(ex, String.Empty)
+        Utilities.LogException(ex, String.Empty)
       End Try
     End Set
   End Property
@@ -279,7 +290,7 @@ Public Class a_idxMemWriteOptions
       Try
         vRtn = a_AppendRecords
       Catch ex As Exception
-        ErrorLogger.LogException(ex, String.Empty)
+        Utilities.LogException(ex, String.Empty)
       End Try
       Return vRtn
     End Get
@@ -287,7 +298,7 @@ Public Class a_idxMemWriteOptions
       Try
         a_AppendRecords = Value
       Catch ex As Exception
-        ErrorLogger.LogException(ex, String.Empty)
+        Utilities.LogException(ex, String.Empty)
       End Try
     End Set
   End Property
@@ -298,7 +309,7 @@ Public Class a_idxMemWriteOptions
       Try
         vRtn = a_FieldBeginsWith
       Catch ex As Exception
-        ErrorLogger.LogException(ex, String.Empty)
+        Utilities.LogException(ex, String.Empty)
         vRtn = String.Empty
       End Try
       Return vRtn
@@ -307,7 +318,7 @@ Public Class a_idxMemWriteOptions
       Try
         a_FieldBeginsWith = Value
       Catch ex As Exception
-        ErrorLogger.LogException(ex, String.Empty)
+        Utilities.LogException(ex, String.Empty)
       End Try
     End Set
   End Property
@@ -317,7 +328,7 @@ Public Class a_idxMemWriteOptions
       Try
         vRtn = a_ForceNoNulls
       Catch ex As Exception
-        ErrorLogger.LogException(ex, String.Empty)
+        Utilities.LogException(ex, String.Empty)
       End Try
       Return vRtn
     End Get
@@ -325,7 +336,7 @@ Public Class a_idxMemWriteOptions
       Try
         a_ForceNoNulls = Value
       Catch ex As Exception
-        ErrorLogger.LogException(ex, String.Empty)
+        Utilities.LogException(ex, String.Empty)
       End Try
     End Set
   End Property
@@ -336,7 +347,7 @@ Public Class a_idxMemWriteOptions
       Try
         vRTN = CInt(a_SkipFieldKey)
       Catch ex As Exception
-        ErrorLogger.LogException(ex, String.Empty)
+        Utilities.LogException(ex, String.Empty)
       End Try
       Return vRTN
     End Get
@@ -344,13 +355,13 @@ Public Class a_idxMemWriteOptions
       Try
         ' Only field indexes up to Fields.Count - 1 are accepted, and a larger value is logged
         ' while the previous key stays.
-        If Value > _IM.Setup.DataDictionary.Fields.Count - 1 Then
+        If Value > _IM.Setup.CurrentTable._primarySet.Count - 1 Then
           Throw New InvalidOperationException("There is no field key for value=" & Value.ToString & AppConstants.DefaultText)
         Else
           a_SkipFieldKey = CType(Value, IdxMem.eField)
         End If
       Catch ex As Exception
-        ErrorLogger.LogException(ex, String.Empty)
+        Utilities.LogException(ex, String.Empty)
       End Try
     End Set
   End Property

@@ -25,7 +25,7 @@ Friend NotInheritable Class IdxMemDatabase : Inherits idxMemObj.IdxMem
                 Me.Setup(fieldIndex) = [Enum].GetName(GetType(eField), fieldIndex)
             Next
 
-            Me.Setup.DB.DBFormat = dbFormat.TAB
+            Me.DB.DBFormat = dbFormat.TAB
 
             Me.Setup.Close()
 

@@ -23,6 +23,9 @@ Public Class a_idxMemSetup
     Friend IsClosed As Boolean
     Friend IsBuilding As Boolean = False
     Friend IsMerged As Boolean = False
+    Friend IsDirty As Boolean = False
+    Friend IsDeleting As Boolean = False
+    Friend isPopulatingListViewViaKey As Boolean = False
 
     'object internals
     Friend Sub New(ByRef Parent As IdxMem)
@@ -141,7 +144,7 @@ Public Class a_idxMemSetup
             Catch ex As Exception
                 ' When exceptions are not suppressed, the caller gets a new
                 ' InvalidOperationException that carries only the message.
-                If Not Parent.Debug.SuppressExceptions Then
+                If Not Parent.Debug._debugEnabled Then
                     Throw New InvalidOperationException(ex.Message)
                 Else
                     Utilities.LogException(ex, String.Empty)
@@ -333,7 +336,7 @@ Public Class a_idxMemSetup
                     Return result
                 End If
             Catch ex As Exception
-                If Not Parent.Debug.SuppressExceptions Then
+                If Not Parent.Debug._debugEnabled Then
                     Throw New InvalidOperationException(ex.Message)
                 End If
                 Utilities.LogException(ex, String.Empty)
@@ -341,7 +344,7 @@ Public Class a_idxMemSetup
                 Return result
             End Try
         Catch ex As Exception
-            If Not Parent.Debug.SuppressExceptions Then
+            If Not Parent.Debug._debugEnabled Then
                 Throw New InvalidOperationException(ex.Message)
             End If
             Utilities.LogException(ex, String.Empty)
@@ -386,8 +389,8 @@ Public Class a_idxMemSetup
 
             If rdbGoodIndex >= 0 Then
                 Dim xyz As Object = CurrentTable._tertiarySet(rdbGoodIndex)
-                ' xyz is typed Object, so IDXCOLUMN is bound at run time.
-                Parent.CurrentRecord(CInt(Val(xyz.IDXCOLUMN(20, 5)))) = DataValue
+                ' Characters 20 to 24 hold the column number, as ResolveFieldValue reads them.
+                Parent.CurrentRecord(CInt(Val(CStr(xyz).Substring(20, 5)))) = DataValue
                 Parent.ChangeLog(Parent.CurrentIndex) = AppConstants.NoIndex
             Else
                 Throw New InvalidOperationException("Couldn't Find " & DataField & " In Schema Master")
@@ -410,7 +413,7 @@ Public Class a_idxMemSetup
                         result = False
                         Return result
                     End If
-                    Parent.Engine.Connection.Open()
+                    Parent.Engine._connection.Open()
             End Select
         Catch ex As Exception
             ' Errors are stored for the caller rather than logged or thrown.
