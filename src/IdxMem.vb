@@ -146,13 +146,12 @@ Public Class a_idxMemSort
     End Function
     Public Function Add(ByVal FieldEnum As Integer, ByVal DataSizeForSort As Integer) As Boolean
         Try
-            Add = True
             If DataSizeForSort = 0 Then
                 DefaultDataSize = 20
             Else
                 DefaultDataSize = DataSizeForSort
             End If
-            Slow_Add(FieldEnum)
+            Add = Slow_Add(FieldEnum)
         Catch sysEx As Exception
             Utilities.LogException(sysEx, String.Empty)
             Add = False
@@ -404,8 +403,9 @@ Public Class a_idxMemSort
             Select Case FieldTypes(k)
                 Case IdxMem.DataType.Currency, IdxMem.DataType.Decimal_, IdxMem.DataType.Double_, IdxMem.DataType.Single_
                     If Double.TryParse(strKey, dTmpCurrency) = True Then
-                        ' Values that do not parse sort as "0".
-                        strKey = dTmpCurrency.ToString("F2")
+                        ' Values that do not parse sort as "0". Zeros on the left make text
+                        ' order match numeric order for non-negative values.
+                        strKey = dTmpCurrency.ToString("F2").PadLeft(FieldSizes.Item(k), "0"c)
                     Else
                         strKey = "0"
                     End If

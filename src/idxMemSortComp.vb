@@ -20,12 +20,13 @@ Public Class idxMemSortComp
 
             Dim istr1 As String = CStr(Item1)
             Dim istr2 As String = CStr(Item2)
-            ' The result is negated when either string starts with a character at or above "A".
+            ' The result is negated when either string starts with a character of code 128 or above,
+            ' as ListViewItemComparer does.
             ret = istr1.CompareTo(istr2)
 
-            If istr1.Substring(0, 1) >= "A" Then
+            If istr1.Substring(0, 1) >= ChrW(128) Then
                 ret = 0 - ret
-            ElseIf istr2.Substring(0, 1) >= "A" Then
+            ElseIf istr2.Substring(0, 1) >= ChrW(128) Then
                 ret = 0 - ret
             End If
 
