@@ -447,6 +447,8 @@ Friend NotInheritable Class DataFileHandler : Implements IDisposable
         End If
         If Not IsFileFormat() Then Return WriteDatabase(AtIndex)
         Dim fileName As String = FilePath()
+        ' Write moves the file to .SaveStart first; an append then starts from that copy.
+        If _idxMem.DB.WriteOptions.AppendRecords AndAlso Not File.Exists(fileName) AndAlso File.Exists(fileName & ".SaveStart") Then File.Copy(fileName & ".SaveStart", fileName)
         Dim append As Boolean = _idxMem.DB.WriteOptions.AppendRecords AndAlso File.Exists(fileName)
         Dim writer As TextWriter = OpenWriter(fileName, append, _idxMem.DB.UseCompression)
         Try

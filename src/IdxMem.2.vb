@@ -511,8 +511,10 @@ Public Class IdxMem
             ' under the real name is then possibly partial, so it is deleted and the pre-write
             ' copy is renamed back before loading.
             If MyServices2.GetComputer().FileSystem.FileExists(FileToReadName & ".SaveStart") Then
+                ' DeleteFile is called with UICancelOption because Mono's three-argument overload
+                ' deletes a directory instead of the file.
                 If MyServices2.GetComputer().FileSystem.FileExists(FileToReadName) Then
-                    MyServices2.GetComputer().FileSystem.DeleteFile(FileToReadName, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
+                    MyServices2.GetComputer().FileSystem.DeleteFile(FileToReadName, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently, FileIO.UICancelOption.DoNothing)
                 End If
                 MyServices2.GetComputer().FileSystem.RenameFile(FileToReadName & ".SaveStart", DB.FileName)
             End If
@@ -558,6 +560,7 @@ Public Class IdxMem
                 Engine._fileReader = Nothing
                 Engine._gzipStream = Nothing
                 Engine._fileStream = Nothing
+                Return True
             Else
                 Throw New InvalidOperationException("No merge in effect")
             End If
@@ -716,6 +719,7 @@ Public Class IdxMem
                 Engine._fileWriter = Nothing
                 Engine._gzipStream = Nothing
                 Engine._fileStream = Nothing
+                Return True
             Else
                 Throw New InvalidOperationException("No merge in effect")
             End If
@@ -748,7 +752,7 @@ Public Class IdxMem
 
             ' A stale .SaveStart is removed first, because renaming onto an existing name fails.
             If MyServices2.GetComputer().FileSystem.FileExists(SaveName & ".SaveStart") Then
-                MyServices2.GetComputer().FileSystem.DeleteFile(SaveName & ".SaveStart", FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
+                MyServices2.GetComputer().FileSystem.DeleteFile(SaveName & ".SaveStart", FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently, FileIO.UICancelOption.DoNothing)
             End If
 
             If MyServices2.GetComputer().FileSystem.FileExists(SaveName) Then
@@ -760,7 +764,7 @@ Public Class IdxMem
             ' Reached only when WriteAll returned without throwing. Deleting the copy marks the
             ' save as complete.
             If MyServices2.GetComputer().FileSystem.FileExists(SaveName & ".SaveStart") Then
-                MyServices2.GetComputer().FileSystem.DeleteFile(SaveName & ".SaveStart", FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
+                MyServices2.GetComputer().FileSystem.DeleteFile(SaveName & ".SaveStart", FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently, FileIO.UICancelOption.DoNothing)
             End If
 
             CurrentIndex = -1
