@@ -338,12 +338,12 @@ Public Class cls_idxPDF
                 Dim PDFcounter As Integer = 0
                 Dim int2 As Integer
                 Dim PDFtext As String
-                ' The scan runs from the end, so the last "trailer" line is the one used; a
+                ' The scan runs from the end, so the last "xref" line is the one used; a
                 ' line that also holds "startxref" does not count. Only the lines after it are
                 ' read, and only once, because of the Exit For below.
                 For n = State.kl.Count - 1 To 0 Step -1
                     If vol_Kill_Process > 0 Then Return True
-                    If State.kl(n).ToString.Contains("trailer") = True And State.kl(n).ToString.Contains("startxref") = False Then
+                    If State.kl(n).ToString.Contains("xref") = True And State.kl(n).ToString.Contains("startxref") = False Then
                         For n2 = n + 1 To State.kl.Count - 1
                             'The idea here is to take the following incriment of "A line number of <size>"
                             'value to determine the length of the array holding the items....
@@ -376,10 +376,10 @@ Public Class cls_idxPDF
                             ElseIf PDFpip.Trim.Length = 18 Then
                                 ' An 18-character line is read as an entry: ten digits of byte
                                 ' offset, a space, five digits, a space and a one-letter flag.
-                                ' Only entries whose flag is "f" are recorded. For "0000012345
-                                ' 00000 f", int2 is 12345, and 20 bytes at offset 12345 such
+                                ' Only entries in use (flag "n") are recorded. For "0000012345
+                                ' 00000 n", int2 is 12345, and 20 bytes at offset 12345 such
                                 ' as "7 0 obj ..." give object number 7.
-                                If PDFpip.Substring(17, 1) = "f" Then
+                                If PDFpip.Substring(17, 1) = "n" Then
                                     int2 = CInt(PDFpip.Substring(0, 10))
                                     'Now, go to this spot and get the object #
                                     PDFtext = myUTF8Encoding.GetString(State.ks, int2, 20)
@@ -417,7 +417,7 @@ Public Class cls_idxPDF
                 Next
 
                 State.kk.Sort.Initialize()
-                State.kk.Sort.Add(0, 10)
+                State.kk.Sort.Add(0, 11)
                 State.kk.Sort.SetLookup()
                 State.kk.Sort.Sort()
 
