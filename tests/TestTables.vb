@@ -1,3 +1,6 @@
+' Windows Forms tests share Application.OpenForms, so the test classes run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Tables the tests share: a fruit table of a dozen records, some names repeated.
 ''' </summary>
