@@ -284,9 +284,17 @@ Friend NotInheritable Class DataFileHandler : Implements IDisposable
     Private Function OpenWriter(ByVal fileName As String, ByVal append As Boolean, ByVal compressed As Boolean) As TextWriter
         Dim utf8 As New System.Text.UTF8Encoding(False)
         If Not compressed Then Return New StreamWriter(fileName, append, utf8)
-        _fileStream = New FileStream(fileName, If(append, FileMode.Append, FileMode.Create), FileAccess.Write)
+        ' A gzip file is one stream: an append writes the old content into a new one.
+        Dim existing As String = String.Empty
+        If append Then
+            Using reader As New StreamReader(New Compression.GZipStream(File.OpenRead(fileName), Compression.CompressionMode.Decompress), utf8)
+                existing = reader.ReadToEnd
+            End Using
+        End If
+        _fileStream = New FileStream(fileName, FileMode.Create, FileAccess.Write)
         _gzipStream = New Compression.GZipStream(_fileStream, Compression.CompressionMode.Compress)
         _fileWriter = New StreamWriter(_gzipStream, utf8)
+        _fileWriter.Write(existing)
         Return _fileWriter
     End Function
 

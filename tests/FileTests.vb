@@ -150,9 +150,11 @@ Public Class FileTests
         back.DB.UseCompression = True
         Assert.Equal(4, back.Read())
         Assert.Equal(AllRows, Contents(back))
+        Assert.Equal(4, t.InsertAll())
+        Assert.Equal(8, back.Read())
         back.DB.PathName = folder & Path.DirectorySeparatorChar
         Dim compress As New a_idxMemCompress(back)
-        Assert.Equal(4, compress.ReadCompressed())
+        Assert.Equal(8, compress.ReadCompressed())
         Assert.False(compress.WriteCompressed())
     End Sub
 
