@@ -5,13 +5,7 @@ Public Class TableTests
         Dim t As New IdxMem
         t.Setup(0) = "Name" : t.Setup(1) = "Age" : t.Setup(2) = "City"
         t.Setup.Close()
-        For Each row In {"Ann|31|Lisbon", "Bob|7|Porto", "Cid|44|Faro"}
-            t.Data.Add()
-            Dim values = row.Split("|"c)
-            For f = 0 To 2
-                t(f) = values(f)
-            Next
-        Next
+        AddRows(t, "Ann|31|Lisbon", "Bob|7|Porto", "Cid|44|Faro")
         Return t
     End Function
 
