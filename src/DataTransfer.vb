@@ -622,11 +622,15 @@ Friend NotInheritable Class DataFileHandler : Implements IDisposable
             columns(f) = ColumnOf(_batchNames, CStr(fields(f)))
             If columns(f) < 0 AndAlso keys.Contains(f) Then Throw New InvalidOperationException("Update > the key field " & CStr(fields(f)) & " is not in " & FilePath())
         Next
+        ' The stored key values, decrypted once for all the changed records.
+        Dim storedKeys As List(Of String()) = _batchRows.Select(Function(row) keys.Select(Function(k) StoredValue(row(columns(k)))).ToArray).ToList
         Dim updated As Integer = 0
         For Each r As Integer In changed
             Dim record As idxMemObj.a_idxMemSet = CType(_idxMem.DataHolder(r), idxMemObj.a_idxMemSet)
-            For Each row As String() In _batchRows
-                If keys.All(Function(k) StoredValue(row(columns(k))) = CStr(record(k))) Then
+            For i As Integer = 0 To _batchRows.Count - 1
+                Dim row As String() = _batchRows(i)
+                Dim stored As String() = storedKeys(i)
+                If Enumerable.Range(0, keys.Count).All(Function(j) stored(j) = CStr(record(keys(j)))) Then
                     For f As Integer = 0 To fields.Count - 1
                         If columns(f) >= 0 Then row(columns(f)) = FileValue(CStr(record(f)))
                     Next
