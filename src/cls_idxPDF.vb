@@ -53,7 +53,7 @@ Public Class cls_idxPDF
                 Dim PDFlastspotflag As Integer = 0
                 Dim PDFnextspotflag As Integer = 0
                 Dim PDFnextmargintotal As Boolean = False
-                Dim PDFRDClookup As String = "obj "
+                Dim PDFRDClookup As String = "/Length "
 
                 Dim PDFinvokemargintotal As Boolean = False
                 Dim PDFwatchtextstart As Boolean = False
@@ -92,8 +92,17 @@ Public Class cls_idxPDF
                         i = i - 1
                     End If
                     If PDFnextpip = True Then
+                        ' Any line containing "endobj" resets these per-object flags, so they
+                        ' start clear for the next object.
+                        If PDFpip.Contains("endobj") = True Then
+                            PDFcellsflag = False
+                            PDFwatchtextstart = False
+                            PDFnextmargintotal = False
+                            PDFnextspotflag = 0
+                            PDFinvokemargintotal = False
+                        End If
                         ' While PDFcellsflag is set, lines are not stored; the "endobj" check
-                        ' further down clears it.
+                        ' above clears it before that line is stored.
                         If PDFcellsflag = False Then
                             If PDFinloopflag = False Then
                                 State.kl.Add(PDFpip)
@@ -121,11 +130,11 @@ Public Class cls_idxPDF
                             If PDFpip.Contains("/Length ") = True Then
                                 PDFnextmargintotal = True
                             End If
-                            ' The digits after the first "obj " on the line go to
+                            ' The digits after the first "/Length " on the line go to
                             ' PDFnextspotflag. When they are followed by a digit, a space and
-                            ' a lowercase letter, PDFtempb is set and the file is searched for
-                            ' that object's header line. The numeric line after that header
-                            ' then replaces PDFnextspotflag.
+                            ' a letter, as in "/Length 6 0 R", PDFtempb is set and the file is
+                            ' searched for that object's header line. The numeric line after
+                            ' that header then replaces PDFnextspotflag.
                             If PDFpip.Contains("/FlateDecode") = True Then
                                 'get flate data
                                 Dim PDFtempb As Boolean = False
@@ -165,7 +174,7 @@ Public Class cls_idxPDF
                                         If (PDFpip.Substring(PDFtempc, 1) >= "0") And (PDFpip.Substring(PDFtempc, 1) <= "9") Then
                                             PDFlastC = PDFpip.Substring(PDFtempc, 1)
                                             If PDFpip.Substring(PDFtempc + 1, 1) = " " Then
-                                                If PDFpip.Substring(PDFtempc + 2, 1) >= "a" Then
+                                                If PDFpip.Substring(PDFtempc + 2, 1) >= "A" Then
                                                     PDFtempb = True
                                                     Exit For
                                                 End If
@@ -200,7 +209,7 @@ Public Class cls_idxPDF
                                                 End If
                                                 Exit For
                                             Else
-                                                If imtemp.Contains(PDFnextspotflag.ToString & " " & PDFlastC & "obj") Then
+                                                If imtemp.Contains(PDFnextspotflag.ToString & " " & PDFlastC & " obj") Then
                                                     imimfound = True
                                                 End If
                                             End If
@@ -243,12 +252,12 @@ Public Class cls_idxPDF
                             ' any that set vol_Kill_Process, can execute in the middle of this
                             ' loop.
                             Application.DoEvents()
-                            If PDFpip.Contains("stream") = True Then
+                            If PDFpip.Contains("endstream") = True Then
                                 PDFnextmargintotal = False
                                 PDFinvokemargintotal = False
                                 PDFnextspotflag = 0
                             End If
-                            If PDFpip.Contains("streamobj") = True And PDFpip.Contains("endobj") = False Then
+                            If PDFpip.Contains("stream") = True And PDFpip.Contains("endobj") = False Then
                                 Dim PDFextrastream As Integer = PDFpip.IndexOf("streamobj")
                                 If PDFextrastream > 0 Then
                                     Dim PDFlastpart As String = PDFpip
@@ -265,7 +274,7 @@ Public Class cls_idxPDF
 
 
                                 If PDFnextmargintotal = True Then
-                                    If PDFinvokemargintotal = False Then
+                                    If PDFinvokemargintotal = True Then
                                         If PDFnextspotflag > 0 Then
                                             If PDFnextspotflag > State.ks.Length - 1 - i Then PDFnextspotflag = State.ks.Length - 1 - i
                                             Dim PDFJunk As String = myUTF8Encoding.GetString(State.ks, i - 20, PDFnextspotflag + 5)
@@ -315,15 +324,6 @@ Public Class cls_idxPDF
                                     End If
                                 End If
                             End If
-                        End If
-                        ' Any line containing "endobj" resets these per-object flags, so they
-                        ' start clear for the next object.
-                        If PDFpip.Contains("endobj") = True Then
-                            PDFcellsflag = False
-                            PDFwatchtextstart = False
-                            PDFnextmargintotal = False
-                            PDFnextspotflag = 0
-                            PDFinvokemargintotal = False
                         End If
 
                         ' The next line starts after the terminator; for CRLF, i already
@@ -456,16 +456,16 @@ Public Class cls_idxPDF
                                 State.kk(1) = n.ToString("00000000000") 'this is in case we do add another layer going backwards
                                 For n2 = n To State.kl.Count - 1
                                     PDFsubline = CStr(State.kl(n2))
-                                    If PDFsubline.Contains("stream") = True Then
+                                    If PDFsubline.Contains("endobj") = True Then
                                         ' Column 2 is filled only when a "<<" line came before
-                                        ' the stream line. Without one, the row keeps an empty
+                                        ' the endobj line. Without one, the row keeps an empty
                                         ' column 2 and EnumerateText skips it.
                                         If nextnum = True Then
                                             State.kk(2) = n2.ToString("0000000000")
                                             nextnum = False
                                         End If
                                         ' Assigning the loop variable makes the outer For
-                                        ' resume after the stream line, so lines inside this
+                                        ' resume after the endobj line, so lines inside this
                                         ' object are not parsed again as object headers.
                                         n = n2
                                         Exit For
@@ -657,10 +657,10 @@ Public Class cls_idxPDF
                         For n2 = sval To eval
 
                             Dim strtemp2 As String = State.kl(n2).ToString
-                            ' The first "stream" line hands the rest of the row to GetFlatten,
-                            ' which rebuilds the character map, and no further lines of the
-                            ' row are buffered.
-                            If strtemp2.Contains("stream") Then
+                            ' The first "endstream" line hands the rest of the row to
+                            ' GetFlatten, which rebuilds the character map, and no further
+                            ' lines of the row are buffered.
+                            If strtemp2.Contains("endstream") Then
                                 'ends process of finding text....
 
                                 GetFlatten(n2, eval)
@@ -669,9 +669,9 @@ Public Class cls_idxPDF
                             End If
 
                             ' A "<<" line adds a Chr(1) separator unless the last entry starts
-                            ' with "*". From then on hascheck stays True, so no later line in
-                            ' this row reaches zipbuffer. A count that reaches 0 is set back
-                            ' to 1.
+                            ' with "*". From then on hascheck stays True, so only that line
+                            ' and the ones after it in this row reach zipbuffer. A count that
+                            ' reaches 0 is set back to 1.
                             If strtemp2.Contains("<<") = True Then
                                 Dim flst As Boolean = False
                                 If State.kq.Count > 0 Then
@@ -686,7 +686,7 @@ Public Class cls_idxPDF
                                 End If
                                 hascheck = True
                             End If
-                            If hascheck = False Then
+                            If hascheck = True Then
                                 Try
                                     'filter by ASCII 8 range
                                     Dim x2 As Integer = strtemp2.Length - 1
@@ -722,7 +722,7 @@ Public Class cls_idxPDF
     End Function
 
     ''' <summary>
-    ''' Appends the text found after the first "ET" in s2 to State.kq as one entry ending in LF.
+    ''' Appends the text found after the first "BT" in s2 to State.kq as one entry ending in LF.
     ''' Strings under 4 characters are never searched. An exception, such as a Substring past
     ''' the end, is swallowed and discards everything collected in this call, because the entry
     ''' is added only after the loop.
@@ -733,7 +733,7 @@ Public Class cls_idxPDF
             Dim firstspace As Integer = -1
             For x = 0 To s2.Length - 2
                 If s2.Length >= 4 Then
-                    If s2.Substring(x, 2) = "ET" Then
+                    If s2.Substring(x, 2) = "BT" Then
                         firstspace = x + 2
                         Exit For
                     End If
@@ -757,7 +757,7 @@ Public Class cls_idxPDF
                     ' only "RGB " and "D" are acted on.
                     If y0 < 500 Then
                         If s2.Substring(y0, 1) = "T" Then
-                            If s2.Substring(y0 + 2, 1) = "d" Or s2.Substring(y0 + 2, 1) = "D" Then
+                            If s2.Substring(y0 + 1, 1) = "d" Or s2.Substring(y0 + 1, 1) = "D" Then
                                 Is_overlapignore = True
                                 y0 = y0 + 2
                             ElseIf s2.Substring(y0 + 2, 2) = "TJ" Or s2.Substring(y0 + 2, 2) = "Tj" Then
@@ -839,7 +839,7 @@ Public Class cls_idxPDF
     End Sub
 
     ''' <summary>
-    ''' Decodes literal-string text after a "d" found at or beyond BeginTempX. Each character
+    ''' Decodes the literal strings "(...)" found at or beyond BeginTempX. Each character
     ''' code is mapped through State.kp, and only letters, digits, punctuation and spaces are
     ''' kept. A code at or above State.kp.Count throws, and the Catch returns what was collected
     ''' so far.
@@ -850,7 +850,7 @@ Public Class cls_idxPDF
             Application.DoEvents()
             For x = BeginTempX To s4.Length - 2
                 Dim argument As Boolean = False
-                If s4.Substring(x, 1) = "d" Then
+                If s4.Substring(x, 1) = "(" Then
                     For y = x + 1 To s4.Length - 2
                         If s4.Substring(y, 1) = "[" Then
 
@@ -870,7 +870,7 @@ Public Class cls_idxPDF
                             If vol_Kill_Process <> 0 Then Exit For
                             Dim mystring2 As String = String.Empty
                             Dim FirstSpace As Boolean = False
-                            If s4.Substring(y, 1) = "(" And argument = False Then
+                            If s4.Substring(y, 1) = ")" And argument = False Then
                                 For n = 1 To y - x - 1
                                     Dim tempchar As String = Convert.ToChar(CInt(State.kp.Item(AscW(s4.Substring(x + n, 1)))))
                                     If Char.IsLetterOrDigit(CChar(tempchar)) = True Or Char.IsPunctuation(CChar(tempchar)) = True Or tempchar = " " Then

@@ -1,6 +1,7 @@
 ''' <summary>
-''' data/ holds three small PDFs: plain.pdf (two pages, plain content streams), flate.pdf (two
-''' pages, FlateDecode streams) and many.pdf (three pages and 24 objects).
+''' data/ holds four small PDFs: plain.pdf (two pages, plain content streams), flate.pdf (two
+''' pages, FlateDecode streams), many.pdf (three pages and 24 objects) and crlf.pdf (two pages,
+''' CRLF line ends, FlateDecode streams whose /Length is an indirect object).
 ''' </summary>
 Public Class PdfTests
     Private Shared Function Data(ByVal name As String) As String
@@ -33,10 +34,12 @@ Public Class PdfTests
     End Sub
 
     <Fact>
-    Public Sub GetPDFReadsEachFileToItsEndAndReleasesIt()
-        For Each name In {"plain.pdf", "flate.pdf", "many.pdf"}
-            Assert.NotNull(New cls_idxPDF().GetPDF(Data(name)))
-            AssertReleased(Data(name))
+    Public Sub GetPDFGivesEachPagesTextInOrderAndReleasesTheFile()
+        For Each pages In {({"plain.pdf", "Hello World", "Second page"}), ({"flate.pdf", "Compressed text", "More here"}),
+                           ({"many.pdf", "Page one", "Page two", "Page three"}), ({"crlf.pdf", "Indirect one", "Indirect two"})}
+            Dim text = New cls_idxPDF().GetPDF(Data(pages(0)))
+            Assert.Equal(String.Join(vbLf, pages.Skip(1)) & vbLf, text.Replace(Chr(1), ""))
+            AssertReleased(Data(pages(0)))
         Next
         Assert.Equal("", New cls_idxPDF().GetPDF(Data("missing.pdf")))
         Dim notPdf = Path.GetTempFileName()
