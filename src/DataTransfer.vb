@@ -218,7 +218,7 @@ Friend NotInheritable Class DataFileHandler : Implements IDisposable
         Return Path.Combine(_idxMem.DB.PathName, _idxMem.DB.FileName)
     End Function
 
-    Private Function IsFileFormat() As Boolean
+    Friend Function IsFileFormat() As Boolean
         Select Case _idxMem.DB.DBFormat
             Case idxMemObj.IdxMem.dbFormat.TAB, idxMemObj.IdxMem.dbFormat.CSV, idxMemObj.IdxMem.dbFormat.TEXT
                 Return True

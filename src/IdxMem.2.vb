@@ -560,6 +560,8 @@ Public Class IdxMem
                 Engine._fileReader = Nothing
                 Engine._gzipStream = Nothing
                 Engine._fileStream = Nothing
+                ' The merge ends here, so the next Write writes this table to its own file.
+                MergeSource = Nothing
                 Return True
             Else
                 Throw New InvalidOperationException("No merge in effect")
@@ -577,7 +579,7 @@ Public Class IdxMem
 
     ''' <summary>
     ''' A merged read is always compressed. MergeSource stays set after the call, and ReadMergeClose
-    ''' relies on it to release the streams.
+    ''' relies on it to release the streams, then clears it.
     ''' </summary>
     Public Function ReadMerge(ByVal TableToRead As IdxMem) As Integer
         Try
@@ -680,7 +682,7 @@ Public Class IdxMem
 
     ''' <summary>
     ''' Sets MergeSource and writes. The writer, gzip and file streams are released by
-    ''' WriteMergeClose.
+    ''' WriteMergeClose, which then clears MergeSource.
     ''' </summary>
     Public Function WriteMerged(ByVal TabToWrite As IdxMem) As Integer
         Try
@@ -719,6 +721,8 @@ Public Class IdxMem
                 Engine._fileWriter = Nothing
                 Engine._gzipStream = Nothing
                 Engine._fileStream = Nothing
+                ' The merge ends here, so the next Write writes this table to its own file.
+                MergeSource = Nothing
                 Return True
             Else
                 Throw New InvalidOperationException("No merge in effect")
@@ -735,8 +739,9 @@ Public Class IdxMem
     End Function
 
     ''' <summary>
-    ''' Write protocol: rename the current file to .SaveStart, write a new one, then delete
-    ''' .SaveStart. If WriteAll throws, the .SaveStart copy survives and the next Read restores it.
+    ''' Write protocol for TAB, CSV and TEXT: rename the current file to .SaveStart, write a new one,
+    ''' then delete .SaveStart. If WriteAll throws, the .SaveStart copy survives and the next Read
+    ''' restores it. A database format leaves its file in place and goes straight to the INSERT.
     ''' </summary>
     Public Function Write() As Integer
         Try
@@ -751,11 +756,11 @@ Public Class IdxMem
             Dim SaveName As String = DB.PathName & "\" & DB.FileName
 
             ' A stale .SaveStart is removed first, because renaming onto an existing name fails.
-            If MyServices2.GetComputer().FileSystem.FileExists(SaveName & ".SaveStart") Then
+            If Engine.IsFileFormat() AndAlso MyServices2.GetComputer().FileSystem.FileExists(SaveName & ".SaveStart") Then
                 MyServices2.GetComputer().FileSystem.DeleteFile(SaveName & ".SaveStart", FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently, FileIO.UICancelOption.DoNothing)
             End If
 
-            If MyServices2.GetComputer().FileSystem.FileExists(SaveName) Then
+            If Engine.IsFileFormat() AndAlso MyServices2.GetComputer().FileSystem.FileExists(SaveName) Then
                 MyServices2.GetComputer().FileSystem.RenameFile(SaveName, DB.FileName & ".SaveStart")
             End If
 

@@ -221,6 +221,7 @@ Public Class a_idxMemSort
             KeyLookup = Nothing
             If Not ss.ListView Is Nothing Then If Not ss.ListView.MyListview Is Nothing Then ss.ListView.HasSortOrder = True
             Dim outset As New a_idxMemSet
+            Dim outChanges As New a_idxMemSet
             Me.KeyLookupWithIndex = New a_idxMemSet
             KeyLookup = New a_idxMemSet
             Try
@@ -270,6 +271,7 @@ Public Class a_idxMemSort
                         ss.CurrentIndex = zTmp_KeyLookupWithIndex
                         ss.CurrentRecord = CType(ss.DataHolder.Item(ss.CurrentIndex), a_idxMemSet)
                         outset.Add(ss.CurrentRecord)
+                        outChanges.Add(ss.ChangeLog(zTmp_KeyLookupWithIndex))
                         ' SourceIndexes maps a list position to the row's position before
                         ' sorting. It is written only while the sorted count stays within its
                         ' size.
@@ -290,6 +292,8 @@ Public Class a_idxMemSort
                 ss.DataHolder = Nothing
                 ' REFERENCING NEW SORTED
                 ss.DataHolder = outset
+                ' Each record's change mark moves with it, so Update still finds it.
+                ss.ChangeLog = outChanges
 
                 ' From here on, DataHolder is the sorted set. CurrentIndex and CurrentRecord
                 ' are left on the last row visited.

@@ -1366,7 +1366,7 @@ ExitSub:
                             Dim tmpSnglInt As Short
                             If Short.TryParse(TmpVal, tmpSnglInt) Then TmpVal = tmpSnglInt.ToString(Me.a_IdxMem.Setup.Schema.IndexSet06(idx))
                         Case IdxMem.DataType.Numeric
-                            Dim tmpInt As Integer
+                            Dim tmpInt As Int64
                             If Int64.TryParse(TmpVal, tmpInt) Then TmpVal = tmpInt.ToString(Me.a_IdxMem.Setup.Schema.IndexSet06.Item(idx))
                         Case IdxMem.DataType.DateTime, IdxMem.DataType.DateOnly, IdxMem.DataType.TimeOnly
                             Dim TmpDate As Date

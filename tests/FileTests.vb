@@ -185,6 +185,26 @@ Public Class FileTests
     End Sub
 
     <Fact>
+    Public Sub WriteAfterAMergeWritesTheTablesOwnFile()
+        Dim box = Table(IdxMem.dbFormat.TAB, "m.gz", True)
+        Assert.Equal(4, box.WriteMerged(Table(IdxMem.dbFormat.TAB, "x", True)))
+        Assert.True(box.WriteMergeClose())
+        Dim reader = Table(IdxMem.dbFormat.TAB, "m.gz", True)
+        Assert.Equal(4, reader.ReadMerge(Table(IdxMem.dbFormat.TAB, "x")))
+        Assert.True(reader.ReadMergeClose())
+        reader.Data.DeleteLastEntry()
+        reader.DB.FileName = Path.Combine(folder, "r.gz")
+        Assert.Equal(3, reader.Write())
+        Assert.Equal(4, box.Write())
+        Dim back = Table(IdxMem.dbFormat.TAB, "m.gz")
+        Assert.Equal(4, back.Read())
+        Assert.Equal(AllRows, Contents(back))
+        back.DB.FileName = Path.Combine(folder, "r.gz")
+        back.DB.UseCompression = True
+        Assert.Equal(3, back.Read())
+    End Sub
+
+    <Fact>
     Public Sub UpdateReplacesStoredRecordsByKey()
         Table(IdxMem.dbFormat.TAB, "u.tab", True).Write()
         Dim t = Table(IdxMem.dbFormat.TAB, "u.tab")
@@ -201,6 +221,23 @@ Public Class FileTests
         back.Read()
         Assert.Equal("1|Ann Updated|says ""hi"", ok;2|Bob|;3|Cee|a,b;4|Dee2|x", Contents(back))
         Assert.Equal(1, t.Update.Update())
+    End Sub
+
+    <Fact>
+    Public Sub UpdateFindsAChangeMadeBeforeASort()
+        Table(IdxMem.dbFormat.TAB, "s.tab", True).Write()
+        Dim t = Table(IdxMem.dbFormat.TAB, "s.tab")
+        t.Read()
+        t.Update.AddUpdateKey(0)
+        t.Index = 2 : t(1) = "Cee"
+        t.Sort.Initialize()
+        t.Sort.Add(0, 0)
+        t.Sort.Sort_By = Windows.Forms.SortOrder.Descending
+        Assert.True(t.Sort.Sort())
+        Assert.Equal(1, t.Update.Update())
+        Dim back = Table(IdxMem.dbFormat.TAB, "s.tab")
+        back.Read()
+        Assert.Equal("1|Ann Lee|says ""hi"", ok;2|Bob|;3|Cee|a,b;4|Dee|x", Contents(back))
     End Sub
 
     <Fact>

@@ -58,6 +58,15 @@ Public Class ListViewTests
     End Sub
 
     <Fact>
+    Public Sub ShowsANumericBeyondInt32InItsFormat()
+        t.Index = 0
+        t(1) = "5200000000"
+        t.ListView.Setup(1) = "#,##0"
+        Assert.Equal(0, t.ListView.Load())
+        Assert.Equal("5,200,000,000", view.Items(0).SubItems(1).Text)
+    End Sub
+
+    <Fact>
     Public Sub ForbidResizeUndoesAUserResize()
         Dim width As Integer, cancelled As Boolean
         t.ListView.Load()

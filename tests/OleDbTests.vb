@@ -47,6 +47,21 @@ Public Class OleDbTests
     End Sub
 
     <Fact>
+    Public Sub WriteLeavesTheDatabaseFileAtItsName()
+        Dim fileName = Path.Combine(Path.GetTempPath(), "keep-" & Guid.NewGuid.ToString("N") & ".mdb")
+        File.WriteAllText(fileName, "")
+        Try
+            Dim t = Table(IdxMem.dbFormat.Mdb)
+            t.DB.FileName = fileName
+            Assert.Equal(-1, t.Write())
+            Assert.True(File.Exists(fileName))
+            Assert.False(File.Exists(fileName & ".SaveStart"))
+        Finally
+            File.Delete(fileName)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub TableExistsLooksAtTheFileOrTheSchema()
         Dim folder = Path.GetTempPath()
         Dim fileName = Path.Combine(folder, "exists-" & Guid.NewGuid.ToString("N") & ".tab")
