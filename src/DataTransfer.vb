@@ -843,24 +843,26 @@ Friend NotInheritable Class DataFileHandler : Implements IDisposable
 #Region "IDisposible Members"
 
     ''' <summary>
-    ''' Each resource is disposed once and its field set to Nothing, so a repeat call skips it. Any
-    ''' exception is swallowed, so Dispose never throws.
+    ''' Each resource is disposed once and its field set to Nothing, so a repeat call skips it. The
+    ''' file's reader or writer goes first, then the gzip stream and the file stream beneath it, so
+    ''' buffered data reaches the file. Any exception is logged, so Dispose never throws.
     ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         Try
-            If Me._fileStream IsNot Nothing Then Me._fileStream.Dispose() : Me._fileStream = Nothing
-            If Me._command IsNot Nothing Then Me._command.Dispose() : Me._command = Nothing
-            If Me._connection IsNot Nothing Then Me._connection.Dispose() : Me._connection = Nothing
-            If Me._reader IsNot Nothing Then Me._reader.Dispose() : Me._reader = Nothing
-            If Me._writer IsNot Nothing Then Me._writer.Dispose() : Me._writer = Nothing
-
-            If Me._gzipStream IsNot Nothing Then Me._gzipStream.Dispose() : Me._gzipStream = Nothing
             If Me._fileReader IsNot Nothing Then Me._fileReader.Dispose() : Me._fileReader = Nothing
             If Me._fileWriter IsNot Nothing Then Me._fileWriter.Dispose() : Me._fileWriter = Nothing
+            If Me._gzipStream IsNot Nothing Then Me._gzipStream.Dispose() : Me._gzipStream = Nothing
+            If Me._fileStream IsNot Nothing Then Me._fileStream.Dispose() : Me._fileStream = Nothing
+
+            If Me._reader IsNot Nothing Then Me._reader.Dispose() : Me._reader = Nothing
+            If Me._writer IsNot Nothing Then Me._writer.Dispose() : Me._writer = Nothing
+            If Me._command IsNot Nothing Then Me._command.Dispose() : Me._command = Nothing
+            If Me._connection IsNot Nothing Then Me._connection.Dispose() : Me._connection = Nothing
 
             ' This runs only if every disposal above succeeded.
             GC.SuppressFinalize(Me)
         Catch ex As Exception
+            Utilities.LogException(ex, String.Empty)
         End Try
     End Sub
 

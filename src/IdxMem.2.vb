@@ -415,7 +415,7 @@ Public Class IdxMem
                 Engine._hasHeader = False
             Catch ex As Exception
                 Utilities.LogException(ex, String.Empty)
-                Index = eField.FieldIsNotDefined
+                AsyncIndex = eField.FieldIsNotDefined
             End Try
         End Get
         Set(value As Integer)
@@ -628,6 +628,7 @@ Public Class IdxMem
             ' the engine call.
             Util.LoadValueSet()
             If Engine.PrepareInsert() = False Then
+                DB.WriteOptions.AppendRecords = False
                 Return -1
             Else
                 InsertAll = Engine.WriteAll(False)
@@ -635,6 +636,7 @@ Public Class IdxMem
             DB.WriteOptions.AppendRecords = False
             Util.SaveValueSet()
         Catch ex As Exception
+            DB.WriteOptions.AppendRecords = False
             If Debug._debugEnabled = False Then
                 Debug.Exception = ex
                 Return -1
@@ -663,6 +665,7 @@ Public Class IdxMem
 
             Util.LoadValueSet()
             If Engine.PrepareInsert() = False Then
+                DB.WriteOptions.AppendRecords = False
                 Return -1
             Else
                 InsertSQLAtIndex = Engine.WriteAll(True)
@@ -670,6 +673,7 @@ Public Class IdxMem
             Util.SaveValueSet()
             DB.WriteOptions.AppendRecords = False
         Catch ex As Exception
+            DB.WriteOptions.AppendRecords = False
             If Debug._debugEnabled = False Then
                 Debug.Exception = ex
                 Return -1

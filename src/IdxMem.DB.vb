@@ -186,7 +186,7 @@ Public Class a_idxMem_DB
                     Me.a_FileName = String.Empty
                 End If
             Catch ex As Exception
-
+                Utilities.LogException(ex, String.Empty)
             End Try
         End Set
     End Property
@@ -352,7 +352,7 @@ Public Class a_idxMem_DB
             schemaTable = Nothing
             If Me.IM.DB.a_DbFormat = IdxMem.dbFormat.Mdb Or Me.IM.DB.a_DbFormat = IdxMem.dbFormat.Jet Then
                 ' A new connection object is created and opened for each call. It is closed at the
-                ' end of the schema scan only when no exception occurs first.
+                ' end of the schema scan, or by the catch below when an exception occurs first.
                 Me.IM.Setup.Parent.Engine.CreateConnectionObject(False)
                 Dim connection As OleDbConnection = Me.IM.Setup.Parent.Engine._connection
                 connection.Open()
@@ -394,6 +394,7 @@ Public Class a_idxMem_DB
             End If
 
         Catch tableException As Exception
+            If Me.IM.Engine._connection IsNot Nothing Then Me.IM.Engine._connection.Close()
             ' In non-silent mode only the message is rethrown and the original stack trace is
             ' lost. In silent mode the error is logged and False is returned.
             If Not Me.IM.Debug._debugEnabled Then

@@ -34,12 +34,12 @@ Public Class a_idxMemCompress
 
             Select Case Me.IM.DB.DBFormat
                 Case IdxMem.dbFormat.TAB
+                    Dim outputFile As FileStream = Nothing
                     Try
-                        Dim outputFile As New FileStream(Me.IM.DB.PathName & StringLookup.GetString(-101230494) & Me.IM.DB.FileName, FileMode.Create)
+                        outputFile = New FileStream(Me.IM.DB.PathName & StringLookup.GetString(-101230494) & Me.IM.DB.FileName, FileMode.Create)
                         Dim compressedStream As GZipStream = New GZipStream(outputFile, CompressionMode.Compress)
-                        outputFile.Dispose()
-                        outputFile = Nothing
-                        Dim writer As New StreamWriter(compressedStream)
+                        ' The encoded bytes are written as they are.
+                        Dim writer As New BinaryWriter(compressedStream)
 
                         Dim header As String = String.Empty
                         ' Empty field names are skipped. Each name is followed by SpacerCharA, and
@@ -78,14 +78,16 @@ Public Class a_idxMemCompress
 
                         writer.Dispose()
                         writer = Nothing
-
+                        outputFile.Dispose()
+                        outputFile = Nothing
 
                     Catch writeException As Exception
-
+                        ' The file is released, so a later call can write it again.
+                        If outputFile IsNot Nothing Then outputFile.Dispose()
                         If Not Me.IM.Debug._debugEnabled Then
                             Me.IM.Debug.Exception = writeException
-                            ' This rethrow is caught by the outer catch, which only logs it.
-                            ' Debug.Exception keeps the original for inspection.
+                            ' This rethrow is caught by the outer catch, which logs it and
+                            ' returns False. Debug.Exception keeps the original for inspection.
                             Throw New InvalidOperationException(writeException.Message)
                         Else
                             Utilities.LogException(writeException, String.Empty)
@@ -100,6 +102,7 @@ Public Class a_idxMemCompress
 
         Catch formatException As Exception
             Utilities.LogException(formatException, String.Empty)
+            RetVal = False
         End Try
         Return RetVal
     End Function

@@ -417,6 +417,7 @@ Public Class a_idxMemData
     Public Sub Clear(ByVal ClearLvwColumns As Boolean)
         Try
             _IdxMem.DataHolder = New a_idxMemSet
+            _IdxMem.ChangeLog = New a_idxMemSet
             _IdxMem.RecordCount = 0
             ' The list view is cleared only when one is attached. ClearLvwColumns decides whether
             ' its columns go too.
@@ -432,11 +433,13 @@ Public Class a_idxMemData
     End Sub
 
     ''' <summary>
-    ''' Resets only the records and the count. Any attached list view keeps what it shows.
+    ''' Resets only the records, their change marks and the count. Any attached list view keeps
+    ''' what it shows.
     ''' </summary>
     Public Sub ClearDataOnly()
         Try
             _IdxMem.DataHolder = New a_idxMemSet
+            _IdxMem.ChangeLog = New a_idxMemSet
             _IdxMem.RecordCount = 0
         Catch ex As Exception
             If _IdxMem.Debug._debugEnabled = False Then

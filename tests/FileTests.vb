@@ -119,6 +119,9 @@ Public Class FileTests
         Assert.True(t.DB.ReadOptions(1))
         Assert.Equal(3, t.Read())
         Assert.Equal("1|Ann Lee|says ""hi"", ok;2|Bob|;4|Dee|x", Contents(t))
+        t.DB.ReadOptions(1) = False
+        Assert.False(t.DB.ReadOptions(1))
+        Assert.Equal(4, t.Read())
         t.DB.ReadOptions.CancelRequest = True
         Assert.Equal(0, t.Read())
         Assert.False(t.DB.ReadOptions.CancelRequest)
@@ -156,6 +159,14 @@ Public Class FileTests
         Dim compress As New a_idxMemCompress(back)
         Assert.Equal(8, compress.ReadCompressed())
         Assert.False(compress.WriteCompressed())
+        back.Debug.DebugMode = False
+        Assert.False(compress.WriteCompressed())
+        ' With no records, only the header is written, and the file is gzip that reads back.
+        back.Data.Clear(False)
+        Assert.True(compress.WriteCompressed())
+        Using reader As New StreamReader(New Compression.GZipStream(File.OpenRead(Path.Combine(folder, "c.tab")), Compression.CompressionMode.Decompress))
+            Assert.Equal("IdýNameýNoteýþ", reader.ReadToEnd())
+        End Using
     End Sub
 
     <Fact>
@@ -182,6 +193,11 @@ Public Class FileTests
         second.Index = 0
         Assert.Equal("k1", second(0))
         Assert.False(Table(IdxMem.dbFormat.TAB, "m.gz").ReadMergeClose())
+        ' Dispose in place of WriteMergeClose still leaves every table in the file.
+        Dim disposed = Table(IdxMem.dbFormat.TAB, "d.gz")
+        Assert.Equal(4, disposed.WriteMerged(Table(IdxMem.dbFormat.TAB, "x", True)))
+        disposed.Dispose()
+        Assert.Equal(4, Table(IdxMem.dbFormat.TAB, "d.gz").ReadMerge(Table(IdxMem.dbFormat.TAB, "x")))
     End Sub
 
     <Fact>
@@ -238,6 +254,24 @@ Public Class FileTests
         Dim back = Table(IdxMem.dbFormat.TAB, "s.tab")
         back.Read()
         Assert.Equal("1|Ann Lee|says ""hi"", ok;2|Bob|;3|Cee|a,b;4|Dee|x", Contents(back))
+    End Sub
+
+    <Fact>
+    Public Sub ClearingDropsTheChangeMarks()
+        Table(IdxMem.dbFormat.TAB, "c.tab", True).Write()
+        Dim t = Table(IdxMem.dbFormat.TAB, "c.tab")
+        t.Update.AddUpdateKey(0)
+        For Each clear As Action In {Sub() t.Data.Clear(False), Sub() t.Data.ClearDataOnly()}
+            t.Read()
+            t.Index = 1 : t(1) = "Bob Changed"
+            clear()
+            t.Data.Add()
+            t(0) = "1" : t(1) = "Ann Changed"
+            Assert.Equal(1, t.Update.Update())
+            ' The copy at record 1 is new and unchanged: the mark made before the clear is gone.
+            t.Data.CopyAndAdd()
+            Assert.Equal(0, t.Update.Update())
+        Next
     End Sub
 
     <Fact>
