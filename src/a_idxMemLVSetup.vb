@@ -187,6 +187,7 @@ Public Class a_idxMemLVSetup
 
                 Mem.ListView.idxMemHandlingEvent = False
             Catch ex As Exception
+                Mem.ListView.idxMemHandlingEvent = False
                 Utilities.LogException(ex, String.Empty)
             End Try
 

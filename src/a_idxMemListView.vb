@@ -166,7 +166,7 @@ Public Class a_idxMemListView
         Set(ByVal Value As Windows.Forms.ContextMenuStrip)
             Try
                 Me.a_idxMemHandlingEvent = True
-                If Me.a_cxtMenu Is Nothing Then
+                If Value Is Nothing Then
                 Else
                     Me.a_cxtMenu = Value
                 End If
@@ -484,7 +484,7 @@ ExitSub:
             If Me.BuildItem() = -1 Then
                 Return Nothing
             End If
-            Me._rowMap.Add(Me.a_IdxMem.CurrentIndex)
+            Me._rowMap.Add(Me.a_lvwView.Items.Count + Me.ListBuffer.Count - 1)
             Me.a_idxMemHandlingEvent = False
         Catch ex As Exception
             If Me.a_IdxMem.Debug._debugEnabled = False Then
@@ -862,13 +862,13 @@ ExitSub:
             End If
             Try
                 ' Val reads the leading number of the key text and gives 0 for text that starts
-                ' with none, so such a row maps to record 0. Failures in this block are ignored
-                ' and do not return -1.
+                ' with none, so such a row maps to record 0. A key outside the records returns
+                ' -1 and leaves the current record as it was.
                 GetIndex = CInt(Val(Me.MyListview.Items.Item(ListViewRow).SubItems(Me._keyColumn).Text))
+                Me.a_IdxMem.CurrentRecord = DirectCast(Me.a_IdxMem.DataHolder(GetIndex), a_idxMemSet) 'Update current record
                 Me.a_IdxMem.CurrentIndex = GetIndex
-                Me.a_IdxMem.CurrentRecord = DirectCast(Me.a_IdxMem.DataHolder(Me.a_IdxMem.CurrentIndex), a_idxMemSet) 'Update current record
             Catch ex As Exception
-                'Do nothing
+                Return -1
             End Try
         Catch ex As Exception
             Utilities.LogException(ex, String.Empty)
@@ -956,9 +956,9 @@ ExitSub:
                         tmpStartIndex = MyLVI.Index + 1
                         If tmpStartIndex >= lvw.Items.Count Then Exit While
                     End While
-                    ' When no exact match was found and IgnoreCase is False, every row is scanned
+                    ' When no exact match was found and IgnoreCase is True, every row is scanned
                     ' comparing upper-cased text. This pass therefore matches regardless of case.
-                    If MyFind = False And IgnoreCase = False Then 'Fallback on full scan
+                    If MyFind = False And IgnoreCase = True Then 'Fallback on full scan
                         For idx As Integer = 0 To lvw.Items.Count - 1
                             If UCase(lvw.Items.Item(idx).SubItems.Item(SearchFieldEnum).Text) = UCase(SearchString) Then
                                 MyLVI = lvw.Items.Item(idx)
@@ -1064,12 +1064,6 @@ ExitSub:
         ' can stop it.
         Me.Setup.CancelRequest = False
         Dim MyLV As Windows.Forms.ListView = Me.MyListview
-        If StartIndex = 0 Then
-            ' Removing the sorter keeps rows in the order they are added. That way the positions
-            ' written into _rowMap match the real rows.
-            MyLV.ListViewItemSorter = Nothing
-            Me._rowMap = New a_idxMemSet
-        End If
         Try
             ' Kill is read with VolatileRead so a value of &H1 written from another thread is
             ' seen. It is checked again before each column, each record and each built item.
@@ -1091,6 +1085,16 @@ ExitSub:
                 Exit Function
             End If
             Me.ReEntered = True
+            ' A stop left by an earlier fill's Kill or re-entry does not carry into this one.
+            Me.VBStopCall = False
+            ' The map is renewed only here, after the re-entry check, so a call refused above
+            ' leaves the running fill's map alone.
+            If StartIndex = 0 Then
+                ' Removing the sorter keeps rows in the order they are added. That way the positions
+                ' written into _rowMap match the real rows.
+                MyLV.ListViewItemSorter = Nothing
+                Me._rowMap = New a_idxMemSet
+            End If
             MyLV.View = System.Windows.Forms.View.Details
             ' Rows are cleared and columns built only for a fill that starts at record 0. A later
             ' page adds to what is already there.
@@ -1146,9 +1150,9 @@ ExitSub:
             Dim MyCount As Integer = Me.a_IdxMem.DataHolder.Count
             Dim DefaultCount As Integer = MyCount
             If (Me.a_IdxMem.ListView.Setup.MaxRecords > 0) And (Me.a_IdxMem.ListView.Setup.MaxRecords < Me.a_IdxMem.DataHolder.Count) Then
-                ' When the limit is below the record count, only MaxRecords + 1 records are
-                ' visited. With MaxRecords 100 and 500 records, records 0 to 100 are read.
-                MyCount = Me.a_IdxMem.ListView.Setup.MaxRecords + 1
+                ' When the limit is below the record count, only MaxRecords records are
+                ' visited. With MaxRecords 100 and 500 records, records 0 to 99 are read.
+                MyCount = Me.a_IdxMem.ListView.Setup.MaxRecords
                 DefaultCount = MyCount
             End If
 
@@ -1179,9 +1183,9 @@ ExitSub:
             Dim SyncCount As Integer = 0
             Dim RequestedCount As Integer = DefaultCount
             ' A page is StartIndex plus MaxRecords records. StartIndex 200 and MaxRecords 50 read
-            ' records 200 to 249. With MaxRecords 0, the loop runs from StartIndex up to the count
-            ' worked out above.
-            If MaxRecords > 0 Then RequestedCount = StartIndex + MaxRecords
+            ' records 200 to 249, and a last page stops at the last record. With MaxRecords 0, the
+            ' loop runs from StartIndex up to the count worked out above.
+            If MaxRecords > 0 Then RequestedCount = Math.Min(StartIndex + MaxRecords, Me.a_IdxMem.DataHolder.Count)
             Me.ListBuffer = New Generic.List(Of ListViewItem)
             'Loop on idxMem collection
             For idx As Integer = StartIndex To RequestedCount - 1
@@ -1296,6 +1300,7 @@ ExitSub:
         Catch ex As Exception
             If Me.a_IdxMem.Debug._debugEnabled = False Then
                 a_IdxMem.Debug.Exception = ex
+                Me.ReEntered = False
                 Throw New InvalidOperationException(ex.Message())
             Else
                 Utilities.LogException(ex, String.Empty)
@@ -1355,7 +1360,7 @@ ExitSub:
                             End If
                         Case IdxMem.DataType.Boolean_
                             Dim tmpBit As Boolean
-                            If Boolean.TryParse(TmpVal, tmpBit) Then TmpVal = tmpBit.ToString(Me.a_IdxMem.Setup.Schema.IndexSet06(idx))
+                            If Boolean.TryParse(TmpVal, tmpBit) Then TmpVal = Format(tmpBit, Me.a_IdxMem.Setup.Schema.IndexSet06(idx))
                         Case IdxMem.DataType.Tiny
                             Dim tmpTynInt As Byte
                             If Byte.TryParse(TmpVal, tmpTynInt) Then TmpVal = tmpTynInt.ToString(Me.a_IdxMem.Setup.Schema.IndexSet06(idx))

@@ -44,26 +44,38 @@ Public Class ListViewTests
         t.ListView.Load(0, 3)
         t.ListView.Load(3, 3)
         Assert.Equal("pear,apple,Fig,apple,kiwi,banana", Texts(0))
+        t.ListView.Load(6, 3)
+        t.ListView.Load(9, 5)
+        Assert.Equal("pear,apple,Fig,apple,kiwi,banana,Apple,date,fig,cherry,grape,lemon", Texts(0))
         t.ListView.LoadUsingKey(0, "apple")
         Assert.Equal("1,3", Texts(4))
         t.ListView.Setup.MaxRecords = 4
         t.ListView.Load()
-        Assert.Equal(5, view.Items.Count)
+        Assert.Equal(4, view.Items.Count)
         t.ListView.Setup.MaxRecords = 0
         t.Index = 5
         t(1) = ""
         t.ListView.Setup.SkipFieldIsBlank = 1
         t.ListView.Load()
         Assert.DoesNotContain("banana", Texts(0))
+        t.ListView.Setup.SetColumnWidth(9) = 10
+        Assert.False(t.ListView.idxMemHandlingEvent)
+        Dim menu As New ContextMenuStrip
+        t.ListView.ContextMenu = menu
+        Assert.Same(menu, t.ListView.ContextMenu)
     End Sub
 
     <Fact>
-    Public Sub ShowsANumericBeyondInt32InItsFormat()
+    Public Sub ShowsTypedValuesInTheirFormats()
         t.Index = 0
         t(1) = "5200000000"
         t.ListView.Setup(1) = "#,##0"
+        t(0) = "True"
+        t.Setup.SetFieldType(0) = IdxMem.DataType.Boolean_
+        t.ListView.Setup(0) = "Yes/No"
         Assert.Equal(0, t.ListView.Load())
         Assert.Equal("5,200,000,000", view.Items(0).SubItems(1).Text)
+        Assert.Equal("Yes", view.Items(0).Text)
     End Sub
 
     <Fact>
@@ -114,8 +126,8 @@ Public Class ListViewTests
         t.Index = 0
         Assert.Equal(4, t.ListView.FindIndex(0, "kiwi", True))
         Assert.Equal(4, t.ListView.FindListViewIndex(0, "kiwi", True))
-        Assert.Equal(-1, t.ListView.FindIndex(0, "KIWI", True))
-        Assert.Equal(4, t.ListView.FindIndex(0, "KIWI", False))
+        Assert.Equal(4, t.ListView.FindIndex(0, "KIWI", True))
+        Assert.Equal(-1, t.ListView.FindIndex(0, "KIWI", False))
         Assert.Equal(-1, t.ListView.FindIndex(9, "kiwi", False))
         Dim external As New ListView With {.View = System.Windows.Forms.View.Details}
         For Each row In {({"x", "", "", "", "7"}), ({"kiwi", "", "", "", "4"})}
@@ -123,7 +135,18 @@ Public Class ListViewTests
         Next
         Assert.Equal(1, t.ListView.FindListViewIndex(external, 0, "kiwi"))
         Assert.Equal(4, t.ListView.FindIndex(external, 0, "kiwi"))
-        Assert.Equal(-1, t.ListView.FindListViewIndex(external, 0, "KIWI"))
+        Assert.Equal(1, t.ListView.FindListViewIndex(external, 0, "KIWI"))
+    End Sub
+
+    <Fact>
+    Public Sub AnAddedRowMapsToItsRowAfterAFilteredFill()
+        t.ListView.LoadUsingKey(0, "apple")
+        t.Index = 3
+        t.Data.CopyAndAdd()
+        t(0) = "zed"
+        Assert.True(t.ListView.AddFromidxMem())
+        Assert.True(t.ListView.AddFromidxMemDisplay())
+        Assert.Equal(2, t.ListView.FindIndex(0, "zed", False))
     End Sub
 
     <Fact>
@@ -209,5 +232,32 @@ Public Class ListViewTests
         Assert.Equal(0, view.Items.Count)
         t.ListView.Kill = 1
         Assert.Equal(-1, t.ListView.Load())
+        t.ListView.Kill = 0
+        t.Progress.ProgressForm = Nothing
+        t.ListView.Load()
+        Assert.Equal(12, view.Items.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ALoadAfterAReEntryOrAnErrorFills()
+        Dim label As New Label
+        t.Progress.ProgressForm = form
+        t.Progress.ProgressLabel = label
+        Dim inner As Integer = 0, changes As Integer = 0
+        Dim reEnter As EventHandler = Sub()
+                                          changes += 1
+                                          If changes = 3 Then inner = t.ListView.Load()
+                                      End Sub
+        AddHandler label.TextChanged, reEnter
+        Assert.NotEqual(-1, t.ListView.Load())
+        Assert.Equal(-1, inner)
+        RemoveHandler label.TextChanged, reEnter
+        Dim fail As EventHandler = Sub() Throw New ArgumentException("handler")
+        AddHandler label.TextChanged, fail
+        t.Debug.DebugMode = False
+        Assert.Throws(Of InvalidOperationException)(Function() t.ListView.Load())
+        RemoveHandler label.TextChanged, fail
+        Assert.NotEqual(-1, t.ListView.Load())
+        Assert.Equal(12, view.Items.Count)
     End Sub
 End Class
