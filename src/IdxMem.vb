@@ -101,11 +101,10 @@ Public Class a_idxMemSort
             End If
             m_idxMemSort_Fixed = False
         Catch ex As System.Exception
-            ' A null reference shows a message box and then ends the whole process. Every
-            ' other error is rethrown with only its message kept.
+            ' A null reference shows a message box first. Every error is then rethrown with only
+            ' its message kept.
             If ex.Message.Contains("Object reference not set to an instance of an object") Then
                 MsgBox("Sort failed. This may have been caused by the use of the idxMemError object (if enabled), since the last value in the error object after Setcursor = DataHolder.count - 1 and -1 (the AddError method will always have a value for the last row in the error object and -1 for the rest). Please do not create_multiple idxMem objects in the same code source file.")
-                Process.GetCurrentProcess.Kill()
             End If
             ss.Debug.Exception = ex
             Throw New InvalidOperationException(ex.Message)
@@ -202,8 +201,9 @@ Public Class a_idxMemSort
                 ' A nonzero ShortenFields forces this step. So does a single field wider than
                 ' 256 on more than 5000 rows. The width shrinks to the longest value in the
                 ' data plus one, and is never less than 11: a field of size 300 whose longest
-                ' value is 42 becomes 43.
-                If (FieldSizes.Item(0) > 256 And ss.DataHolder.Count > 5000) Or ShortenFields Then
+                ' value is 42 becomes 43. Only a text key is its raw value; typed keys keep
+                ' their formatted widths.
+                If ((FieldSizes.Item(0) > 256 And ss.DataHolder.Count > 5000) Or ShortenFields) And KeyKind = IdxMem.SortKeyKind.Text Then
                     iSearch = 10
                     For iSearchKey = 0 To ss.DataHolder.Count - 1
                         ss.CurrentIndex = iSearchKey
@@ -381,15 +381,15 @@ Public Class a_idxMemSort
             Catch ex As Exception
                 ' With HandleErrors off, the error is rethrown. Otherwise it is logged, False
                 ' is returned, and Lookup.IsDirty stays set.
-                If ss.Debug._debugEnabled = False Then ss.Debug.Exception = ex : BuildKeys = False : Throw New InvalidOperationException(ex.Message)
+                If ss.Debug._debugEnabled = False Then ss.Debug.Exception = ex : Throw New InvalidOperationException(ex.Message)
                 BuildKeys = False
                 Utilities.LogException(ex, String.Empty)
                 Exit Function
             End Try
             ss.Lookup.IsDirty = False
         Catch ex As Exception
-            ' BuildKeys is still True only for errors raised outside the inner Try, such as in
-            ' the type loop or the width scan.
+            ' BuildKeys is still True for errors raised outside the inner Try, such as in the
+            ' type loop or the width scan, and for the inner Try's rethrow.
             If BuildKeys = True Then ss.Debug.Exception = ex : BuildKeys = False : Throw New InvalidOperationException(ex.Message)
         End Try
     End Function
@@ -546,9 +546,12 @@ Public Class a_idxMemUpdate
                 ss.IsInsertPrepared = True
             End If
             ss.Util.DisableScreenUpdate()
-            If ss.Engine.FastUpdate() = False Then Update = -1 : Exit Function
-            Update = ss.Engine.FastComplete(False)
-            ss.Util.EnableScreenUpdate()
+            Try
+                If ss.Engine.FastUpdate() = False Then Update = -1 : Exit Function
+                Update = ss.Engine.FastComplete(False)
+            Finally
+                ss.Util.EnableScreenUpdate()
+            End Try
             Exit Function
         Catch sysEx As Exception
             If ss.Debug._debugEnabled = False Then ss.Debug.Exception = sysEx : Throw New InvalidOperationException(sysEx.Message)
@@ -565,11 +568,14 @@ Public Class a_idxMemUpdate
                 ss.IsInsertPrepared = True
             End If
             ss.Util.DisableScreenUpdate()
-            If ss.Engine.FastUpdate() = False Then UpdateAtIndex = -1 : Exit Function
-            ' This differs from Update only in passing True to FastComplete and in skipping
-            ' the initialization check.
-            UpdateAtIndex = ss.Engine.FastComplete(True)
-            ss.Util.EnableScreenUpdate()
+            Try
+                If ss.Engine.FastUpdate() = False Then UpdateAtIndex = -1 : Exit Function
+                ' This differs from Update only in passing True to FastComplete and in skipping
+                ' the initialization check.
+                UpdateAtIndex = ss.Engine.FastComplete(True)
+            Finally
+                ss.Util.EnableScreenUpdate()
+            End Try
         Catch sysEx As Exception
             If ss.Debug._debugEnabled = False Then ss.Debug.Exception = sysEx : Throw New InvalidOperationException(sysEx.Message)
             Utilities.LogException(sysEx, String.Empty)

@@ -27,7 +27,7 @@ Public NotInheritable Class MyMsgBox
         f.BringToFront()
         f.TopMost = True
 
-        title = "Msg"
+        If String.IsNullOrEmpty(title) Then title = "Msg"
         Dim result As DialogResult = MessageBox.Show(f, message, title, buttons)
         f.Dispose()
         Return result

@@ -178,7 +178,7 @@ Public Class a_idxMemUtil
       End If
     Catch ex As Exception
       Utilities.LogException(ex, String.Empty)
-      vInString = False
+      vInString = String.Empty
     End Try
 
     Return vInString

@@ -113,10 +113,10 @@ Public Class a_idxMemSetup
                 End If
 
 
-                ' The incoming name is uppercased before the compare, while stored entries are
-                ' the cleaned name s as it was typed.
+                ' The cleaned name s and the stored entries are both uppercased for the compare,
+                ' so "Name" and "NAME" are the same name.
                 For u = 0 To CurrentFieldRegistry._defaultSet.Count - 1
-                    If Value.ToUpper = CurrentFieldRegistry._defaultSet.Item(u) Then
+                    If s.ToUpper = CStr(CurrentFieldRegistry._defaultSet.Item(u)).ToUpper Then
                         Throw New InvalidOperationException("Can't Add Same Field Name Twice")
                     End If
                 Next
@@ -213,9 +213,9 @@ Public Class a_idxMemSetup
                     Throw New InvalidOperationException("Index Must Be Between 0 and " & FieldENum.ToString & " < " & Parent.Setup.CurrentTable._primarySet.Count)
                 End If
 
-                ' Nullability is read from IndexSet08, which AddDBField starts at -1.
-                ' IndexSet09 starts at NoNullsAllowed.
-                i = Schema.IndexSet08(FieldENum)
+                ' Nullability set here is kept in IndexSet08, which AddDBField starts at -1
+                ' (none). Until it is set, the default in IndexSet09, NoNullsAllowed, is read.
+                i = If(CInt(Schema.IndexSet08(FieldENum)) <> -1, Schema.IndexSet08(FieldENum), Schema.IndexSet09(FieldENum))
             Catch ex As Exception
                 Utilities.LogException(ex, String.Empty)
             End Try
@@ -279,9 +279,9 @@ Public Class a_idxMemSetup
                     Throw New InvalidOperationException("Index Must Be Between 0 and " & FieldENum.ToString & " < " & Parent.Setup.CurrentTable._primarySet.Count)
                 End If
 
-                ' The type is kept in IndexSet07, which AddDBField starts at -1. IndexSet02
-                ' starts at DataType.Text.
-                dt = Schema.IndexSet07(FieldENum)
+                ' The type set here is kept in IndexSet07, which AddDBField starts at -1 (none).
+                ' Until it is set, the declared type in IndexSet02, DataType.Text, is read.
+                dt = If(CInt(Schema.IndexSet07(FieldENum)) <> -1, Schema.IndexSet07(FieldENum), Schema.IndexSet02(FieldENum))
             Catch ex As Exception
                 Utilities.LogException(ex, String.Empty)
             End Try
@@ -327,12 +327,13 @@ Public Class a_idxMemSetup
                 ' empty, this line throws and the catch below handles it.
                 CurrentTable = CType(Schema.IndexSet01(0), IndexSetGroup)
                 Parent.SearchSet = CurrentTable._primarySet
-                ' A duplicate name is logged inside ValidateFieldNames rather than thrown, so
-                ' Close still goes on to the connection check.
+                ' A duplicate name throws inside ValidateFieldNames, and the catch below
+                ' handles it before the connection check.
                 ValidateFieldNames()
-                ' A failed check leaves result True. CheckConnection keeps the cause in
+                ' A failed check returns False. CheckConnection keeps the cause in
                 ' Parent.Debug.Exception.
                 If Not CheckConnection() Then
+                    result = False
                     Return result
                 End If
             Catch ex As Exception
@@ -405,9 +406,9 @@ Public Class a_idxMemSetup
         Try
             result = True
             Select Case Parent.DB.DBFormat
-                ' File formats need no connection. Only the other formats connect and open the
-                ' engine connection.
-                Case IdxMem.dbFormat.CSV, IdxMem.dbFormat.TAB, IdxMem.dbFormat.TEXT
+                ' File formats, and a table with no format chosen, need no connection. Only the
+                ' other formats connect and open the engine connection.
+                Case IdxMem.dbFormat.CSV, IdxMem.dbFormat.TAB, IdxMem.dbFormat.TEXT, IdxMem.dbFormat.Unknown
                 Case Else
                     If Not Parent.Engine.Connect(True) Then
                         result = False
@@ -492,7 +493,8 @@ Public Class a_idxMemSetup
                 Return
             Next
         Catch ex As Exception
-            Utilities.LogException(ex, String.Empty)
+            ' Close catches and logs the duplicate name and returns False.
+            Throw
         End Try
     End Sub
 End Class

@@ -22,11 +22,12 @@ Public Class idxMemSortComp
             Dim istr2 As String = CStr(Item2)
             ' The result is negated when either string starts with a character of code 128 or above,
             ' as ListViewItemComparer does.
-            ret = istr1.CompareTo(istr2)
+            ' String.Compare and Left take an empty or missing item as the lowest text.
+            ret = String.Compare(istr1, istr2)
 
-            If istr1.Substring(0, 1) >= ChrW(128) Then
+            If Left(istr1, 1) >= ChrW(128) Then
                 ret = 0 - ret
-            ElseIf istr2.Substring(0, 1) >= ChrW(128) Then
+            ElseIf Left(istr2, 1) >= ChrW(128) Then
                 ret = 0 - ret
             End If
 

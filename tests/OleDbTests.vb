@@ -9,7 +9,7 @@ Public Class OleDbTests
         t.DB.DBFormat = format
         If connectionString <> "" Then t.DB.JETConnectionString = connectionString Else t.DB.FileName = Path.Combine(Path.GetTempPath(), "none.mdb")
         t.DB.TableName = "People"
-        Assert.True(t.Setup.Close())
+        Assert.False(t.Setup.Close())
         t.Data.Add()
         t(0) = "1" : t(1) = "Ann"
         Return t
@@ -23,7 +23,7 @@ Public Class OleDbTests
         Dim memory As New IdxMem
         memory.Setup(0) = "A"
         Assert.True(memory.Setup.Close())
-        Assert.IsType(Of InvalidOperationException)(memory.Debug.Exception)
+        Assert.Null(memory.Debug.Exception)
         Assert.Null(memory.DB.GetOleDBConnection)
     End Sub
 

@@ -26,6 +26,13 @@ Public Class SortLookupTests
         Assert.Equal("0.5,0.99,1.25,1.5,1.5,2,2.5,3.75,4,7,10.25,12", Column(Sorted(SortOrder.None, False, 2), 2))
         Assert.Equal("2020-02-29,2021-01-01,2022-05-05,2023-12-31 23:59,2024-01-15,2024-02-01,2024-03-01 01:00," &
                      "2024-03-01 09:30,2024-03-01 12:00,2024-03-01 13:01,2024-03-01 13:05,2024-06-30", Column(Sorted(SortOrder.None, False, 3), 3))
+        ' ShortenFields narrows only a text key; a numeric key keeps its width.
+        Dim t = Fruit()
+        t.Sort.Initialize()
+        t.Sort.ShortenFields = 1
+        t.Sort.Add(1, 0)
+        Assert.True(t.Sort.Sort())
+        Assert.Equal("1,2,3,3,3,7,8,9,12,40,55,100", Column(t, 1))
     End Sub
 
     <Fact>
@@ -33,6 +40,8 @@ Public Class SortLookupTests
         Assert.Equal("apple,apple,Apple,banana,cherry,date,Fig,fig,grape,kiwi,lemon,pear", Column(Sorted(SortOrder.Ascending, False, 0), 0))
         Assert.Equal("pear,lemon,kiwi,grape,fig,Fig,date,cherry,banana,Apple,apple,apple", Column(Sorted(SortOrder.Descending, False, 0), 0))
         Assert.Equal("100,55,40,12,9,8,7,3,3,3,2,1", Column(Sorted(SortOrder.Descending, False, 1), 1))
+        Dim comparer As Collections.IComparer = New idxMemSortComp(Fruit().Sort)
+        Assert.True(comparer.Compare("", "apple") < 0)
     End Sub
 
     <Fact>

@@ -16,7 +16,7 @@ Public Class TableTests
         t.Setup(1) = "Age"
         t.Setup.SetFieldType(1) = IdxMem.DataType.Numeric
         Assert.True(t.Setup.Close())
-        Assert.Equal(CType(-1, IdxMem.DataType), t.Setup.SetFieldType(1))
+        Assert.Equal(IdxMem.DataType.Text, t.Setup.SetFieldType(1))
         t.Setup(2) = "Late"
         t.Setup.SetFieldType(1) = IdxMem.DataType.Numeric
         t.Setup.SetFieldStringFormat(1) = "000"
