@@ -187,7 +187,7 @@ Public Class cls_idxPDF
                                 If PDFtempb = True Then
                                     'let's try this a different way
                                     Dim imloop As Boolean = False
-                                    Dim imcounters As Integer = 0
+                                    Dim imcounters As Integer = i
                                     Dim imtemp As String = String.Empty
                                     Dim imimfound As Boolean = False
                                     For n = i To State.ks.Length - 1
@@ -220,7 +220,7 @@ Public Class cls_idxPDF
                         End If
                         If PDFwatchtextstart = False Then
                             Dim PDFstreamspot As Integer = PDFpip.IndexOf("stream")
-                            If PDFstreamspot > 0 And (PDFstreamspot + 6) > PDFpip.Length Then
+                            If PDFstreamspot > 0 And (PDFstreamspot + 6) < PDFpip.Length Then
                                 PDFinvokemargintotal = False
                                 Dim PDFtempstring As String = PDFpip.Substring(PDFstreamspot + 6 + 1, PDFpip.Length - 1 - PDFstreamspot - 6)
                                 Dim PDFotherstring As String = PDFpip.Substring(0, PDFstreamspot + 6)
@@ -548,10 +548,10 @@ Public Class cls_idxPDF
                 Dim CheckLen As Integer = 1
                 For n2 = State.kq.Count - 1 To 0 Step -1
                     Application.DoEvents()
-                    ' xprimedege is never reset. Once an entry has more than 200 characters
-                    ' without a space, or a gap of over 200 characters between spaces, that
-                    ' entry and every entry visited after it are left out. For example, a
-                    ' 250-character run with no space ends the output at that entry.
+                    ' xprimedege starts True for each entry. An entry that has more than 200
+                    ' characters without a space, or a gap of over 200 characters between
+                    ' spaces, is left out; the entries after it are still read.
+                    xprimedege = True
                     If State.kq(n2).ToString.Contains(" ") = False And State.kq(n2).ToString.Length > 200 Then xprimedege = False
                     If xprimedege = True Then
                         Dim lastspace As Integer = 0
@@ -581,10 +581,11 @@ Public Class cls_idxPDF
             ' function then returns Nothing rather than an empty string.
             GetPDF = FullText
 
-            'close the stream with the file
-            ClosePdfStream()
         Catch ex As Exception
 
+        Finally
+            'close the stream with the file, whichever way the read ended
+            If State.kn IsNot Nothing Then ClosePdfStream()
         End Try
     End Function
 
@@ -619,7 +620,7 @@ Public Class cls_idxPDF
                             If n3 < 0 Then n3 = 0
                             If n3 > 5 Then n3 = 5
                             For n4 = 0 To n3 - 1
-                                If Val(State.kl(n4).ToString.Substring(n4, 1)) > 128 Then
+                                If Val(State.kl(n2).ToString.Substring(n4, 1)) > 128 Then
                                     n3 = -1
                                     Exit For
                                 End If
@@ -947,7 +948,7 @@ Public Class cls_idxPDF
                             ' Hex runs are padded on the right toward groups of four, and each
                             ' group is one code. For example, "004100" becomes "00410000",
                             ' giving codes 0x0041 and 0x0000.
-                            If nc > 0 Then toCMAP = toCMAP & "000".Substring(0, nc)
+                            If nc > 0 Then toCMAP = toCMAP & "000".Substring(0, 4 - nc)
                             For x = 0 To toCMAP.Length / 4 - 1
                                 Dim minset As String = toCMAP.Substring(CInt(x * 4), 4)
                                 Dim goodflag As Boolean = True

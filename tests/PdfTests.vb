@@ -1,7 +1,8 @@
 ''' <summary>
 ''' data/ holds four small PDFs: plain.pdf (two pages, plain content streams), flate.pdf (two
-''' pages, FlateDecode streams), many.pdf (three pages and 24 objects) and crlf.pdf (two pages,
-''' CRLF line ends, FlateDecode streams whose /Length is an indirect object).
+''' pages, FlateDecode streams), many.pdf (three pages and 24 objects), crlf.pdf (two pages,
+''' CRLF line ends, FlateDecode streams whose /Length is an indirect object) and longrun.pdf (two
+''' pages, the first a run of 250 characters with no space).
 ''' </summary>
 Public Class PdfTests
     Private Shared Function Data(ByVal name As String) As String
@@ -41,6 +42,7 @@ Public Class PdfTests
             Assert.Equal(String.Join(vbLf, pages.Skip(1)) & vbLf, text.Replace(Chr(1), ""))
             AssertReleased(Data(pages(0)))
         Next
+        Assert.Equal("After the run" & vbLf, New cls_idxPDF().GetPDF(Data("longrun.pdf")).Replace(Chr(1), ""))
         Assert.Equal("", New cls_idxPDF().GetPDF(Data("missing.pdf")))
         Dim notPdf = Path.GetTempFileName()
         File.WriteAllText(notPdf, "just text" & vbLf & "not a pdf" & vbLf)
@@ -52,8 +54,7 @@ Public Class PdfTests
     Public Sub KillStopsTheRead()
         Dim pdf As New cls_idxPDF With {.vol_Kill_Process = 1}
         Assert.Equal("", pdf.GetPDF(Data("plain.pdf")))
-        Assert.Null(pdf.State.kk)
-        Assert.True(pdf.ClosePdfStream())
+        Assert.Null(pdf.State.kn)
         AssertReleased(Data("plain.pdf"))
     End Sub
 
