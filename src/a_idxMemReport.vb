@@ -144,6 +144,8 @@ Public Class a_idxMemReport
             If _currentIndex = -1 Then
                 MyMsgBox.Show(StringLookup.GetString(-101245739))
                 System.Diagnostics.Debugger.Break()
+                rptWriteDataAtIndex = False
+                Exit Function
             End If
 
             Call AppendTextAt(DataForReport, _currentIndex)

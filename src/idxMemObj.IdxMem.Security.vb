@@ -38,9 +38,9 @@ Friend NotInheritable Class ConversionHelpers
             Return Nothing
         Else
             Try
-                ' Convert.ToInt32 rounds half to even. A length of 5 gives 2 bytes and drops the
-                ' last character. A length of 7 rounds to 4, and the fourth Substring throws.
-                count = Convert.ToInt32(text.Length / 2)
+                ' An odd length counts its last character as a byte of its own, and that
+                ' Substring throws, so odd-length text is refused.
+                count = Convert.ToInt32(Math.Ceiling(text.Length / 2))
                 ReDim result(count - 1)
                 For index = 0 To count - 1
                     result(index) = Convert.ToByte(text.Substring(index * 2, 2), 16)
@@ -99,8 +99,7 @@ Friend NotInheritable Class ConversionHelpers
         ' regex. The match is anchored at the start, ignores case and stays on one line. With tag
         ' "Row", "[1:Row]data[/1:Row]" matches.
         found = Regex.Match(source, "^(?<row>\[.+?" & tag & "\].+?\[/.+?" & tag & "\])", RegexOptions.IgnoreCase)
-        If found Is Nothing Then Throw New Exception("Error [" & tag & "]Row[/" & tag & "] not found.")
-        ' When nothing matches, the group is empty and an empty string is returned.
+        If Not found.Success Then Throw New Exception("Error [" & tag & "]Row[/" & tag & "] not found.")
         Return found.Groups("row").ToString
     End Function
 
@@ -141,12 +140,11 @@ Friend NotInheritable Class ConversionHelpers
     Friend Shared Function FormatStatus(ByVal text As String, ByVal closing As Boolean) As String
         Dim pattern As String
 
-        ' The patterns have no placeholder, so text never appears in the output. The result is
-        ' always "[/]" or "[]" plus a newline.
+        ' The text goes inside the tag: "Row" gives "[/Row]" or "[Row]" plus a newline.
         If closing Then
-            pattern = "[/]" & System.Environment.NewLine
+            pattern = "[/{0}]" & System.Environment.NewLine
         Else
-            pattern = "[]" & System.Environment.NewLine
+            pattern = "[{0}]" & System.Environment.NewLine
         End If
 
         Dim result As String = String.Format(pattern, text)

@@ -60,13 +60,18 @@ Public Class ipPostIt
                     If tErr = False Then
                         Dim StreamResponse As Stream
                         StreamResponse = HttpWebResp.GetResponseStream
-                        Do Until StreamResponse.Read(ByteSourceData, 0, ByteSourceData.Length) = 0
-                            PostResponse = Encoding.ASCII.GetString(ByteSourceData)
+                        ' Each read goes on after the bytes already read, and a full buffer is
+                        ' doubled, so a reply of any length or in any number of reads is kept whole.
+                        Dim ReadTotal As Integer = 0, ReadCount As Integer = -1
+                        Do Until ReadCount = 0
+                            If ReadTotal = ByteSourceData.Length Then ReDim Preserve ByteSourceData(2 * ReadTotal - 1)
+                            ReadCount = StreamResponse.Read(ByteSourceData, ReadTotal, ByteSourceData.Length - ReadTotal)
+                            ReadTotal += ReadCount
                         Loop
                         PostResponse = CStr(String.Empty)
-                        ' Only the bytes before the first zero byte in the 8192-byte buffer are
-                        ' decrypted. The buffer is zero-filled on creation, so a short reply ends
-                        ' at its own length.
+                        ' Only the bytes before the first zero byte in the buffer are decrypted.
+                        ' The buffer is zero-filled on creation, so a short reply ends at its own
+                        ' length.
                         For looper As Integer = 0 To (ByteSourceData.Length - 1)
                             If ByteSourceData(looper) = CDbl(Hex(0)) Then
                                 Exit For
@@ -81,7 +86,7 @@ Public Class ipPostIt
                         Return True
                     End If
                 Catch ex2 As Exception
-
+                    Return False
                 Finally
                 End Try
                 Return True

@@ -84,9 +84,25 @@ Public Class ReportPostTests
             Assert.True(ipPostIt.Postit("http://127.0.0.1:" & port & "/", "key", "hello & more"))
             Assert.True(worker.Wait(10000))
             Assert.Equal("hello & more", ipPostIt.PostResponse)
+            ' An answer longer than one 8 KB read comes back whole.
+            Dim longText As New String("z"c, 6000)
+            worker = Threading.Tasks.Task.Run(Sub() PostHost.PostHost.Serve(listener.GetContext()))
+            Assert.True(ipPostIt.Postit("http://127.0.0.1:" & port & "/", "key", longText))
+            Assert.True(worker.Wait(10000))
+            Assert.Equal(longText, ipPostIt.PostResponse)
+            ' An answer that does not decrypt is a failure.
+            worker = Threading.Tasks.Task.Run(Sub()
+                                                   Dim context = listener.GetContext()
+                                                   Dim answer = Text.Encoding.ASCII.GetBytes("not hex")
+                                                   context.Response.OutputStream.Write(answer, 0, answer.Length)
+                                                   context.Response.Close()
+                                               End Sub)
+            Assert.False(ipPostIt.Postit("http://127.0.0.1:" & port & "/", "key", "x"))
+            Assert.True(worker.Wait(10000))
         Finally
             listener.Close()
         End Try
         Assert.False(ipPostIt.Postit("http://127.0.0.1:" & FreePort() & "/", "key", "x"))
+        Assert.Equal("[/Row]" & Environment.NewLine, ConversionHelpers.FormatStatus("Row", True))
     End Sub
 End Class
