@@ -36,6 +36,20 @@ Public Class SortLookupTests
     End Sub
 
     <Fact>
+    Public Sub SortWithoutInitializeThrowsAndTheProcessGoesOn()
+        Dim t = Fruit()
+        Dim timer As New Timer With {.Interval = 200}
+        AddHandler timer.Tick, Sub()
+                                   For Each box In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Text <> "").ToList
+                                       box.Close()
+                                   Next
+                               End Sub
+        timer.Start()
+        Assert.Throws(Of InvalidOperationException)(Function() t.Sort.Sort())
+        timer.Stop()
+    End Sub
+
+    <Fact>
     Public Sub SortsAscendingOrDescending()
         Assert.Equal("apple,apple,Apple,banana,cherry,date,Fig,fig,grape,kiwi,lemon,pear", Column(Sorted(SortOrder.Ascending, False, 0), 0))
         Assert.Equal("pear,lemon,kiwi,grape,fig,Fig,date,cherry,banana,Apple,apple,apple", Column(Sorted(SortOrder.Descending, False, 0), 0))
