@@ -346,7 +346,7 @@ Public Class a_idxMem_DB
             tablePath = Me.a_PathName & StringLookup.GetString(-101230494) & Me.a_FileName
             ' In VB, And and AndAlso share one precedence level and run left to right, so the file
             ' check runs only when the format is neither Jet nor MySql.
-            If Not Me.IM.DB.a_DbFormat = IdxMem.dbFormat.Jet And Not Me.IM.DB.a_DbFormat = IdxMem.dbFormat.MySql AndAlso MyServices2.GetComputer().FileSystem.FileExists(tablePath) Then
+            If Not Me.IM.DB.a_DbFormat = IdxMem.dbFormat.Jet And Not Me.IM.DB.a_DbFormat = IdxMem.dbFormat.MySql AndAlso My.Computer.FileSystem.FileExists(tablePath) Then
                 Return True
             End If
             schemaTable = Nothing

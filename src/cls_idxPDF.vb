@@ -29,7 +29,7 @@ Public Class cls_idxPDF
             Dim MaxLimit As Integer = 50000000 'set a limit of memory consumption - ie 50 megs
 
             Dim TotalGB As Integer = 0 'used to check on memory consumption
-            If MyServices2.GetComputer().FileSystem.FileExists(File) = False Then Return False
+            If My.Computer.FileSystem.FileExists(File) = False Then Return False
             Try
 
                 ' The handle is kept in State.kn and stays open until ClosePdfStream.

@@ -476,7 +476,7 @@ Public Class IdxMem
             Select Case DB.DBFormat
                 Case IdxMem.dbFormat.CSV, IdxMem.dbFormat.Dbf, IdxMem.dbFormat.TAB, IdxMem.dbFormat.TEXT, IdxMem.dbFormat.Xls
                     Try
-                        If MyServices2.GetComputer().FileSystem.FileExists(System.IO.Path.Combine(DB.PathName, DB.FileName)) Then
+                        If My.Computer.FileSystem.FileExists(System.IO.Path.Combine(DB.PathName, DB.FileName)) Then
                             ' The reader is closed at once. Opening it is the test, and nothing is
                             ' read.
                             Dim myFile As New System.IO.StreamReader(System.IO.Path.Combine(DB.PathName, DB.FileName))
@@ -510,13 +510,13 @@ Public Class IdxMem
             ' A leftover .SaveStart file means a Write never reached its final cleanup. The file
             ' under the real name is then possibly partial, so it is deleted and the pre-write
             ' copy is renamed back before loading.
-            If MyServices2.GetComputer().FileSystem.FileExists(FileToReadName & ".SaveStart") Then
+            If My.Computer.FileSystem.FileExists(FileToReadName & ".SaveStart") Then
                 ' DeleteFile is called with UICancelOption because Mono's three-argument overload
                 ' deletes a directory instead of the file.
-                If MyServices2.GetComputer().FileSystem.FileExists(FileToReadName) Then
-                    MyServices2.GetComputer().FileSystem.DeleteFile(FileToReadName, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently, FileIO.UICancelOption.DoNothing)
+                If My.Computer.FileSystem.FileExists(FileToReadName) Then
+                    My.Computer.FileSystem.DeleteFile(FileToReadName, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently, FileIO.UICancelOption.DoNothing)
                 End If
-                MyServices2.GetComputer().FileSystem.RenameFile(FileToReadName & ".SaveStart", DB.FileName)
+                My.Computer.FileSystem.RenameFile(FileToReadName & ".SaveStart", DB.FileName)
             End If
 
             Engine._hasHeader = False
@@ -760,20 +760,20 @@ Public Class IdxMem
             Dim SaveName As String = DB.PathName & "\" & DB.FileName
 
             ' A stale .SaveStart is removed first, because renaming onto an existing name fails.
-            If Engine.IsFileFormat() AndAlso MyServices2.GetComputer().FileSystem.FileExists(SaveName & ".SaveStart") Then
-                MyServices2.GetComputer().FileSystem.DeleteFile(SaveName & ".SaveStart", FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently, FileIO.UICancelOption.DoNothing)
+            If Engine.IsFileFormat() AndAlso My.Computer.FileSystem.FileExists(SaveName & ".SaveStart") Then
+                My.Computer.FileSystem.DeleteFile(SaveName & ".SaveStart", FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently, FileIO.UICancelOption.DoNothing)
             End If
 
-            If Engine.IsFileFormat() AndAlso MyServices2.GetComputer().FileSystem.FileExists(SaveName) Then
-                MyServices2.GetComputer().FileSystem.RenameFile(SaveName, DB.FileName & ".SaveStart")
+            If Engine.IsFileFormat() AndAlso My.Computer.FileSystem.FileExists(SaveName) Then
+                My.Computer.FileSystem.RenameFile(SaveName, DB.FileName & ".SaveStart")
             End If
 
             Write = Engine.WriteAll(False)
 
             ' Reached only when WriteAll returned without throwing. Deleting the copy marks the
             ' save as complete.
-            If MyServices2.GetComputer().FileSystem.FileExists(SaveName & ".SaveStart") Then
-                MyServices2.GetComputer().FileSystem.DeleteFile(SaveName & ".SaveStart", FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently, FileIO.UICancelOption.DoNothing)
+            If My.Computer.FileSystem.FileExists(SaveName & ".SaveStart") Then
+                My.Computer.FileSystem.DeleteFile(SaveName & ".SaveStart", FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently, FileIO.UICancelOption.DoNothing)
             End If
 
             CurrentIndex = -1
