@@ -1,15 +1,14 @@
 ''' <summary>
-''' Per-file data of cls_idxPDF: kk the object table, kl the file's lines, kn the open file, ko a
-''' stream position, kp the character map, kq the text entries, kr a count of dictionaries and ks
-''' the file's bytes.
+''' Per-file data of cls_idxPDF: the object table, the file's lines, the open file, the stream's
+''' length, the character map, the text entries, a count of dictionaries and the file's bytes.
 ''' </summary>
 Friend Class PdfState
-    Friend kk As IdxMemDatabase
-    Friend kl As ArrayList
-    Friend kn As System.IO.FileStream
-    Friend ko As Integer
-    Friend kp As ArrayList
-    Friend kq As ArrayList
-    Friend kr As Integer
-    Friend ks As Byte()
+    Friend ObjectTable As IdxMemDatabase
+    Friend Lines As ArrayList
+    Friend PdfStream As System.IO.FileStream
+    Friend StreamLength As Integer
+    Friend CharMap As ArrayList
+    Friend TextEntries As ArrayList
+    Friend DictionaryCount As Integer
+    Friend FileBytes As Byte()
 End Class

@@ -18,8 +18,8 @@ Public Class cls_idxPDF
     Public vol_Kill_Process As Byte
 
     ''' <summary>
-    ''' Splits the file into lines in State.kl, reads the entries after the trailer into
-    ''' State.kk, and then links each entry to the line indexes of its object. Returns False
+    ''' Splits the file into lines in State.Lines, reads the entries after the trailer into
+    ''' State.ObjectTable, and then links each entry to the line indexes of its object. Returns False
     ''' when the file is missing or any step throws, and True when finished or cancelled.
     ''' </summary>
     Public Function Init(File As String) As Boolean
@@ -32,22 +32,22 @@ Public Class cls_idxPDF
             If My.Computer.FileSystem.FileExists(File) = False Then Return False
             Try
 
-                ' The handle is kept in State.kn and stays open until ClosePdfStream.
+                ' The handle is kept in State.PdfStream and stays open until ClosePdfStream.
                 ' FileShare.Read lets other readers open the file in the meantime.
-                State.kn = New FileStream(File, FileMode.OpenOrCreate, FileAccess.Read, FileShare.Read)
+                State.PdfStream = New FileStream(File, FileMode.OpenOrCreate, FileAccess.Read, FileShare.Read)
 
                 ' The whole file is read into memory and all scanning works on this array. The
                 ' stream opened above stays open until ClosePdfStream.
-                State.ks = System.IO.File.ReadAllBytes(File)
+                State.FileBytes = System.IO.File.ReadAllBytes(File)
 
                 ' Cancellation returns True, not False, so a caller cannot tell a cancelled
                 ' read from a finished one by the return value.
                 If vol_Kill_Process > 0 Then Return True
                 Dim myUTF8Encoding = New System.Text.UTF8Encoding()
 
-                State.kl = New ArrayList           'temporary location to store snippets
+                State.Lines = New ArrayList           'temporary location to store snippets
 
-                State.kk = New IdxMemDatabase 'index list of content ;array of counter and values
+                State.ObjectTable = New IdxMemDatabase 'index list of content ;array of counter and values
 
 
                 Dim PDFlastspotflag As Integer = 0
@@ -65,30 +65,30 @@ Public Class cls_idxPDF
                 Dim PDFpip As String = String.Empty
 
                 PDFlastspotflag = 0
-                For i As Integer = 0 To State.ks.Length - 1
+                For i As Integer = 0 To State.FileBytes.Length - 1
                     PDFnextpip = False
                     If vol_Kill_Process > 0 Then Return True
 
                     'sift through and get snippets
                     If PDFinloopflag = False Then
-                        If State.ks(i) = 13 AndAlso i < State.ks.Length - 1 AndAlso State.ks(i + 1) = 10 Then
+                        If State.FileBytes(i) = 13 AndAlso i < State.FileBytes.Length - 1 AndAlso State.FileBytes(i + 1) = 10 Then
                             PDFnextpip = True
                             ' For CRLF the index moves onto the LF, so the stored line keeps
                             ' its trailing CR, while LF-only and CR-only lines exclude the
-                            ' terminator. The bounds test keeps ks(i + 1) inside the array.
+                            ' terminator. The bounds test keeps FileBytes(i + 1) inside the array.
                             i = i + 1
-                        ElseIf State.ks(i) = 10 Then
+                        ElseIf State.FileBytes(i) = 10 Then
                             PDFnextpip = True
-                        ElseIf State.ks(i) = 13 Then
+                        ElseIf State.FileBytes(i) = 13 Then
                             PDFnextpip = True
                         End If
                         If PDFnextpip = True Then
                             If PDFlastspotflag < 0 Then PDFlastspotflag = 0
-                            PDFpip = myUTF8Encoding.GetString(State.ks, PDFlastspotflag, i - PDFlastspotflag)
+                            PDFpip = myUTF8Encoding.GetString(State.FileBytes, PDFlastspotflag, i - PDFlastspotflag)
                         End If
                     Else
                         PDFnextpip = True
-                        PDFpip = CStr(State.kl(State.kl.Count - 1))
+                        PDFpip = CStr(State.Lines(State.Lines.Count - 1))
                         i = i - 1
                     End If
                     If PDFnextpip = True Then
@@ -105,7 +105,7 @@ Public Class cls_idxPDF
                         ' above clears it before that line is stored.
                         If PDFcellsflag = False Then
                             If PDFinloopflag = False Then
-                                State.kl.Add(PDFpip)
+                                State.Lines.Add(PDFpip)
 
                                 ' TotalGB counts characters of stored strings, not bytes.
                                 ' Passing MaxLimit sets vol_Kill_Process to 255, which ends
@@ -190,17 +190,17 @@ Public Class cls_idxPDF
                                     Dim imcounters As Integer = i
                                     Dim imtemp As String = String.Empty
                                     Dim imimfound As Boolean = False
-                                    For n = i To State.ks.Length - 1
-                                        If State.ks(n) = 13 AndAlso n < State.ks.Length - 1 AndAlso State.ks(n + 1) = 10 Then
+                                    For n = i To State.FileBytes.Length - 1
+                                        If State.FileBytes(n) = 13 AndAlso n < State.FileBytes.Length - 1 AndAlso State.FileBytes(n + 1) = 10 Then
                                             imloop = True
                                             n = n + 1
-                                        ElseIf State.ks(n) = 10 Then
+                                        ElseIf State.FileBytes(n) = 10 Then
                                             imloop = True
-                                        ElseIf State.ks(n) = 13 Then
+                                        ElseIf State.FileBytes(n) = 13 Then
                                             imloop = True
                                         End If
                                         If imloop = True Then
-                                            imtemp = myUTF8Encoding.GetString(State.ks, imcounters, n - imcounters)
+                                            imtemp = myUTF8Encoding.GetString(State.FileBytes, imcounters, n - imcounters)
                                             imloop = False
                                             imcounters = n
                                             If imimfound = True Then
@@ -225,13 +225,13 @@ Public Class cls_idxPDF
                                 Dim PDFtempstring As String = PDFpip.Substring(PDFstreamspot + 6 + 1, PDFpip.Length - 1 - PDFstreamspot - 6)
                                 Dim PDFotherstring As String = PDFpip.Substring(0, PDFstreamspot + 6)
                                 If PDFotherstring.StartsWith("endobj") Then
-                                    State.kl.Add("endobj")
-                                    State.kl.Add("stream")
+                                    State.Lines.Add("endobj")
+                                    State.Lines.Add("stream")
                                 Else
-                                    State.kl(State.kl.Count - 1) = PDFotherstring
+                                    State.Lines(State.Lines.Count - 1) = PDFotherstring
                                 End If
                                 If PDFtempstring <> String.Empty Then
-                                    State.kl.Add(PDFtempstring)
+                                    State.Lines.Add(PDFtempstring)
 
                                     TotalGB = TotalGB + PDFpip.Length
                                     If TotalGB > MaxLimit Then
@@ -263,8 +263,8 @@ Public Class cls_idxPDF
                                     Dim PDFlastpart As String = PDFpip
                                     PDFlastpart = PDFpip.Substring(0, PDFextrastream - 1)
                                     Dim PDFpartone As String = PDFpip.Substring(PDFextrastream, PDFpip.Length - PDFextrastream)
-                                    State.kl(State.kl.Count - 1) = PDFlastpart
-                                    State.kl.Add(PDFpartone)
+                                    State.Lines(State.Lines.Count - 1) = PDFlastpart
+                                    State.Lines.Add(PDFpartone)
 
                                     TotalGB = TotalGB + PDFpartone.Length
                                     If TotalGB > MaxLimit Then
@@ -276,12 +276,12 @@ Public Class cls_idxPDF
                                 If PDFnextmargintotal = True Then
                                     If PDFinvokemargintotal = True Then
                                         If PDFnextspotflag > 0 Then
-                                            If PDFnextspotflag > State.ks.Length - 1 - i Then PDFnextspotflag = State.ks.Length - 1 - i
-                                            Dim PDFJunk As String = myUTF8Encoding.GetString(State.ks, i - 20, PDFnextspotflag + 5)
+                                            If PDFnextspotflag > State.FileBytes.Length - 1 - i Then PDFnextspotflag = State.FileBytes.Length - 1 - i
+                                            Dim PDFJunk As String = myUTF8Encoding.GetString(State.FileBytes, i - 20, PDFnextspotflag + 5)
                                             Dim PDFyetanothertemp(PDFnextspotflag - 1) As Byte
                                             Dim PDFyetac As Integer = 0
                                             For n = i + 1 To i + PDFnextspotflag
-                                                PDFyetanothertemp(PDFyetac) = State.ks(n)
+                                                PDFyetanothertemp(PDFyetac) = State.FileBytes(n)
                                                 PDFyetac = PDFyetac + 1
                                             Next
                                             Dim PDFtempzipdata(-1) As Byte 'definition
@@ -299,8 +299,8 @@ Public Class cls_idxPDF
                                                 For n = 0 To 40
                                                     If PDFtempzipdata(n) = 0 Or PDFtempzipdata(n) > 128 Then
                                                         PDFhasbinary = True
-                                                        State.kl.Add("fi nb")
-                                                        State.kl.Add("fi ne")
+                                                        State.Lines.Add("fi nb")
+                                                        State.Lines.Add("fi ne")
                                                         Exit For
                                                     End If
                                                 Next
@@ -308,7 +308,7 @@ Public Class cls_idxPDF
                                             If PDFhasbinary = False Then
                                                 Dim PDFrapsplit As String() = myUTF8Encoding.GetString(PDFtempzipdata).Split(vbLf)
                                                 For w = 0 To PDFrapsplit.Length - 1
-                                                    State.kl.Add(PDFrapsplit(w))
+                                                    State.Lines.Add(PDFrapsplit(w))
 
                                                     TotalGB = TotalGB + PDFrapsplit(w).Length
                                                     If TotalGB > MaxLimit Then
@@ -316,7 +316,7 @@ Public Class cls_idxPDF
                                                     End If
 
                                                 Next
-                                                State.kl.Add("fi nb")
+                                                State.Lines.Add("fi nb")
                                             End If
                                             PDFcellsflag = True
                                         End If
@@ -341,16 +341,16 @@ Public Class cls_idxPDF
                 ' The scan runs from the end, so the last "xref" line is the one used; a
                 ' line that also holds "startxref" does not count. Only the lines after it are
                 ' read, and only once, because of the Exit For below.
-                For n = State.kl.Count - 1 To 0 Step -1
+                For n = State.Lines.Count - 1 To 0 Step -1
                     If vol_Kill_Process > 0 Then Return True
-                    If State.kl(n).ToString.Contains("xref") = True And State.kl(n).ToString.Contains("startxref") = False Then
-                        For n2 = n + 1 To State.kl.Count - 1
+                    If State.Lines(n).ToString.Contains("xref") = True And State.Lines(n).ToString.Contains("startxref") = False Then
+                        For n2 = n + 1 To State.Lines.Count - 1
                             'The idea here is to take the following incriment of "A line number of <size>"
                             'value to determine the length of the array holding the items....
                             'look for  A value of a line is less than 18 characters long....
                             'get the length of the number in front of the value
                             'this gives the size of the array in relationship to the object #s
-                            PDFpip = CStr(State.kl(n2))
+                            PDFpip = CStr(State.Lines(n2))
                             ' A line shorter than 18 characters after trimming is read as a
                             ' header of two numbers. A header with no leading number, or with
                             ' 0 as its second number, ends the table.
@@ -382,7 +382,7 @@ Public Class cls_idxPDF
                                 If PDFpip.Substring(17, 1) = "n" Then
                                     int2 = CInt(PDFpip.Substring(0, 10))
                                     'Now, go to this spot and get the object #
-                                    PDFtext = myUTF8Encoding.GetString(State.ks, int2, 20)
+                                    PDFtext = myUTF8Encoding.GetString(State.FileBytes, int2, 20)
                                     Dim PDFanothertemp As String = String.Empty
                                     For n3 = 0 To PDFtext.Length - 1
                                         If PDFtext.Substring(n3, 1) = " " Then
@@ -392,21 +392,21 @@ Public Class cls_idxPDF
                                         End If
                                     Next
                                     'addem' to array
-                                    State.kk.Data.Add()
+                                    State.ObjectTable.Data.Add()
                                     Try
                                         If PDFtext.Length > 0 Then
                                             If PDFtext.Substring(0, 1) >= "0" And PDFtext.Substring(0, 1) <= "9" Then
-                                                State.kk(0) = CInt(PDFanothertemp).ToString("00000000000")
+                                                State.ObjectTable(IdxMemDatabase.eField.ObjNum) = CInt(PDFanothertemp).ToString("00000000000")
                                             End If
                                         End If
                                     Catch ex As Exception
 
                                     End Try
-                                    State.kk(1) = CStr(int2)
+                                    State.ObjectTable(IdxMemDatabase.eField.RecNum) = CStr(int2)
                                     ' PDFcounter advances for every line after the trailer,
-                                    ' headers included, so column 3 holds the position of the
+                                    ' headers included, so XrefNum holds the position of the
                                     ' entry in that listing.
-                                    State.kk(3) = PDFcounter.ToString("00000000000")
+                                    State.ObjectTable(IdxMemDatabase.eField.XrefNum) = PDFcounter.ToString("00000000000")
                                 End If
                             End If
                             PDFmarker = PDFmarker + 1
@@ -416,10 +416,10 @@ Public Class cls_idxPDF
                     End If
                 Next
 
-                State.kk.Sort.Initialize()
-                State.kk.Sort.Add(0, 11)
-                State.kk.Sort.SetLookup()
-                State.kk.Sort.Sort()
+                State.ObjectTable.Sort.Initialize()
+                State.ObjectTable.Sort.Add(IdxMemDatabase.eField.ObjNum, 11)
+                State.ObjectTable.Sort.SetLookup()
+                State.ObjectTable.Sort.Sort()
 
                 'reverse lookup
                 Dim intpoint As Integer
@@ -427,8 +427,8 @@ Public Class cls_idxPDF
                 Dim nextnum As Boolean
                 Dim PDFsubline As String
                 Dim tempx As Integer
-                For n = 0 To State.kl.Count - 1
-                    PDFpip = CStr(State.kl(n))
+                For n = 0 To State.Lines.Count - 1
+                    PDFpip = CStr(State.Lines(n))
                     If vol_Kill_Process > 0 Then Return True
                     intextra = 0
                     intpoint = -1
@@ -451,17 +451,17 @@ Public Class cls_idxPDF
 
                         Dim Pass2 As Boolean = False
                         If intpoint >= 0 Then
-                            If State.kk.Lookup.Lookup(intpoint.ToString("00000000000")) = True Then
+                            If State.ObjectTable.Lookup.Lookup(intpoint.ToString("00000000000")) = True Then
                                 'find the text/startend
-                                State.kk(1) = n.ToString("00000000000") 'this is in case we do add another layer going backwards
-                                For n2 = n To State.kl.Count - 1
-                                    PDFsubline = CStr(State.kl(n2))
+                                State.ObjectTable(IdxMemDatabase.eField.RecNum) = n.ToString("00000000000") 'this is in case we do add another layer going backwards
+                                For n2 = n To State.Lines.Count - 1
+                                    PDFsubline = CStr(State.Lines(n2))
                                     If PDFsubline.Contains("endobj") = True Then
-                                        ' Column 2 is filled only when a "<<" line came before
+                                        ' RecNumObjEnd is filled only when a "<<" line came before
                                         ' the endobj line. Without one, the row keeps an empty
-                                        ' column 2 and EnumerateText skips it.
+                                        ' RecNumObjEnd and EnumerateText skips it.
                                         If nextnum = True Then
-                                            State.kk(2) = n2.ToString("0000000000")
+                                            State.ObjectTable(IdxMemDatabase.eField.RecNumObjEnd) = n2.ToString("0000000000")
                                             nextnum = False
                                         End If
                                         ' Assigning the loop variable makes the outer For
@@ -470,16 +470,16 @@ Public Class cls_idxPDF
                                         n = n2
                                         Exit For
                                     ElseIf PDFsubline.Contains("<<") = True Then
-                                        State.kr = State.kr + 1
+                                        State.DictionaryCount = State.DictionaryCount + 1
                                         nextnum = True
                                     End If
                                     If PDFsubline.Contains("streamobj") = True Then
-                                        For n3 = n2 To State.kl.Count - 1
-                                            PDFsubline = CStr(State.kl(n3))
+                                        For n3 = n2 To State.Lines.Count - 1
+                                            PDFsubline = CStr(State.Lines(n3))
                                             tempx = 20
                                             If PDFsubline.Length - 1 < tempx Then tempx = PDFsubline.Length - 1
                                             If PDFsubline.Contains("endobj") And Pass2 = False Then
-                                                State.kk(2) = n3.ToString("0000000000")
+                                                State.ObjectTable(IdxMemDatabase.eField.RecNumObjEnd) = n3.ToString("0000000000")
                                                 n = n3
                                                 Pass2 = True
                                                 Exit For
@@ -493,16 +493,16 @@ Public Class cls_idxPDF
                     End If
                 Next
 
-                State.kk.Sort.Initialize()
+                State.ObjectTable.Sort.Initialize()
 
-                State.kk.Sort.Add(3, 20)
-                State.kk.Sort.SetLookup()
-                State.kk.Sort.Sort()
+                State.ObjectTable.Sort.Add(IdxMemDatabase.eField.XrefNum, 20)
+                State.ObjectTable.Sort.SetLookup()
+                State.ObjectTable.Sort.Sort()
                 Application.DoEvents()
 
                 ' Releases the byte array once the lines and the object table are built; no
-                ' code after Init reads State.ks.
-                State.ks = Nothing
+                ' code after Init reads State.FileBytes.
+                State.FileBytes = Nothing
 
             Catch ex As Exception
                 Return False
@@ -516,19 +516,19 @@ Public Class cls_idxPDF
 
     ''' <summary>
     ''' Builds the text of the whole file: Init splits and indexes, EnumerateText fills
-    ''' State.kq, and the entries are joined here. The result of Init is not checked; a missing
-    ''' file leaves State.kl as Nothing, which yields an empty string.
+    ''' State.TextEntries, and the entries are joined here. The result of Init is not checked; a missing
+    ''' file leaves State.Lines as Nothing, which yields an empty string.
     ''' </summary>
     Public Function GetPDF(path As String) As String
         Init(path)
 
-        State.kp = New ArrayList
-        State.kq = New ArrayList
+        State.CharMap = New ArrayList
+        State.TextEntries = New ArrayList
 
         Try
 
             PopulateText()
-            If State.kl Is Nothing = True Then Return String.Empty
+            If State.Lines Is Nothing = True Then Return String.Empty
 
             If vol_Kill_Process > 0 Then Return String.Empty
 
@@ -537,26 +537,26 @@ Public Class cls_idxPDF
             Dim FullText As String = String.Empty
             Dim hasnumbers As Boolean = False
             Dim xprimedege As Boolean = True
-            ' State.kq is walked from the end because EnumerateText visits the object table
+            ' State.TextEntries is walked from the end because EnumerateText visits the object table
             ' from its last row down, so reading backwards restores table order.
-            For n2 = State.kq.Count - 1 To 0 Step -1
-                If State.kq(n2).ToString.Substring(0, 1) <> "*" Then
+            For n2 = State.TextEntries.Count - 1 To 0 Step -1
+                If State.TextEntries(n2).ToString.Substring(0, 1) <> "*" Then
                     hasnumbers = True
                 End If
             Next
             If hasnumbers = True Then
                 Dim CheckLen As Integer = 1
-                For n2 = State.kq.Count - 1 To 0 Step -1
+                For n2 = State.TextEntries.Count - 1 To 0 Step -1
                     Application.DoEvents()
                     ' xprimedege starts True for each entry. An entry that has more than 200
                     ' characters without a space, or a gap of over 200 characters between
                     ' spaces, is left out; the entries after it are still read.
                     xprimedege = True
-                    If State.kq(n2).ToString.Contains(" ") = False And State.kq(n2).ToString.Length > 200 Then xprimedege = False
+                    If State.TextEntries(n2).ToString.Contains(" ") = False And State.TextEntries(n2).ToString.Length > 200 Then xprimedege = False
                     If xprimedege = True Then
                         Dim lastspace As Integer = 0
-                        For n3 = 0 To State.kq(n2).ToString.Length - 1
-                            If State.kq(n2).ToString.Substring(n3, 1) = " " Then
+                        For n3 = 0 To State.TextEntries(n2).ToString.Length - 1
+                            If State.TextEntries(n2).ToString.Substring(n3, 1) = " " Then
                                 If n3 - lastspace > 200 Then
                                     xprimedege = False
                                     Exit For
@@ -567,13 +567,13 @@ Public Class cls_idxPDF
                         Next
                     End If
                     If xprimedege = True Then
-                        If State.kq(n2).ToString.Substring(0, 1) = "*" Then
-                            State.kq(n2) = "sl " & CheckLen.ToString & " Pg"
+                        If State.TextEntries(n2).ToString.Substring(0, 1) = "*" Then
+                            State.TextEntries(n2) = "sl " & CheckLen.ToString & " Pg"
                             CheckLen += 1
                             If vol_Kill_Process > 0 Then Return String.Empty
-                            State.kq(n2) = State.kq(n2).ToString.Substring(1, State.kq(n2).ToString.Length - 1)
+                            State.TextEntries(n2) = State.TextEntries(n2).ToString.Substring(1, State.TextEntries(n2).ToString.Length - 1)
                         End If
-                        FullText = FullText & State.kq(n2)
+                        FullText = FullText & State.TextEntries(n2)
                     End If
                 Next
             End If
@@ -585,19 +585,19 @@ Public Class cls_idxPDF
 
         Finally
             'close the stream with the file, whichever way the read ended
-            If State.kn IsNot Nothing Then ClosePdfStream()
+            If State.PdfStream IsNot Nothing Then ClosePdfStream()
         End Try
     End Function
 
     ''' <summary>
-    ''' Turns the stored lines into text entries in State.kq. With an empty object table, it
+    ''' Turns the stored lines into text entries in State.TextEntries. With an empty object table, it
     ''' falls back to taking each run of lines from a "streamobj" line to an "endobj" line after
     ''' it. Returns False only on cancellation; other errors are swallowed and it returns True.
     ''' </summary>
     Private Function EnumerateText() As Boolean
         Try
 
-            If State.kk.Count = 0 Then
+            If State.ObjectTable.Count = 0 Then
                 'primitive raw read method
                 'look for end of stream and go back for a good amount.....
 
@@ -605,22 +605,22 @@ Public Class cls_idxPDF
                 Dim lastdrop As Integer = 0
                 Dim startdrop As Integer = 0
                 Dim n3 As Integer
-                For n = State.kl.Count - 1 To 0 Step -1
+                For n = State.Lines.Count - 1 To 0 Step -1
                     Application.DoEvents()
-                    If State.kl(n).ToString.Trim.Contains("endobj") = True Then
+                    If State.Lines(n).ToString.Trim.Contains("endobj") = True Then
                         lastdrop = n
-                    ElseIf State.kl(n).ToString.Trim.Contains("streamobj") = True Then
+                    ElseIf State.Lines(n).ToString.Trim.Contains("streamobj") = True Then
                         startdrop = n
                     End If
                     If lastdrop > 0 And startdrop > 0 Then
                         RawText = String.Empty
                         For n2 = startdrop To lastdrop
                             'need "relatively base-64 like text, else throw
-                            n3 = State.kl(n2).ToString.Length - 1
+                            n3 = State.Lines(n2).ToString.Length - 1
                             If n3 < 0 Then n3 = 0
                             If n3 > 5 Then n3 = 5
                             For n4 = 0 To n3 - 1
-                                If Val(State.kl(n2).ToString.Substring(n4, 1)) > 128 Then
+                                If Val(State.Lines(n2).ToString.Substring(n4, 1)) > 128 Then
                                     n3 = -1
                                     Exit For
                                 End If
@@ -629,7 +629,7 @@ Public Class cls_idxPDF
                                 RawText = String.Empty
                                 Exit For
                             End If
-                            RawText = RawText & State.kl(n2)
+                            RawText = RawText & State.Lines(n2)
                         Next
                         If RawText <> String.Empty Then
                             GetText(RawText)
@@ -641,23 +641,23 @@ Public Class cls_idxPDF
                 Next
             Else
                 Dim hascheck As Boolean = False
-                For n = State.kk.Count - 1 To 0 Step -1
+                For n = State.ObjectTable.Count - 1 To 0 Step -1
                     'oddly - it seems to be saving them in reverse order
-                    State.kk.Index = n 'set the index pointer
+                    State.ObjectTable.Index = n 'set the index pointer
                     If vol_Kill_Process > 0 Then Return False
                     Dim sval As Integer
                     Dim eval As Integer
 
-                    ' Only rows whose column 2 was filled during Init are read, and columns 1
-                    ' and 2 are line indexes into State.kl.
-                    If State.kk(2) <> String.Empty Then
-                        sval = CInt(State.kk(1))
-                        eval = CInt(State.kk(2))
+                    ' Only rows whose RecNumObjEnd was filled during Init are read, and RecNum
+                    ' and RecNumObjEnd are line indexes into State.Lines.
+                    If State.ObjectTable(IdxMemDatabase.eField.RecNumObjEnd) <> String.Empty Then
+                        sval = CInt(State.ObjectTable(IdxMemDatabase.eField.RecNum))
+                        eval = CInt(State.ObjectTable(IdxMemDatabase.eField.RecNumObjEnd))
                         Dim zipbuffer As String = String.Empty
                         hascheck = False
                         For n2 = sval To eval
 
-                            Dim strtemp2 As String = State.kl(n2).ToString
+                            Dim strtemp2 As String = State.Lines(n2).ToString
                             ' The first "endstream" line hands the rest of the row to
                             ' GetFlatten, which rebuilds the character map, and no further
                             ' lines of the row are buffered.
@@ -675,15 +675,15 @@ Public Class cls_idxPDF
                             ' reaches 0 is set back to 1.
                             If strtemp2.Contains("<<") = True Then
                                 Dim flst As Boolean = False
-                                If State.kq.Count > 0 Then
-                                    If State.kq(State.kq.Count - 1).ToString.Substring(0, 1) = "*" Then
+                                If State.TextEntries.Count > 0 Then
+                                    If State.TextEntries(State.TextEntries.Count - 1).ToString.Substring(0, 1) = "*" Then
                                         flst = True
                                     End If
                                 End If
                                 If flst = False Then
-                                    State.kq.Add(Chr(1))
-                                    State.kr = State.kr - 1
-                                    If State.kr = 0 Then State.kr = 1
+                                    State.TextEntries.Add(Chr(1))
+                                    State.DictionaryCount = State.DictionaryCount - 1
+                                    If State.DictionaryCount = 0 Then State.DictionaryCount = 1
                                 End If
                                 hascheck = True
                             End If
@@ -723,7 +723,7 @@ Public Class cls_idxPDF
     End Function
 
     ''' <summary>
-    ''' Appends the text found after the first "BT" in s2 to State.kq as one entry ending in LF.
+    ''' Appends the text found after the first "BT" in s2 to State.TextEntries as one entry ending in LF.
     ''' Strings under 4 characters are never searched. An exception, such as a Substring past
     ''' the end, is swallowed and discards everything collected in this call, because the entry
     ''' is added only after the loop.
@@ -831,7 +831,7 @@ Public Class cls_idxPDF
                 Next
 
                 If bufferfirst <> String.Empty Then
-                    State.kq.Add(bufferfirst & vbLf)
+                    State.TextEntries.Add(bufferfirst & vbLf)
                 End If
             End If
         Catch ex As Exception
@@ -841,8 +841,8 @@ Public Class cls_idxPDF
 
     ''' <summary>
     ''' Decodes the literal strings "(...)" found at or beyond BeginTempX. Each character
-    ''' code is mapped through State.kp, and only letters, digits, punctuation and spaces are
-    ''' kept. A code at or above State.kp.Count throws, and the Catch returns what was collected
+    ''' code is mapped through State.CharMap, and only letters, digits, punctuation and spaces are
+    ''' kept. A code at or above State.CharMap.Count throws, and the Catch returns what was collected
     ''' so far.
     ''' </summary>
     Private Function GetCMap(s4 As String, BeginTempX As Integer) As String
@@ -873,7 +873,7 @@ Public Class cls_idxPDF
                             Dim FirstSpace As Boolean = False
                             If s4.Substring(y, 1) = ")" And argument = False Then
                                 For n = 1 To y - x - 1
-                                    Dim tempchar As String = Convert.ToChar(CInt(State.kp.Item(AscW(s4.Substring(x + n, 1)))))
+                                    Dim tempchar As String = Convert.ToChar(CInt(State.CharMap.Item(AscW(s4.Substring(x + n, 1)))))
                                     If Char.IsLetterOrDigit(CChar(tempchar)) = True Or Char.IsPunctuation(CChar(tempchar)) = True Or tempchar = " " Then
                                         tempbufferstring = tempbufferstring & tempchar
                                     End If
@@ -962,9 +962,9 @@ Public Class cls_idxPDF
                                 Next
                                 If goodflag = True Then
                                     Dim intX As Integer = CInt(CLng("&H" & minset))
-                                    ' intX indexes State.kp directly. A code at or beyond its
+                                    ' intX indexes State.CharMap directly. A code at or beyond its
                                     ' Count throws and ends the whole call through the Catch.
-                                    Dim tempchar As String = Convert.ToChar(CInt(State.kp.Item(intX)))
+                                    Dim tempchar As String = Convert.ToChar(CInt(State.CharMap.Item(intX)))
                                     If Char.IsLetterOrDigit(CChar(tempchar)) = True Or Char.IsPunctuation(CChar(tempchar)) = True Or tempchar = " " Then
                                         tempbufferstring = tempbufferstring & tempchar
                                     End If
@@ -1015,7 +1015,7 @@ Public Class cls_idxPDF
     End Function
 
     ''' <summary>
-    ''' Rebuilds the character map in State.kp from lines sval to eval. PopulateText first
+    ''' Rebuilds the character map in State.CharMap from lines sval to eval. PopulateText first
     ''' resets it to the identity map, so entries set for an earlier object do not carry over.
     ''' </summary>
     Private Sub GetFlatten(sval As Integer, eval As Integer)
@@ -1025,7 +1025,7 @@ Public Class cls_idxPDF
             Dim hascheck As Boolean = True
             Dim hastext As Boolean = False
             For x = sval To eval
-                Dim spliter = State.kl(x).ToString.Split(vbLf)
+                Dim spliter = State.Lines(x).ToString.Split(vbLf)
                 For y = 0 To spliter.Length - 1
                     Dim datastring As String = spliter(y)
                     ' After "<</Length", pairs "<src> <dst>" map one code each; after any
@@ -1077,9 +1077,9 @@ Public Class cls_idxPDF
                                 ' With fewer than three values, a2 stays -1 and nothing is
                                 ' mapped.
                                 For m = a1 To a2
-                                    ' An index beyond State.kp.Count - 1 throws, and the Catch
+                                    ' An index beyond State.CharMap.Count - 1 throws, and the Catch
                                     ' ends GetFlatten with the map partly built.
-                                    State.kp(m) = a3
+                                    State.CharMap(m) = a3
                                     a3 = a3 + 1
                                 Next
                             Else
@@ -1105,10 +1105,10 @@ Public Class cls_idxPDF
 
                                 ' This Exit For leaves the loop over the LF-split parts, so a
                                 ' pair line without a second value also drops the remaining
-                                ' parts of this State.kl entry.
+                                ' parts of this State.Lines entry.
                                 If a3 < 0 Then Exit For
 
-                                State.kp(a1) = a3
+                                State.CharMap(a1) = a3
 
                             End If
                         End If
@@ -1127,14 +1127,14 @@ Public Class cls_idxPDF
     ''' </summary>
     Public Function ClosePdfStream() As Boolean
         Try
-            State.kn.Close()
-            State.kk.Dispose()
+            State.PdfStream.Close()
+            State.ObjectTable.Dispose()
         Catch ex As Exception
 
         Finally
-            State.kn.Dispose()
-            State.kn = Nothing
-            State.kk = Nothing
+            State.PdfStream.Dispose()
+            State.PdfStream = Nothing
+            State.ObjectTable = Nothing
         End Try
 
         Return True
@@ -1178,8 +1178,8 @@ Public Class cls_idxPDF
         Try
             ' CInt throws for a stream longer than Integer.MaxValue bytes, and the Catch then
             ' returns Nothing.
-            State.ko = CInt(StreamTextFile.Seek(0, SeekOrigin.End))
-            State.ko = CInt(StreamTextFile.Position)
+            State.StreamLength = CInt(StreamTextFile.Seek(0, SeekOrigin.End))
+            State.StreamLength = CInt(StreamTextFile.Position)
             Do Until StreamTextFile.Position <= 0
                 'determine if blocksize needs resizing
                 If StreamTextFile.Position <= iBlockSize Then iBlockSize = CInt(StreamTextFile.Position)
@@ -1221,17 +1221,17 @@ Public Class cls_idxPDF
     End Function
 
     ''' <summary>
-    ''' Resets State.kp to an identity map of 688 entries, codes 0 to &amp;H2AF (687), so a code
+    ''' Resets State.CharMap to an identity map of 688 entries, codes 0 to &amp;H2AF (687), so a code
     ''' with no mapping decodes as itself. Lookups convert the stored values with CInt.
     ''' </summary>
     Private Sub PopulateText()
         Try
-            State.kp = New ArrayList 'clear the ArrayList
+            State.CharMap = New ArrayList 'clear the ArrayList
 
             'populate text arraylist
             For n = 0 To CLng("&H2AF")
                 'populate undefined arraylist values
-                State.kp.Add(n)
+                State.CharMap.Add(n)
             Next
         Catch ex As Exception
 

@@ -23,10 +23,10 @@ Public Class PdfTests
         Try
             Assert.True(pdf.Init(Data(name)))
             Dim numbers As New List(Of Integer)
-            For row = 0 To pdf.State.kk.Count - 1
-                pdf.State.kk.Index = row
-                numbers.Add(CInt(pdf.State.kk(0)))
-                If numbers.Last = 6 Then Assert.Equal("6 0 obj", CStr(pdf.State.kl(CInt(pdf.State.kk(1)))).Trim)
+            For row = 0 To pdf.State.ObjectTable.Count - 1
+                pdf.State.ObjectTable.Index = row
+                numbers.Add(CInt(pdf.State.ObjectTable(IdxMemDatabase.eField.ObjNum)))
+                If numbers.Last = 6 Then Assert.Equal("6 0 obj", CStr(pdf.State.Lines(CInt(pdf.State.ObjectTable(IdxMemDatabase.eField.RecNum)))).Trim)
             Next
             Assert.Equal(Enumerable.Range(1, objects), numbers)
         Finally
@@ -54,7 +54,7 @@ Public Class PdfTests
     Public Sub KillStopsTheRead()
         Dim pdf As New cls_idxPDF With {.vol_Kill_Process = 1}
         Assert.Equal("", pdf.GetPDF(Data("plain.pdf")))
-        Assert.Null(pdf.State.kn)
+        Assert.Null(pdf.State.PdfStream)
         AssertReleased(Data("plain.pdf"))
     End Sub
 
@@ -78,6 +78,6 @@ Public Class PdfTests
         Assert.Throws(Of IOException)(Sub() AssertReleased(Data("many.pdf")))
         Assert.True(pdf.ClosePdfStream())
         AssertReleased(Data("many.pdf"))
-        Assert.Null(pdf.State.kn)
+        Assert.Null(pdf.State.PdfStream)
     End Sub
 End Class
