@@ -21,15 +21,15 @@ Public Class a_idxMemSort
     Public KeyLookupIndex As Integer
     Public ShortenFields As Integer
     Private DefaultDataSize As Integer = 20
-    Private ss As IdxMem
-    Friend Sub New(ByVal sss As IdxMem)
-        ss = sss
+    Private Mem As IdxMem
+    Friend Sub New(ByVal Parent As IdxMem)
+        Mem = Parent
         m_idxMemSort_Fixed = False
     End Sub
     Public Function Initialize() As Boolean
         Try
             Initialize = True
-            If ss.Setup.ValidateAccess("13805", False) = False Then Initialize = False : Exit Function
+            If Mem.Setup.ValidateAccess("13805", False) = False Then Initialize = False : Exit Function
             ShortenFields = 0
             If Not FieldIndexes Is Nothing Then FieldIndexes.Clear() : FieldIndexes = Nothing
             FieldIndexes = New a_idxMemSet
@@ -38,8 +38,8 @@ Public Class a_idxMemSort
             If Not FieldTypes Is Nothing Then FieldTypes.Clear() : FieldTypes = Nothing
             FieldTypes = New a_idxMemSet
             ' Initialize also turns lookups off, so SetLookup has to be called after it.
-            If Not ss.Lookup.LookupSet Is Nothing Then ss.Lookup.LookupSet.Clear() : ss.Lookup.LookupSet = Nothing
-            ss.Lookup.LookupSet = Nothing
+            If Not Mem.Lookup.LookupSet Is Nothing Then Mem.Lookup.LookupSet.Clear() : Mem.Lookup.LookupSet = Nothing
+            Mem.Lookup.LookupSet = Nothing
             Sort_By = SortOrder.None
             If Not KeyLookup Is Nothing Then KeyLookup.Clear() : KeyLookup = Nothing
             If Not Me.KeyLookupWithIndex Is Nothing Then KeyLookupWithIndex.Clear() : KeyLookupWithIndex = Nothing
@@ -90,12 +90,12 @@ Public Class a_idxMemSort
         Try
             Sort = True
             Dim sLength, i As Integer
-            If ss.Setup.ValidateAccess("13806", False) = False Then Sort = False : Exit Function
+            If Mem.Setup.ValidateAccess("13806", False) = False Then Sort = False : Exit Function
             sLength = 0
             For i = 0 To FieldSizes.Count - 1
                 sLength += FieldSizes.Item(i)
             Next
-            ss.Engine.BatchEnabled = False
+            Mem.Engine.BatchEnabled = False
             If BuildKeys() = False Then
                 Throw New InvalidOperationException("Sort > SortProcess_Fast failed to run")
             End If
@@ -106,7 +106,7 @@ Public Class a_idxMemSort
             If ex.Message.Contains("Object reference not set to an instance of an object") Then
                 MsgBox("Sort failed. This may have been caused by the use of the idxMemError object (if enabled), since the last value in the error object after Setcursor = DataHolder.count - 1 and -1 (the AddError method will always have a value for the last row in the error object and -1 for the rest). Please do not create_multiple idxMem objects in the same code source file.")
             End If
-            ss.Debug.Exception = ex
+            Mem.Debug.Exception = ex
             Throw New InvalidOperationException(ex.Message)
         Finally
         End Try
@@ -116,21 +116,21 @@ Public Class a_idxMemSort
 
         Slow_Add = True
         Try
-            If ss.Setup.ValidateAccess("13807", False) = False Then Slow_Add = False : Exit Function
+            If Mem.Setup.ValidateAccess("13807", False) = False Then Slow_Add = False : Exit Function
             If DefaultDataSize = 0 Then DefaultDataSize = 20
             ' Initialize sets this flag and Sort clears it. Fields can therefore only be added
             ' after Initialize and before Sort.
             If m_idxMemSort_Fixed = False Then
                 Throw New InvalidOperationException("Sort_AddFast > Cannot parse sorting instruction as this instance of idxMemSort has already been fixed through SortProcess_Fast")
             End If
-            If FieldEnum > ss.Setup.CurrentTable._primarySet.Count - 1 Then Throw New InvalidOperationException("Sort_AddFast > Add > FieldEnum " & FieldEnum.ToString & AppConstants.DefaultText)
-            zTmp_FieldLength = ss.Setup.Schema.IndexSet02.Item(FieldEnum)
+            If FieldEnum > Mem.Setup.CurrentTable._primarySet.Count - 1 Then Throw New InvalidOperationException("Sort_AddFast > Add > FieldEnum " & FieldEnum.ToString & AppConstants.DefaultText)
+            zTmp_FieldLength = Mem.Setup.Schema.IndexSet02.Item(FieldEnum)
             ' A TypeOverrides value other than -1 replaces the declared type in FieldTypes.
             ' The 30-wide default below still follows the declared type.
-            If ss.Setup.Schema.IndexSet07(FieldEnum) <> -1 Then zTmp_FieldLength = ss.Setup.Schema.IndexSet07(FieldEnum)
+            If Mem.Setup.Schema.IndexSet07(FieldEnum) <> -1 Then zTmp_FieldLength = Mem.Setup.Schema.IndexSet07(FieldEnum)
             FieldTypes.Add(zTmp_FieldLength)
             FieldIndexes.Add(FieldEnum)
-            Select Case ss.Setup.Schema.IndexSet02(FieldEnum)
+            Select Case Mem.Setup.Schema.IndexSet02(FieldEnum)
                 ' Floating types always get width 30, whatever size the caller passed to Add.
                 Case IdxMem.DataType.Currency, IdxMem.DataType.Decimal_, IdxMem.DataType.Double_, IdxMem.DataType.Single_
                     DefaultDataSize = 30
@@ -158,7 +158,7 @@ Public Class a_idxMemSort
     End Function
     ' PRIVATE FUNCTIONS
     Friend Function BuildKeys() As Boolean
-        Dim rowCount As Double = ss.DataHolder.Count
+        Dim rowCount As Double = Mem.DataHolder.Count
         Dim zTmp_i As Integer = 1
         ' rowCount is a Double, so "1" is converted back to a number and the difference
         ' becomes text: 1500 rows give "1499". An empty store gives "-1".
@@ -203,12 +203,12 @@ Public Class a_idxMemSort
                 ' data plus one, and is never less than 11: a field of size 300 whose longest
                 ' value is 42 becomes 43. Only a text key is its raw value; typed keys keep
                 ' their formatted widths.
-                If ((FieldSizes.Item(0) > 256 And ss.DataHolder.Count > 5000) Or ShortenFields) And KeyKind = IdxMem.SortKeyKind.Text Then
+                If ((FieldSizes.Item(0) > 256 And Mem.DataHolder.Count > 5000) Or ShortenFields) And KeyKind = IdxMem.SortKeyKind.Text Then
                     iSearch = 10
-                    For iSearchKey = 0 To ss.DataHolder.Count - 1
-                        ss.CurrentIndex = iSearchKey
-                        ss.CurrentRecord = CType(ss.DataHolder.Item(ss.CurrentIndex), a_idxMemSet)
-                        If ss.CurrentRecord.Item(CInt(FieldIndexes(0))).ToString.Length > iSearch Then iSearch = ss.CurrentRecord.Item(CInt(FieldIndexes(0))).ToString.Length
+                    For iSearchKey = 0 To Mem.DataHolder.Count - 1
+                        Mem.CurrentIndex = iSearchKey
+                        Mem.CurrentRecord = CType(Mem.DataHolder.Item(Mem.CurrentIndex), a_idxMemSet)
+                        If Mem.CurrentRecord.Item(CInt(FieldIndexes(0))).ToString.Length > iSearch Then iSearch = Mem.CurrentRecord.Item(CInt(FieldIndexes(0))).ToString.Length
                     Next
                     FieldSizes.Item(0) = iSearch + 1
                 End If
@@ -219,7 +219,7 @@ Public Class a_idxMemSort
             ' string, so it is as wide as the widest field.
             sTmp_SortDelim = Space(FieldSizes.ToArray.Max(Function(w) CInt(w)))
             KeyLookup = Nothing
-            If Not ss.ListView Is Nothing Then If Not ss.ListView.MyListview Is Nothing Then ss.ListView.HasSortOrder = True
+            If Not Mem.ListView Is Nothing Then If Not Mem.ListView.MyListview Is Nothing Then Mem.ListView.HasSortOrder = True
             Dim outset As New a_idxMemSet
             Dim outChanges As New a_idxMemSet
             Me.KeyLookupWithIndex = New a_idxMemSet
@@ -228,12 +228,12 @@ Public Class a_idxMemSort
                 Dim strKey As String
                 Dim AddKey As String
                 Dim fldLen As Integer
-                For iKey = 0 To ss.DataHolder.Count - 1
-                    ss.CurrentIndex = iKey
-                    ss.CurrentRecord = CType(ss.DataHolder.Item(ss.CurrentIndex), a_idxMemSet)
+                For iKey = 0 To Mem.DataHolder.Count - 1
+                    Mem.CurrentIndex = iKey
+                    Mem.CurrentRecord = CType(Mem.DataHolder.Item(Mem.CurrentIndex), a_idxMemSet)
                     AddKey = String.Empty
                     For k = 0 To FieldIndexes.Count - 1
-                        AddKey = AddKey & KeySegment(k, ss.Field(CInt(FieldIndexes(k))))
+                        AddKey = AddKey & KeySegment(k, Mem.Field(CInt(FieldIndexes(k))))
                     Next 'FieldSizes
                     ' Keys are upper-cased so that case is ignored when sorting. This is done
                     ' before the row number is added.
@@ -268,15 +268,15 @@ Public Class a_idxMemSort
                     ' each sorted key finds its record.
                     zTmp_KeyLookupWithIndex = CInt(Val(KeyLookupWithIndex.Item(r).ToString.Substring(strLocSort, sTmp_RowCountStr.Length)))
                     If zTmp_KeyLookupWithIndex >= 0 Then
-                        ss.CurrentIndex = zTmp_KeyLookupWithIndex
-                        ss.CurrentRecord = CType(ss.DataHolder.Item(ss.CurrentIndex), a_idxMemSet)
-                        outset.Add(ss.CurrentRecord)
-                        outChanges.Add(ss.ChangeLog(zTmp_KeyLookupWithIndex))
+                        Mem.CurrentIndex = zTmp_KeyLookupWithIndex
+                        Mem.CurrentRecord = CType(Mem.DataHolder.Item(Mem.CurrentIndex), a_idxMemSet)
+                        outset.Add(Mem.CurrentRecord)
+                        outChanges.Add(Mem.ChangeLog(zTmp_KeyLookupWithIndex))
                         ' SourceIndexes maps a list position to the row's position before
                         ' sorting. It is written only while the sorted count stays within its
                         ' size.
-                        If Not ss.ListView Is Nothing AndAlso Not ss.ListView._rowMap Is Nothing AndAlso outset.Count <= ss.ListView._rowMap.Count Then
-                            ss.ListView._rowMap(outset.Count - 1) = zTmp_KeyLookupWithIndex
+                        If Not Mem.ListView Is Nothing AndAlso Not Mem.ListView._rowMap Is Nothing AndAlso outset.Count <= Mem.ListView._rowMap.Count Then
+                            Mem.ListView._rowMap(outset.Count - 1) = zTmp_KeyLookupWithIndex
                         End If
                         If _useLookup = True Then
                             zTmp_i = outset.Count - 1
@@ -289,11 +289,11 @@ Public Class a_idxMemSort
                 Next 'datarow
 
                 ' CLEARING MAIN DATASET
-                ss.DataHolder = Nothing
+                Mem.DataHolder = Nothing
                 ' REFERENCING NEW SORTED
-                ss.DataHolder = outset
+                Mem.DataHolder = outset
                 ' Each record's change mark moves with it, so Update still finds it.
-                ss.ChangeLog = outChanges
+                Mem.ChangeLog = outChanges
 
                 ' From here on, DataHolder is the sorted set. CurrentIndex and CurrentRecord
                 ' are left on the last row visited.
@@ -303,23 +303,23 @@ Public Class a_idxMemSort
                 Else
                     ' When LookupSet is Nothing, KeyLookup stays the empty set made above, and
                     ' only KeyLookupWithIndex holds keys.
-                    If Not ss.Lookup.LookupSet Is Nothing Then
+                    If Not Mem.Lookup.LookupSet Is Nothing Then
                         ' A lookup with a different number of fields than the sort gets its
                         ' keys rebuilt from raw values. These keys skip the typed formatting,
                         ' and FieldSizes is read by lookup position, so the lookup cannot hold
                         ' more fields than the sort. The suffix here is the row's sorted
                         ' position.
-                        If FieldIndexes.Count <> ss.Lookup.LookupSet.Count Then
+                        If FieldIndexes.Count <> Mem.Lookup.LookupSet.Count Then
                             KeyLookupWithIndex = New a_idxMemSet
                             KeyLookup = New a_idxMemSet
-                            For r = 0 To ss.DataHolder.Count - 1
+                            For r = 0 To Mem.DataHolder.Count - 1
 
-                                ss.CurrentIndex = r
-                                ss.CurrentRecord = CType(ss.DataHolder.Item(ss.CurrentIndex), a_idxMemSet)
+                                Mem.CurrentIndex = r
+                                Mem.CurrentRecord = CType(Mem.DataHolder.Item(Mem.CurrentIndex), a_idxMemSet)
                                 AddKey = String.Empty
-                                For k = 0 To ss.Lookup.LookupSet.Count - 1
+                                For k = 0 To Mem.Lookup.LookupSet.Count - 1
 
-                                    strKey = ss.Field(CInt(ss.Lookup.LookupSet.Item(k)))
+                                    strKey = Mem.Field(CInt(Mem.Lookup.LookupSet.Item(k)))
                                     fldLen = FieldSizes.Item(k)
                                     If fldLen = 20 Then
                                         If strKey.Length < 20 Then
@@ -376,21 +376,21 @@ Public Class a_idxMemSort
                 Else
                     outset = Nothing
                 End If
-                ss.RecordCount = ss.DataHolder.Count
+                Mem.RecordCount = Mem.DataHolder.Count
                 m_isSorted = True
             Catch ex As Exception
                 ' With HandleErrors off, the error is rethrown. Otherwise it is logged, False
                 ' is returned, and Lookup.IsDirty stays set.
-                If ss.Debug._debugEnabled = False Then ss.Debug.Exception = ex : Throw New InvalidOperationException(ex.Message)
+                If Mem.Debug._debugEnabled = False Then Mem.Debug.Exception = ex : Throw New InvalidOperationException(ex.Message)
                 BuildKeys = False
                 Utilities.LogException(ex, String.Empty)
                 Exit Function
             End Try
-            ss.Lookup.IsDirty = False
+            Mem.Lookup.IsDirty = False
         Catch ex As Exception
             ' BuildKeys is still True for errors raised outside the inner Try, such as in the
             ' type loop or the width scan, and for the inner Try's rethrow.
-            If BuildKeys = True Then ss.Debug.Exception = ex : BuildKeys = False : Throw New InvalidOperationException(ex.Message)
+            If BuildKeys = True Then Mem.Debug.Exception = ex : BuildKeys = False : Throw New InvalidOperationException(ex.Message)
         End Try
     End Function
     ''' <summary>
@@ -441,7 +441,7 @@ Public Class a_idxMemSort
                     End If
                 Case IdxMem.DataType.DateTime, IdxMem.DataType.DateOnly, IdxMem.DataType.TimeOnly
                     If Date.TryParse(strKey, dTmpDateTime) = True Then
-                        strKey = Format(CDate(strKey), "yyyy-MM-dd HH:mm:ss:fff")
+                        strKey = Format(CDate(strKey), "yyyy-MM-dd HH:mm:Mem:fff")
                     Else
                         ' A date that does not parse becomes a segment of
                         ' spaces only.
@@ -468,23 +468,23 @@ Public Class a_idxMemSort
         Try
             Dim tmp_pos As Integer
             SetLookup = True
-            If ss.Setup.ValidateAccess("13808", False) = False Then SetLookup = False : Exit Function
+            If Mem.Setup.ValidateAccess("13808", False) = False Then SetLookup = False : Exit Function
             ' Lookups must be set up before Sort runs.
             If m_isSorted = True Then
                 Throw New InvalidOperationException("SetLookup > Addlookup cannot be used once sort has been completed")
             End If
             _useLookup = True
-            If ss.Lookup.LookupSet Is Nothing And ss.Sort.FieldIndexes Is Nothing Then
+            If Mem.Lookup.LookupSet Is Nothing And Mem.Sort.FieldIndexes Is Nothing Then
                 Throw New InvalidOperationException("SetLookup > Neither idxMemSort nor idxMemSearch have been initialized. To set lookup (for indexing only), idxMemSort or idxMemSearch Setlookupkey function must already have been called.")
             End If
             ' The lookup fields become a copy of the current sort fields and their types, so
             ' call this after the Add calls. BuildKeys then takes the equal-count path.
-            ss.Lookup.LookupSet = New a_idxMemSet
-            ss.Lookup.SpecialKeyLookup = New a_idxMemSet
-            For j = 0 To ss.Sort.FieldIndexes.Count - 1
-                ss.Lookup.LookupSet.Add(ss.Sort.FieldIndexes.Item(j))
-                tmp_pos = ss.Sort.FieldTypes.Item(j)
-                ss.Lookup.SpecialKeyLookup.Add(tmp_pos)
+            Mem.Lookup.LookupSet = New a_idxMemSet
+            Mem.Lookup.SpecialKeyLookup = New a_idxMemSet
+            For j = 0 To Mem.Sort.FieldIndexes.Count - 1
+                Mem.Lookup.LookupSet.Add(Mem.Sort.FieldIndexes.Item(j))
+                tmp_pos = Mem.Sort.FieldTypes.Item(j)
+                Mem.Lookup.SpecialKeyLookup.Add(tmp_pos)
             Next
         Catch ex As Exception
             Utilities.LogException(ex, String.Empty)
@@ -499,10 +499,10 @@ End Class
 Public Class a_idxMemUpdate
     Friend UpdateKeys As a_idxMemSet
 
-    Private ss As IdxMem
-    Friend Sub New(ByRef sss As IdxMem)
+    Private Mem As IdxMem
+    Friend Sub New(ByRef Parent As IdxMem)
         Try
-            ss = sss
+            Mem = Parent
             UpdateKeys = New a_idxMemSet
         Catch sysEx As Exception
             Utilities.LogException(sysEx, String.Empty)
@@ -512,13 +512,13 @@ Public Class a_idxMemUpdate
     Public Function AddUpdateKey(ByVal FieldEnum As Integer) As Boolean
         Try
             AddUpdateKey = True
-            If ss.Setup.ValidateAccess("13810", False) = False Then AddUpdateKey = False : Exit Function
+            If Mem.Setup.ValidateAccess("13810", False) = False Then AddUpdateKey = False : Exit Function
             ' Only numbers past the last schema column are rejected here.
-            If FieldEnum > ss.Setup.CurrentTable._primarySet.Count - 1 Then Throw New InvalidOperationException("Update > AddUpdateKey " & FieldEnum.ToString & AppConstants.DefaultText)
+            If FieldEnum > Mem.Setup.CurrentTable._primarySet.Count - 1 Then Throw New InvalidOperationException("Update > AddUpdateKey " & FieldEnum.ToString & AppConstants.DefaultText)
             ' Field numbers are stored as text.
             UpdateKeys.Add(FieldEnum.ToString)
         Catch sysEx As Exception
-            If ss.Debug._debugEnabled = False Then ss.Debug.Exception = sysEx : Throw New InvalidOperationException(sysEx.Message)
+            If Mem.Debug._debugEnabled = False Then Mem.Debug.Exception = sysEx : Throw New InvalidOperationException(sysEx.Message)
             Utilities.LogException(sysEx, String.Empty)
             AddUpdateKey = False : Exit Function
         End Try
@@ -526,7 +526,7 @@ Public Class a_idxMemUpdate
     Public Function ResetUpdateKeys() As Boolean
         Try
             ResetUpdateKeys = True
-            If ss.Setup.ValidateAccess("13809", False) = False Then ResetUpdateKeys = False : Exit Function
+            If Mem.Setup.ValidateAccess("13809", False) = False Then ResetUpdateKeys = False : Exit Function
             ' The key set is replaced rather than cleared.
             UpdateKeys = New a_idxMemSet
         Catch ex As Exception
@@ -536,25 +536,25 @@ Public Class a_idxMemUpdate
     End Function
     Public Function Update() As Integer
         Try
-            If ss.Setup.ValidateAccess("13924", False) = False Then Update = -1 : Exit Function
+            If Mem.Setup.ValidateAccess("13924", False) = False Then Update = -1 : Exit Function
 
             ' The batch is prepared once and reused by later calls until IsInsertPrepared is
             ' cleared.
-            If ss.IsInsertPrepared = False Then
-                ss.Engine.BatchEnabled = False
-                ss.Engine.Batch(False)
-                ss.IsInsertPrepared = True
+            If Mem.IsInsertPrepared = False Then
+                Mem.Engine.BatchEnabled = False
+                Mem.Engine.Batch(False)
+                Mem.IsInsertPrepared = True
             End If
-            ss.Util.DisableScreenUpdate()
+            Mem.Util.DisableScreenUpdate()
             Try
-                If ss.Engine.FastUpdate() = False Then Update = -1 : Exit Function
-                Update = ss.Engine.FastComplete(False)
+                If Mem.Engine.FastUpdate() = False Then Update = -1 : Exit Function
+                Update = Mem.Engine.FastComplete(False)
             Finally
-                ss.Util.EnableScreenUpdate()
+                Mem.Util.EnableScreenUpdate()
             End Try
             Exit Function
         Catch sysEx As Exception
-            If ss.Debug._debugEnabled = False Then ss.Debug.Exception = sysEx : Throw New InvalidOperationException(sysEx.Message)
+            If Mem.Debug._debugEnabled = False Then Mem.Debug.Exception = sysEx : Throw New InvalidOperationException(sysEx.Message)
             Utilities.LogException(sysEx, String.Empty)
             Update = -1
             Exit Function
@@ -562,22 +562,22 @@ Public Class a_idxMemUpdate
     End Function
     Public Function UpdateAtIndex() As Integer
         Try
-            If ss.IsInsertPrepared = False Then
-                ss.Engine.BatchEnabled = False
-                ss.Engine.Batch(False)
-                ss.IsInsertPrepared = True
+            If Mem.IsInsertPrepared = False Then
+                Mem.Engine.BatchEnabled = False
+                Mem.Engine.Batch(False)
+                Mem.IsInsertPrepared = True
             End If
-            ss.Util.DisableScreenUpdate()
+            Mem.Util.DisableScreenUpdate()
             Try
-                If ss.Engine.FastUpdate() = False Then UpdateAtIndex = -1 : Exit Function
+                If Mem.Engine.FastUpdate() = False Then UpdateAtIndex = -1 : Exit Function
                 ' This differs from Update only in passing True to FastComplete and in skipping
                 ' the initialization check.
-                UpdateAtIndex = ss.Engine.FastComplete(True)
+                UpdateAtIndex = Mem.Engine.FastComplete(True)
             Finally
-                ss.Util.EnableScreenUpdate()
+                Mem.Util.EnableScreenUpdate()
             End Try
         Catch sysEx As Exception
-            If ss.Debug._debugEnabled = False Then ss.Debug.Exception = sysEx : Throw New InvalidOperationException(sysEx.Message)
+            If Mem.Debug._debugEnabled = False Then Mem.Debug.Exception = sysEx : Throw New InvalidOperationException(sysEx.Message)
             Utilities.LogException(sysEx, String.Empty)
             UpdateAtIndex = -1
             Exit Function
