@@ -1,8 +1,13 @@
-<Global.Microsoft.VisualBasic.HideModuleNameAttribute(),  _
- Global.System.Diagnostics.DebuggerNonUserCodeAttribute()>  _
-Friend Module SettingsAccess
+Namespace My
 
-    Friend Function GetSettings() As Global.idxMemObj.My.MySettings
-        Return Global.idxMemObj.My.MySettings.Default
-    End Function
-End Module
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute(),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute()>  _
+    Friend Module MySettingsProperty
+
+        Friend ReadOnly Property Settings() As Global.idxMemObj.My.MySettings
+            Get
+                Return Global.idxMemObj.My.MySettings.Default
+            End Get
+        End Property
+    End Module
+End Namespace
