@@ -32,7 +32,7 @@ Public Class OleDbTests
     <InlineData(IdxMem.dbFormat.Dbf)>
     <InlineData(IdxMem.dbFormat.Xls)>
     <InlineData(IdxMem.dbFormat.MySql)>
-    Public Sub DataJobsReturnTheFailureValue(ByVal format As IdxMem.dbFormat)
+    Public Sub ReadWriteInsertAndUpdateReturnTheFailureValue(ByVal format As IdxMem.dbFormat)
         Dim t = Table(format, If(format = IdxMem.dbFormat.MySql, "Provider=MySQLProv;Data Source=localhost;Database=test", ""))
         Assert.Equal(-1, t.Read())
         Assert.Equal(-1, t.Write())

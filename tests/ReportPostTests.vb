@@ -2,7 +2,7 @@ Imports System.Net
 Imports System.Net.Sockets
 
 ''' <summary>
-''' Report jobs run with the hidden header, footer, font tags and template markers coming back
+''' Reports are written with the hidden header, footer, font tags and template markers coming back
 ''' empty (StringLookup stand-in); the lines written hold the callers' text.
 ''' </summary>
 Public Class ReportPostTests
