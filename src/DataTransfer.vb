@@ -415,7 +415,7 @@ Friend NotInheritable Class DataFileHandler : Implements IDisposable
                     value = row(columns(f))
                     If fromFile AndAlso _idxMem.DB.UseEncryption Then value = Encrypt.DecryptString(value)
                 End If
-                If CBool(table.Setup.Schema.IndexSet11(f)) AndAlso value = String.Empty Then skip = True
+                If CBool(table.Setup.Schema.SkipBlank(f)) AndAlso value = String.Empty Then skip = True
                 record.Add(value)
             Next
             If Not skip Then
@@ -823,8 +823,8 @@ Friend NotInheritable Class DataFileHandler : Implements IDisposable
         Dim schema As IndexSetCollection = _idxMem.Setup.Schema
         comparer._column = e.Column
         comparer._dataType = idxMemObj.IdxMem.DataType.Text
-        If e.Column < schema.IndexSet07.Count Then
-            comparer._dataType = CType(If(CInt(schema.IndexSet07(e.Column)) <> -1, schema.IndexSet07(e.Column), schema.IndexSet02(e.Column)), idxMemObj.IdxMem.DataType)
+        If e.Column < schema.TypeOverrides.Count Then
+            comparer._dataType = CType(If(CInt(schema.TypeOverrides(e.Column)) <> -1, schema.TypeOverrides(e.Column), schema.DeclaredTypes(e.Column)), idxMemObj.IdxMem.DataType)
         End If
         If e.Column = comparer._previousColumn AndAlso comparer._previousOrder <> Windows.Forms.SortOrder.None Then
             comparer._order = Utilities.ToggleSortOrder(comparer._previousOrder)
@@ -886,7 +886,7 @@ Friend NotInheritable Class IdxMemHolder
 
     ''' <summary>
     ''' Builds the table's field-name sets from the names AddDBField left in Setup.Tables and adds
-    ''' them to Schema.IndexSet01: the names in field order; the names upper-cased and padded to
+    ''' them to Schema.TableGroups: the names in field order; the names upper-cased and padded to
     ''' 20, sorted; and the same 20 characters followed by the field's number as 5 digits, sorted
     ''' alike, which is how ResolveFieldValue and SetDataField read them.
     ''' </summary>
@@ -904,7 +904,7 @@ Friend NotInheritable Class IdxMemHolder
         Next
         group._secondarySet.Sort()
         group._tertiarySet.Sort()
-        _idxMem.Setup.Schema.IndexSet01.Add(group)
+        _idxMem.Setup.Schema.TableGroups.Add(group)
     End Sub
 
 End Class

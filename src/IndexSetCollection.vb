@@ -6,17 +6,17 @@ Friend NotInheritable Class IndexSetCollection
     ''' The constructor assigns none of these eleven sets, so each stays Nothing until set from
     ''' outside.
     ''' </summary>
-    Friend IndexSet01 As idxMemObj.a_idxMemSet
-    Friend IndexSet02 As idxMemObj.a_idxMemSet
-    Friend IndexSet03 As idxMemObj.a_idxMemSet
-    Friend IndexSet04 As idxMemObj.a_idxMemSet
-    Friend IndexSet05 As idxMemObj.a_idxMemSet
-    Friend IndexSet06 As idxMemObj.a_idxMemSet
-    Friend IndexSet07 As idxMemObj.a_idxMemSet
-    Friend IndexSet08 As idxMemObj.a_idxMemSet
-    Friend IndexSet09 As idxMemObj.a_idxMemSet
-    Friend IndexSet10 As idxMemObj.a_idxMemSet
-    Friend IndexSet11 As idxMemObj.a_idxMemSet
+    Friend TableGroups As idxMemObj.a_idxMemSet
+    Friend DeclaredTypes As idxMemObj.a_idxMemSet
+    Friend Captions As idxMemObj.a_idxMemSet
+    Friend ColumnWidths As idxMemObj.a_idxMemSet
+    Friend DefaultValues As idxMemObj.a_idxMemSet
+    Friend DisplayFormats As idxMemObj.a_idxMemSet
+    Friend TypeOverrides As idxMemObj.a_idxMemSet
+    Friend NullabilityOverrides As idxMemObj.a_idxMemSet
+    Friend DeclaredNullability As idxMemObj.a_idxMemSet
+    Friend Indexed As idxMemObj.a_idxMemSet
+    Friend SkipBlank As idxMemObj.a_idxMemSet
 
     ''' <summary>
     ''' Stays False until set from outside; the constructor does not change it.

@@ -26,8 +26,8 @@ Public Class a_idxMemData
             _IdxMem.ResultSet = New a_idxMemSet
             Dim xx As Integer
             For xx = 0 To _IdxMem.Setup.CurrentTable._primarySet.Count - 1
-                If _IdxMem.Setup.Schema.IndexSet05(xx).ToString <> String.Empty Then
-                    _IdxMem.ResultSet.Add(_IdxMem.Setup.Schema.IndexSet05(xx))
+                If _IdxMem.Setup.Schema.DefaultValues(xx).ToString <> String.Empty Then
+                    _IdxMem.ResultSet.Add(_IdxMem.Setup.Schema.DefaultValues(xx))
                 Else
                     _IdxMem.ResultSet.Add(String.Empty)
                 End If
@@ -71,8 +71,8 @@ Public Class a_idxMemData
             _IdxMem.ResultSet = New a_idxMemSet
             Dim xx As Integer
             For xx = 0 To _IdxMem.Setup.CurrentTable._primarySet.Count - 1
-                If _IdxMem.Setup.Schema.IndexSet05(xx).ToString <> String.Empty Then
-                    _IdxMem.ResultSet.Add(_IdxMem.Setup.Schema.IndexSet05(xx))
+                If _IdxMem.Setup.Schema.DefaultValues(xx).ToString <> String.Empty Then
+                    _IdxMem.ResultSet.Add(_IdxMem.Setup.Schema.DefaultValues(xx))
                 Else
                     _IdxMem.ResultSet.Add(String.Empty)
                 End If
@@ -146,8 +146,8 @@ Public Class a_idxMemData
                     ' record duplicates the one currently at CurrentIndex.
                     myData.Add(_IdxMem.CurrentRecord(xx))
                 Else
-                    If _IdxMem.Setup.Schema.IndexSet05(xx).ToString <> String.Empty Then
-                        myData.Add(_IdxMem.Setup.Schema.IndexSet05(xx))
+                    If _IdxMem.Setup.Schema.DefaultValues(xx).ToString <> String.Empty Then
+                        myData.Add(_IdxMem.Setup.Schema.DefaultValues(xx))
                     Else
                         myData.Add(String.Empty)
                     End If

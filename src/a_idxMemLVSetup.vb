@@ -70,8 +70,8 @@ Public Class a_idxMemLVSetup
                 a_lvwWidth = Value
                 ' Every existing column takes the new default, replacing widths set one by one
                 ' through SetColumnWidth.
-                For i = 0 To Mem.Setup.Schema.IndexSet04.Count - 1
-                    Mem.Setup.Schema.IndexSet04(i) = Value
+                For i = 0 To Mem.Setup.Schema.ColumnWidths.Count - 1
+                    Mem.Setup.Schema.ColumnWidths(i) = Value
                 Next
             Catch exVb As Exception
                 Utilities.LogException(exVb, String.Empty)
@@ -130,7 +130,7 @@ Public Class a_idxMemLVSetup
                 Mem.ListView.CheckReady("ColumnStringFormat", True)
                 If FieldEnum = -1 Then Throw New InvalidOperationException("Lvwequiresvalid.")
                 If FieldEnum > Mem.Setup.CurrentTable._primarySet.Count - 1 Then Throw New InvalidOperationException("Field definition " & (FieldEnum).ToString & " < Count of defined fields: " & CStr(Mem.Setup.CurrentTable._primarySet.Count))
-                rString = CStr(Mem.Setup.Schema.IndexSet06(FieldEnum))
+                rString = CStr(Mem.Setup.Schema.DisplayFormats(FieldEnum))
             Catch ex As Exception
                 Utilities.LogException(ex, String.Empty)
             End Try
@@ -141,7 +141,7 @@ Public Class a_idxMemLVSetup
                 Mem.ListView.CheckReady("ColumnStringFormat", True)
                 If FieldEnum = -1 Then Throw New InvalidOperationException("Lvwequiresvalid.")
                 If FieldEnum > Mem.Setup.CurrentTable._primarySet.Count - 1 Then Throw New InvalidOperationException("Field definition " & (FieldEnum).ToString & " < Count of defined fields: " & CStr(Mem.Setup.CurrentTable._primarySet.Count))
-                Mem.Setup.Schema.IndexSet06(FieldEnum) = (Value)
+                Mem.Setup.Schema.DisplayFormats(FieldEnum) = (Value)
             Catch ex As Exception
                 Utilities.LogException(ex, String.Empty)
             End Try
@@ -183,7 +183,7 @@ Public Class a_idxMemLVSetup
 
                 If FieldEnum > Mem.Setup.CurrentTable._primarySet.Count - 1 Then _
                     Throw New InvalidOperationException("Field definition " & (FieldEnum).ToString & AppConstants.DefaultText)
-                Mem.Setup.Schema.IndexSet04.Item(FieldEnum) = CInt(Value)
+                Mem.Setup.Schema.ColumnWidths.Item(FieldEnum) = CInt(Value)
 
                 Mem.ListView.idxMemHandlingEvent = False
             Catch ex As Exception
@@ -205,7 +205,7 @@ Public Class a_idxMemLVSetup
                 If (Mem.Setup.ValidateAccess("set_ColAlias", False) = False) Then Exit Try
                 If FieldEnum > Mem.Setup.CurrentTable._primarySet.Count - 1 Then _
                     Throw New InvalidOperationException("Field definition " & (FieldEnum).ToString & AppConstants.DefaultText)
-                rString = CStr(Mem.Setup.Schema.IndexSet03.Item(FieldEnum))
+                rString = CStr(Mem.Setup.Schema.Captions.Item(FieldEnum))
             Catch ex As Exception
                 Utilities.LogException(ex, String.Empty)
             End Try
@@ -217,7 +217,7 @@ Public Class a_idxMemLVSetup
                 If (Mem.Setup.ValidateAccess("set_ColAlias", False) = False) Then Exit Try
                 If FieldEnum > Mem.Setup.CurrentTable._primarySet.Count - 1 Then _
                     Throw New InvalidOperationException("Field definition " & (FieldEnum).ToString & AppConstants.DefaultText)
-                Mem.Setup.Schema.IndexSet03.Item(FieldEnum) = (Value)
+                Mem.Setup.Schema.Captions.Item(FieldEnum) = (Value)
             Catch ex As Exception
                 Utilities.LogException(ex, String.Empty)
             End Try

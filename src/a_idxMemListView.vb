@@ -924,7 +924,7 @@ ExitSub:
                 e.NewWidth = Me._lockedColumnWidth
                 e.Cancel = True
             ElseIf Me.Setup.ForbidResize Then
-                e.NewWidth = CInt(Me.a_IdxMem.Setup.Schema.IndexSet04.Item(e.ColumnIndex))
+                e.NewWidth = CInt(Me.a_IdxMem.Setup.Schema.ColumnWidths.Item(e.ColumnIndex))
                 e.Cancel = True
             End If
             Me.a_idxMemHandlingEvent = False
@@ -1119,11 +1119,11 @@ ExitSub:
                             Me.ReEntered = False
                             Exit Function
                         End If
-                        MyWidth = CInt(Val(Me.a_IdxMem.Setup.Schema.IndexSet04.Item(idx)))
+                        MyWidth = CInt(Val(Me.a_IdxMem.Setup.Schema.ColumnWidths.Item(idx)))
                         If MyString <> "" Then
                             cHeader = New DescendingColumnHeader
-                            If Me.a_IdxMem.Setup.Schema.IndexSet03.Item(idx) <> "" Then
-                                cHeader.Text = CStr(Me.a_IdxMem.Setup.Schema.IndexSet03.Item(idx))
+                            If Me.a_IdxMem.Setup.Schema.Captions.Item(idx) <> "" Then
+                                cHeader.Text = CStr(Me.a_IdxMem.Setup.Schema.Captions.Item(idx))
                             Else
                                 cHeader.Text = MyString
                             End If
@@ -1346,39 +1346,39 @@ ExitSub:
                 Dim TmpVal As String = CStr(Me.a_IdxMem.CurrentRecord(idx))
                 ' Formatting applies only when the column has a format string in
                 ' AttributeBehaviors. Text that fails to parse for its type is shown unchanged.
-                If Me.a_IdxMem.Setup.Schema.IndexSet06.Item(idx) <> "" Then
-                    Dim MyAtt As IdxMem.DataType = CType(Me.a_IdxMem.Setup.Schema.IndexSet07.Item(idx), IdxMem.DataType)
+                If Me.a_IdxMem.Setup.Schema.DisplayFormats.Item(idx) <> "" Then
+                    Dim MyAtt As IdxMem.DataType = CType(Me.a_IdxMem.Setup.Schema.TypeOverrides.Item(idx), IdxMem.DataType)
                     ' A data type of -1 falls back to the type stored in Attributes.
                     If MyAtt = CType(-1, IdxMem.DataType) Then
-                        MyAtt = CType(Me.a_IdxMem.Setup.Schema.IndexSet02.Item(idx), IdxMem.DataType)
+                        MyAtt = CType(Me.a_IdxMem.Setup.Schema.DeclaredTypes.Item(idx), IdxMem.DataType)
                     End If
                     Select Case MyAtt
                         Case IdxMem.DataType.Currency, IdxMem.DataType.Decimal_, IdxMem.DataType.Double_
                             Dim tmpDbl As Double
                             If Double.TryParse(TmpVal, tmpDbl) Then
-                                TmpVal = tmpDbl.ToString(Me.a_IdxMem.Setup.Schema.IndexSet06(idx))
+                                TmpVal = tmpDbl.ToString(Me.a_IdxMem.Setup.Schema.DisplayFormats(idx))
                             End If
                         Case IdxMem.DataType.Boolean_
                             Dim tmpBit As Boolean
-                            If Boolean.TryParse(TmpVal, tmpBit) Then TmpVal = Format(tmpBit, Me.a_IdxMem.Setup.Schema.IndexSet06(idx))
+                            If Boolean.TryParse(TmpVal, tmpBit) Then TmpVal = Format(tmpBit, Me.a_IdxMem.Setup.Schema.DisplayFormats(idx))
                         Case IdxMem.DataType.Tiny
                             Dim tmpTynInt As Byte
-                            If Byte.TryParse(TmpVal, tmpTynInt) Then TmpVal = tmpTynInt.ToString(Me.a_IdxMem.Setup.Schema.IndexSet06(idx))
+                            If Byte.TryParse(TmpVal, tmpTynInt) Then TmpVal = tmpTynInt.ToString(Me.a_IdxMem.Setup.Schema.DisplayFormats(idx))
                         Case IdxMem.DataType.Single_
                             Dim tmpSng As Single
-                            If Single.TryParse(TmpVal, tmpSng) Then TmpVal = tmpSng.ToString(Me.a_IdxMem.Setup.Schema.IndexSet06(idx))
+                            If Single.TryParse(TmpVal, tmpSng) Then TmpVal = tmpSng.ToString(Me.a_IdxMem.Setup.Schema.DisplayFormats(idx))
                         Case IdxMem.DataType.SmallInt
                             Dim tmpSnglInt As Short
-                            If Short.TryParse(TmpVal, tmpSnglInt) Then TmpVal = tmpSnglInt.ToString(Me.a_IdxMem.Setup.Schema.IndexSet06(idx))
+                            If Short.TryParse(TmpVal, tmpSnglInt) Then TmpVal = tmpSnglInt.ToString(Me.a_IdxMem.Setup.Schema.DisplayFormats(idx))
                         Case IdxMem.DataType.Numeric
                             Dim tmpInt As Int64
-                            If Int64.TryParse(TmpVal, tmpInt) Then TmpVal = tmpInt.ToString(Me.a_IdxMem.Setup.Schema.IndexSet06.Item(idx))
+                            If Int64.TryParse(TmpVal, tmpInt) Then TmpVal = tmpInt.ToString(Me.a_IdxMem.Setup.Schema.DisplayFormats.Item(idx))
                         Case IdxMem.DataType.DateTime, IdxMem.DataType.DateOnly, IdxMem.DataType.TimeOnly
                             Dim TmpDate As Date
                             ' Empty dates are skipped so they stay blank instead of being parsed.
                             If TmpVal <> "" Then
                                 If DateTime.TryParse(TmpVal, TmpDate) Then
-                                    TmpVal = TmpDate.ToString(Me.a_IdxMem.Setup.Schema.IndexSet06.Item(idx))
+                                    TmpVal = TmpDate.ToString(Me.a_IdxMem.Setup.Schema.DisplayFormats.Item(idx))
                                 End If
                             End If
                     End Select

@@ -27,7 +27,7 @@ Public Class a_idxMemReadOptions
                 ' returns False.
                 If FieldENum = -1 Then Throw New InvalidOperationException("Lvwequiresvalid.")
                 If FieldENum > Mem.Setup.CurrentTable._primarySet.Count - 1 Then Throw New InvalidOperationException("Field definition " & (FieldENum).ToString & " < Count of defined fields: " & CStr(Mem.Setup.CurrentTable._primarySet.Count))
-                Return CBool(Mem.Setup.Schema.IndexSet11(FieldENum))
+                Return CBool(Mem.Setup.Schema.SkipBlank(FieldENum))
 
             Catch ex As Exception
                 Utilities.LogException(ex, String.Empty)
@@ -40,7 +40,7 @@ Public Class a_idxMemReadOptions
 
                 If FieldENum = -1 Then Throw New InvalidOperationException("Lvwequiresvalid.")
                 If FieldENum > Mem.Setup.CurrentTable._primarySet.Count - 1 Then Throw New InvalidOperationException("Field definition " & (FieldENum).ToString & " < Count of defined fields: " & CStr(Mem.Setup.CurrentTable._primarySet.Count))
-                Mem.Setup.Schema.IndexSet11(FieldENum) = Value
+                Mem.Setup.Schema.SkipBlank(FieldENum) = Value
                 ' BlankValueDefined becomes True on any assignment, including False, and nothing
                 ' in this class clears it.
                 Mem.Setup.Schema.BlankValueDefined = True

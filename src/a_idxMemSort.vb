@@ -124,13 +124,13 @@ Public Class a_idxMemSort
                 Throw New InvalidOperationException("Sort_AddFast > Cannot parse sorting instruction as this instance of idxMemSort has already been fixed through SortProcess_Fast")
             End If
             If FieldEnum > Mem.Setup.CurrentTable._primarySet.Count - 1 Then Throw New InvalidOperationException("Sort_AddFast > Add > FieldEnum " & FieldEnum.ToString & AppConstants.DefaultText)
-            zTmp_FieldLength = Mem.Setup.Schema.IndexSet02.Item(FieldEnum)
+            zTmp_FieldLength = Mem.Setup.Schema.DeclaredTypes.Item(FieldEnum)
             ' A TypeOverrides value other than -1 replaces the declared type in FieldTypes.
             ' The 30-wide default below still follows the declared type.
-            If Mem.Setup.Schema.IndexSet07(FieldEnum) <> -1 Then zTmp_FieldLength = Mem.Setup.Schema.IndexSet07(FieldEnum)
+            If Mem.Setup.Schema.TypeOverrides(FieldEnum) <> -1 Then zTmp_FieldLength = Mem.Setup.Schema.TypeOverrides(FieldEnum)
             FieldTypes.Add(zTmp_FieldLength)
             FieldIndexes.Add(FieldEnum)
-            Select Case Mem.Setup.Schema.IndexSet02(FieldEnum)
+            Select Case Mem.Setup.Schema.DeclaredTypes(FieldEnum)
                 ' Floating types always get width 30, whatever size the caller passed to Add.
                 Case IdxMem.DataType.Currency, IdxMem.DataType.Decimal_, IdxMem.DataType.Double_, IdxMem.DataType.Single_
                     DefaultDataSize = 30

@@ -404,7 +404,7 @@ Public Class cls_idxPDF
                                     End Try
                                     State.ObjectTable(IdxMemDatabase.eField.RecNum) = CStr(int2)
                                     ' PDFcounter advances for every line after the trailer,
-                                    ' headers included, so XrefNum holds the position of the
+                                    ' headers included, so column 3 holds the position of the
                                     ' entry in that listing.
                                     State.ObjectTable(IdxMemDatabase.eField.XrefNum) = PDFcounter.ToString("00000000000")
                                 End If
@@ -457,9 +457,9 @@ Public Class cls_idxPDF
                                 For n2 = n To State.Lines.Count - 1
                                     PDFsubline = CStr(State.Lines(n2))
                                     If PDFsubline.Contains("endobj") = True Then
-                                        ' RecNumObjEnd is filled only when a "<<" line came before
+                                        ' Column 2 is filled only when a "<<" line came before
                                         ' the endobj line. Without one, the row keeps an empty
-                                        ' RecNumObjEnd and EnumerateText skips it.
+                                        ' column 2 and EnumerateText skips it.
                                         If nextnum = True Then
                                             State.ObjectTable(IdxMemDatabase.eField.RecNumObjEnd) = n2.ToString("0000000000")
                                             nextnum = False
@@ -648,8 +648,8 @@ Public Class cls_idxPDF
                     Dim sval As Integer
                     Dim eval As Integer
 
-                    ' Only rows whose RecNumObjEnd was filled during Init are read, and RecNum
-                    ' and RecNumObjEnd are line indexes into State.Lines.
+                    ' Only rows whose column 2 was filled during Init are read, and columns 1
+                    ' and 2 are line indexes into State.Lines.
                     If State.ObjectTable(IdxMemDatabase.eField.RecNumObjEnd) <> String.Empty Then
                         sval = CInt(State.ObjectTable(IdxMemDatabase.eField.RecNum))
                         eval = CInt(State.ObjectTable(IdxMemDatabase.eField.RecNumObjEnd))

@@ -36,17 +36,17 @@ Public Class a_idxMemSetup
             Databases = New a_idxMemSet
             Opener = New IdxMemHolder(Parent)
             Schema = New IndexSetCollection
-            Schema.IndexSet02 = New a_idxMemSet
-            Schema.IndexSet03 = New a_idxMemSet
-            Schema.IndexSet04 = New a_idxMemSet
-            Schema.IndexSet05 = New a_idxMemSet
-            Schema.IndexSet06 = New a_idxMemSet
-            Schema.IndexSet07 = New a_idxMemSet
-            Schema.IndexSet08 = New a_idxMemSet
-            Schema.IndexSet09 = New a_idxMemSet
-            Schema.IndexSet10 = New a_idxMemSet
-            Schema.IndexSet11 = New a_idxMemSet
-            Schema.IndexSet01 = New a_idxMemSet
+            Schema.DeclaredTypes = New a_idxMemSet
+            Schema.Captions = New a_idxMemSet
+            Schema.ColumnWidths = New a_idxMemSet
+            Schema.DefaultValues = New a_idxMemSet
+            Schema.DisplayFormats = New a_idxMemSet
+            Schema.TypeOverrides = New a_idxMemSet
+            Schema.NullabilityOverrides = New a_idxMemSet
+            Schema.DeclaredNullability = New a_idxMemSet
+            Schema.Indexed = New a_idxMemSet
+            Schema.SkipBlank = New a_idxMemSet
+            Schema.TableGroups = New a_idxMemSet
 
             IsBuilding = False
 
@@ -122,21 +122,20 @@ Public Class a_idxMemSetup
                 Next
 
 
-                ' Each field appends exactly one entry to each of IndexSet02 through
-                ' IndexSet11, so a field's position is its index into every list. A new
-                ' per-field list needs an Add here to stay aligned. IndexSet01 is not appended
-                ' here.
-                Parent.Setup.Schema.IndexSet02.Add(IdxMem.DataType.Text)
-                Parent.Setup.Schema.IndexSet03.Add(String.Empty)
-                Parent.Setup.Schema.IndexSet04.Add(Parent.ListView.Setup.DefaultWidth)
-                Parent.Setup.Schema.IndexSet05.Add(String.Empty)
-                Parent.Setup.Schema.IndexSet07.Add(-1)
-                Parent.Setup.Schema.IndexSet09.Add(IdxMem.Schema_Allow_Nulls.NoNullsAllowed)
-                Parent.Setup.Schema.IndexSet08.Add(-1)
-                Parent.Setup.Schema.IndexSet06.Add(String.Empty)
+                ' Each field appends exactly one entry to each per-field list below, so a
+                ' field's position is its index into every list. A new per-field list needs an
+                ' Add here to stay aligned. TableGroups is not appended here.
+                Parent.Setup.Schema.DeclaredTypes.Add(IdxMem.DataType.Text)
+                Parent.Setup.Schema.Captions.Add(String.Empty)
+                Parent.Setup.Schema.ColumnWidths.Add(Parent.ListView.Setup.DefaultWidth)
+                Parent.Setup.Schema.DefaultValues.Add(String.Empty)
+                Parent.Setup.Schema.TypeOverrides.Add(-1)
+                Parent.Setup.Schema.DeclaredNullability.Add(IdxMem.Schema_Allow_Nulls.NoNullsAllowed)
+                Parent.Setup.Schema.NullabilityOverrides.Add(-1)
+                Parent.Setup.Schema.DisplayFormats.Add(String.Empty)
 
-                Parent.Setup.Schema.IndexSet11.Add(False)
-                Parent.Setup.Schema.IndexSet10.Add(IdxMem.Schema_Is_Indexed.NotIndexed)
+                Parent.Setup.Schema.SkipBlank.Add(False)
+                Parent.Setup.Schema.Indexed.Add(IdxMem.Schema_Is_Indexed.NotIndexed)
 
                 ' The name is recorded only after the schema entries are added, and a
                 ' duplicate name throws before any list grows.
@@ -171,7 +170,7 @@ Public Class a_idxMemSetup
                     Throw New InvalidOperationException("Index Must Be Between 0 and " & FieldEnum.ToString & " < " & Parent.Setup.CurrentTable._primarySet.Count)
                 End If
 
-                s = Schema.IndexSet06(FieldEnum)
+                s = Schema.DisplayFormats(FieldEnum)
             Catch ex As Exception
                 ' Errors are logged, and the getter then returns an empty string.
                 Utilities.LogException(ex, String.Empty)
@@ -191,7 +190,7 @@ Public Class a_idxMemSetup
                     Throw New InvalidOperationException("Index Must Be Between 0 and " & FieldEnum.ToString & " < " & Parent.Setup.CurrentTable._primarySet.Count)
                 End If
 
-                Schema.IndexSet06(FieldEnum) = Value
+                Schema.DisplayFormats(FieldEnum) = Value
             Catch ex As Exception
                 Utilities.LogException(ex, String.Empty)
             End Try
@@ -213,9 +212,9 @@ Public Class a_idxMemSetup
                     Throw New InvalidOperationException("Index Must Be Between 0 and " & FieldENum.ToString & " < " & Parent.Setup.CurrentTable._primarySet.Count)
                 End If
 
-                ' Nullability set here is kept in IndexSet08, which AddDBField starts at -1
-                ' (none). Until it is set, the default in IndexSet09, NoNullsAllowed, is read.
-                i = If(CInt(Schema.IndexSet08(FieldENum)) <> -1, Schema.IndexSet08(FieldENum), Schema.IndexSet09(FieldENum))
+                ' Nullability set here is kept in NullabilityOverrides, which AddDBField starts at -1
+                ' (none). Until it is set, the default in DeclaredNullability, NoNullsAllowed, is read.
+                i = If(CInt(Schema.NullabilityOverrides(FieldENum)) <> -1, Schema.NullabilityOverrides(FieldENum), Schema.DeclaredNullability(FieldENum))
             Catch ex As Exception
                 Utilities.LogException(ex, String.Empty)
             End Try
@@ -234,7 +233,7 @@ Public Class a_idxMemSetup
                     Throw New InvalidOperationException("Index Must Be Between 0 and " & FieldENum.ToString & " < " & Parent.Setup.CurrentTable._primarySet.Count)
                 End If
 
-                Parent.Setup.Schema.IndexSet08(FieldENum) = Value
+                Parent.Setup.Schema.NullabilityOverrides(FieldENum) = Value
             Catch ex As Exception
                 Utilities.LogException(ex, String.Empty)
             End Try
@@ -279,9 +278,9 @@ Public Class a_idxMemSetup
                     Throw New InvalidOperationException("Index Must Be Between 0 and " & FieldENum.ToString & " < " & Parent.Setup.CurrentTable._primarySet.Count)
                 End If
 
-                ' The type set here is kept in IndexSet07, which AddDBField starts at -1 (none).
-                ' Until it is set, the declared type in IndexSet02, DataType.Text, is read.
-                dt = If(CInt(Schema.IndexSet07(FieldENum)) <> -1, Schema.IndexSet07(FieldENum), Schema.IndexSet02(FieldENum))
+                ' The type set here is kept in TypeOverrides, which AddDBField starts at -1 (none).
+                ' Until it is set, the declared type in DeclaredTypes, DataType.Text, is read.
+                dt = If(CInt(Schema.TypeOverrides(FieldENum)) <> -1, Schema.TypeOverrides(FieldENum), Schema.DeclaredTypes(FieldENum))
             Catch ex As Exception
                 Utilities.LogException(ex, String.Empty)
             End Try
@@ -299,7 +298,7 @@ Public Class a_idxMemSetup
                 If FieldENum > Parent.Setup.CurrentTable._primarySet.Count - 1 Then
                     Throw New InvalidOperationException("Index Must Be Between 0 and " & FieldENum.ToString & " < " & Parent.Setup.CurrentTable._primarySet.Count)
                 End If
-                Schema.IndexSet07(FieldENum) = Value
+                Schema.TypeOverrides(FieldENum) = Value
             Catch ex As Exception
                 Utilities.LogException(ex, String.Empty)
             End Try
@@ -323,9 +322,9 @@ Public Class a_idxMemSetup
                 ' On the first Close that is the same object.
                 Databases.Add(Parent.DB)
                 Parent.DB = CType(Databases(0), a_idxMem_DB)
-                ' IndexSet01 must hold at least one IndexSetGroup after Prepare. If it is
+                ' TableGroups must hold at least one IndexSetGroup after Prepare. If it is
                 ' empty, this line throws and the catch below handles it.
-                CurrentTable = CType(Schema.IndexSet01(0), IndexSetGroup)
+                CurrentTable = CType(Schema.TableGroups(0), IndexSetGroup)
                 Parent.SearchSet = CurrentTable._primarySet
                 ' A duplicate name throws inside ValidateFieldNames, and the catch below
                 ' handles it before the connection check.
@@ -474,7 +473,7 @@ Public Class a_idxMemSetup
             For i = 0 To Databases.Count - 1
                 db = CType(Databases(i), a_idxMem_DB)
                 Parent.DB = db
-                CurrentTable = CType(Schema.IndexSet01(i), IndexSetGroup)
+                CurrentTable = CType(Schema.TableGroups(i), IndexSetGroup)
                 ' Names are compared pairwise ignoring case, so "Name" and "NAME" count as
                 ' duplicates.
                 If Not Parent.DB.ReadOptions.AllowDuplicateFieldNames Then
