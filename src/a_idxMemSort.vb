@@ -441,7 +441,7 @@ Public Class a_idxMemSort
                     End If
                 Case IdxMem.DataType.DateTime, IdxMem.DataType.DateOnly, IdxMem.DataType.TimeOnly
                     If Date.TryParse(strKey, dTmpDateTime) = True Then
-                        strKey = Format(CDate(strKey), "yyyy-MM-dd HH:mm:Mem:fff")
+                        strKey = Format(CDate(strKey), "yyyy-MM-dd HH:mm:ss:fff")
                     Else
                         ' A date that does not parse becomes a segment of
                         ' spaces only.

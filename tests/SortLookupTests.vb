@@ -26,6 +26,13 @@ Public Class SortLookupTests
         Assert.Equal("0.5,0.99,1.25,1.5,1.5,2,2.5,3.75,4,7,10.25,12", Column(Sorted(SortOrder.None, False, 2), 2))
         Assert.Equal("2020-02-29,2021-01-01,2022-05-05,2023-12-31 23:59,2024-01-15,2024-02-01,2024-03-01 01:00," &
                      "2024-03-01 09:30,2024-03-01 12:00,2024-03-01 13:01,2024-03-01 13:05,2024-06-30", Column(Sorted(SortOrder.None, False, 3), 3))
+        ' A date key keeps its seconds: three times in one minute sort by them.
+        Dim times = Fruit()
+        AddRows(times, "plum|1|1|2024-03-01 09:30:40", "quince|1|1|2024-03-01 09:30:05")
+        times.Sort.Initialize()
+        times.Sort.Add(3, 0)
+        Assert.True(times.Sort.Sort())
+        Assert.Contains("apple,quince,plum", Column(times, 0))
         ' ShortenFields narrows only a text key; a numeric key keeps its width.
         Dim t = Fruit()
         t.Sort.Initialize()
